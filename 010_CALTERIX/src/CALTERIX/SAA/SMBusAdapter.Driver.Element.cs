@@ -1,0 +1,7 @@
+using Hid;
+
+namespace CALTERIX.SAA {
+  public partial class SMBusAdapter {
+  }
+
+}

@@ -1,0 +1,7 @@
+using Com.Elbetec;
+
+namespace CALTERIX.SAA {
+  public partial class SMBusAdapter {
+  }
+
+}

@@ -1,0 +1,6 @@
+namespace CALTERIX {
+	/// <summary>
+	/// Callback that takes no arguments and returns no value.
+	/// </summary>
+	public delegate void VoidDelegate();
+}
