@@ -37,7 +37,7 @@ namespace Free {
         public enum LogSizeBy
         {
             DAYS = -1,
-            BYTES = 0,
+            BYTES = 1,
             KBYTES = 1000,
             MBYTES = 1000000
         }
@@ -70,8 +70,7 @@ namespace Free {
 
             max_size = INFINITE;
             path = null;
-            string exe = Process.GetCurrentProcess().MainModule.FileName;
-            DirectoryInfo di = new DirectoryInfo(Path.GetDirectoryName(exe));
+            DirectoryInfo di = new DirectoryInfo(AppDomain.CurrentDomain.BaseDirectory);
             // The live file is the one ending in "-.log"; any count other than exactly one starts
             // a fresh timestamped file.
             FileInfo[] fi = di.GetFiles("*-.log");
@@ -107,12 +106,12 @@ namespace Free {
             }
         }
         /// <summary>
-        /// The type argument is not used; setting path does not reopen the writer, so earlier
-        /// output stays in the old file.
+        /// The type argument is not used; the writer is reopened on the new path.
         /// </summary>
         public static void Configure(string path, LogType type, LogFilter filter, LogMode mode, LogSizeBy sizeBy)
         {
             Logger2.path = path;
+            CreateStream();
             Logger2.filter = filter;
             Mode = mode;
             SizeBy = sizeBy;
@@ -180,9 +179,8 @@ namespace Free {
                 }
             }
             
-            string exe = Process.GetCurrentProcess().MainModule.FileName;
             // The new path is only set here; CreateStream opens it afterwards.
-            path = Path.GetDirectoryName(exe) + @"\" + dt + "-.log";
+            path = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, dt + "-.log");
         }
         private static void ShortenFile()
         {
@@ -226,12 +224,12 @@ namespace Free {
             {
                 FileInfo fi = new FileInfo(path);
                 long actual_size = fi.Length;
-                // Example: MaxSize 1024 with KBYTES gives 1,024,000 bytes; DAYS multiplies by -1,
-                // so the limit is never passed.
+                // Example: MaxSize 1024 with KBYTES gives 1,024,000 bytes; with DAYS, MaxSize is
+                // the file's age limit in days.
                 int size_to_test = max_size * (int)sizeBy;
                 // INFINITE (-1) disables rotation; the setter itself never stores less than
                 // MINIMUM.
-                return (max_size > 0) && (size_to_test < actual_size);
+                return (max_size > 0) && (sizeBy == LogSizeBy.DAYS ? (DateTime.Now - fi.CreationTime).TotalDays > max_size : size_to_test < actual_size);
             }
         }
         public static void Log(string message)
