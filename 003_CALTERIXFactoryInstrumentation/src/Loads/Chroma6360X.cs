@@ -168,7 +168,7 @@ namespace CALTERIX.Factory.Instrumentation.Loads
             {
                 if (!dynamic)
                 {
-                    GPIBVISA_Device.Write(ChromaLoad.CHROMA_MODE + " " + ChromaLoad.CHROMA_CCH);
+                    GPIBVISA_Device.Write(ChromaLoad.CHROMA_MODE + " " + ChromaLoad.CHROMA_CCL);
                 }
             }
             else
