@@ -242,12 +242,12 @@ Public Class MiscUtils
             ' inlining can remove frames and shift these indexes.
             Dim Stack_Trace As New Diagnostics.StackTrace
             Dim Stack As Diagnostics.StackFrame = Stack_Trace.GetFrame(Stack_Frame_Index)
-            Dim Method As Reflection.MethodInfo = Stack.GetMethod
+            Dim Method As Reflection.MethodBase = Stack.GetMethod
             Dim Type As Type = Method.ReflectedType
             Return Type
         Catch ex As Exception
-            ' A frame index past the end of the stack, or a frame that is a constructor rather
-            ' than a method, ends here as an ApplicationException wrapping the original error.
+            ' A frame index past the end of the stack ends here as an ApplicationException
+            ' wrapping the original error; constructor frames are fine.
             Throw New ApplicationException("unable to determine a caller using reflection", ex)
         End Try
     End Function

@@ -32,7 +32,7 @@ Public MustInherit Class ThreadManager
 		Public Thread_ID As Integer
 		Public Start_Time As DateTime = Now()
 		Public Overrides Function ToString() As String
-			Return Format("UID={}, Thread_ID={}", UID, Thread_ID)
+			Return StringUtils.Format("UID={}, Thread_ID={}", UID, Thread_ID)
 		End Function
 		Public Overridable Function CreateOnCancelledEventArgs() As OnCancelledEventArgs
 			Return New OnCancelledEventArgs
@@ -421,7 +421,7 @@ Public Class UrlBuilder
 				' different order than they were added.
 				For Each Kvp As DictionaryEntry In Query_Args
 					If Query <> "" Then Query &= "&"
-					Query &= Format("{}={}", Encode(Kvp.Key), Encode(Kvp.Value))
+					Query &= StringUtils.Format("{}={}", Encode(Kvp.Key), Encode(Kvp.Value))
 				Next
 			End If
 

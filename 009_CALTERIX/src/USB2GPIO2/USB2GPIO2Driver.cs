@@ -1,28 +1,161 @@
 using System;
+using System.Runtime.InteropServices;
 using Hid.Win32;
 using Hid;
-using CALTERIX.SAA;
-using Free.Misc;
+using CALTERIX.USB2GPIO2;
 
-namespace CALTERIX.USB2GPIO2
+namespace CALTERIX.SAA
 {
     /// <summary>
     /// USB-TO-GPIO2 Control Module
     /// </summary>
-    public class USB2GPIO2Driver
+    public class USB2GPIODriver
         : MarshalByRefObject
         , IAdapterDriver
         , IDisposable
         , ISMBusAdapterDriver
         , IAdapterDriverExtras
         , II2CAdapterDriver
-        , IAdapterDriverUSB2GPIO2
     {
+        /// <summary>
+        /// Boards with older firmware need an upgrade (SMBusAdapter.Firmware_Upgrade_Required).
+        /// </summary>
+        public static Version Version_Acceptable = new Version(1, 0, 0);
+
         public Win32DeviceSet Device;
 
-        public USB2GPIO2Driver(HidDevice device)
+        /// <summary>
+        /// The board's 1-based number in the native library's list, which Connect opens.
+        /// </summary>
+        public int Index { get; private set; }
+
+        /// <summary>
+        /// The native handle of the open board; not positive when it is not connected.
+        /// </summary>
+        public int Handle { get; private set; }
+
+        public USB2GPIODriver(HidDevice device, int index)
         {
+            Index = index;
             Create(device);
+        }
+
+        [DllImport("USB2GPIOv2.dll", CharSet = CharSet.Unicode, CallingConvention = CallingConvention.Cdecl)]
+        private static extern int Sys_SetUSB2GPIOBoardName(int handle, string boardName);
+
+        /// <summary>
+        /// Request codes of the board's SMBus commands.
+        /// </summary>
+        public enum SMBusCmdID
+        {
+            SMBUS_SET_BUSSPEED = 1, SMBUS_GET_BUSSPEED = 2, SMBUS_SET_CLOCK_LOW_TIMEOUT = 3, SMBUS_GET_CLOCK_LOW_TIMEOUT = 4,
+            SMBUS_ENABLE_PEC = 5, SMBUS_GET_PEC_STATUS = 6, SMBUS_QUICK_COMMAND = 7, SMBUS_SEND_BYTE = 8,
+            SMBUS_RECEIVE_BYTE = 9, SMBUS_WRITE_BYTE = 10, SMBUS_READ_BYTE = 11, SMBUS_WRITE_WORD = 12,
+            SMBUS_READ_WORD = 13, SMBUS_WRITE_32 = 14, SMBUS_READ_32 = 15, SMBUS_WRITE_64 = 16, SMBUS_READ_64 = 17,
+            SMBUS_WRITE_BLOCK = 18, SMBUS_READ_BLOCK = 19, SMBUS_PROCESS_CALL = 20, SMBUS_PROCESS_CALL_BLOCK = 21,
+            SMBUS_READ_BUS_STATE = 22, SMBUS_SIMULATE_CLOCK_LOW_TIMEOUT = 23
+        }
+
+        public enum PMBusCmdID
+        {
+            PMBUS_EXTENDED_READ_BYTE, PMBUS_EXTENDED_WRITE_BYTE, PMBUS_EXTENDED_READ_WORD, PMBUS_EXTENDED_WRITE_WORD,
+            PMBUS_SET_CONTROL, PMBUS_GET_CONTROL, PMBUS_GROUP_COMMAND, PMBUS_ENABLE_ALERT_INT, PMBUS_IS_ALERT_ENABLED,
+            PMBUS_GET_ALERT_PIN_STATUS, PMBUS_GET_ARA, PMBUS_ZONE_READ_BYTE, PMBUS_ZONE_READ_WORD
+        }
+
+        public enum I2CCmdID
+        {
+            I2C_WRITE, I2C_READ, I2C_WRITE_READ, BURST_I2C_WRITE, BURST_I2C_READ, BURST_I2C_WRITE_READ
+        }
+
+        /// <summary>
+        /// SDA pull-up codes, bits 0-2 of the board's resistor configuration. Bit 0 connects 2.2 kΩ,
+        /// bit 1 1 kΩ and bit 2 499 Ω; more bits connect them in parallel (2.2 kΩ || 1 kΩ = 688 Ω).
+        /// </summary>
+        public enum SDAResistorValue
+        {
+            OpenDrain = 0x00, Ohm2k2 = 0x01, Ohm1k = 0x02, Ohm688R = 0x03, Ohm499R = 0x04, Ohm407R = 0x05, Ohm333R = 0x06, Ohm289R = 0x07
+        }
+
+        /// <summary>
+        /// SCL pull-up codes, the SDA codes moved to bits 4-6.
+        /// </summary>
+        public enum SCLResistorValue
+        {
+            OpenDrain = 0x00, Ohm2k2 = 0x10, Ohm1k = 0x20, Ohm688R = 0x30, Ohm499R = 0x40, Ohm407R = 0x50, Ohm333R = 0x60, Ohm289R = 0x70
+        }
+
+        /// <summary>
+        /// Bit 7 connects the 2.2 kΩ SMBALERT# pull-up, which disables plain open drain.
+        /// </summary>
+        public enum ALERTResistorValue
+        {
+            OpenDrain = 0x00, Disabled = 0x80
+        }
+
+        /// <summary>
+        /// SMBusAdapter.ResistorValue of each SDA code, indexed by the code.
+        /// </summary>
+        private static readonly SMBusAdapter.ResistorValue[] Resistor_Values = {
+            SMBusAdapter.ResistorValue.OpenDrain, SMBusAdapter.ResistorValue.Ohm22k, SMBusAdapter.ResistorValue.Ohm1k,
+            SMBusAdapter.ResistorValue.Ohm668, SMBusAdapter.ResistorValue.Ohm499, SMBusAdapter.ResistorValue.Ohm407R,
+            SMBusAdapter.ResistorValue.Ohm333R, SMBusAdapter.ResistorValue.Ohm289R };
+
+        public static SMBusAdapter.ResistorValue From_USB2GPIO_Data_Resistor_Value(SDAResistorValue value)
+        {
+            return Resistor_Values[(int)value];
+        }
+
+        public static SMBusAdapter.ResistorValue From_USB2GPIO_Clock_Resistor_Value(SCLResistorValue value)
+        {
+            return Resistor_Values[(int)value >> 4];
+        }
+
+        public static SMBusAdapter.ResistorValue From_USB2GPIO_Alert_Resistor_Value(ALERTResistorValue value)
+        {
+            return value == ALERTResistorValue.Disabled ? SMBusAdapter.ResistorValue.Ohm22k : SMBusAdapter.ResistorValue.OpenDrain;
+        }
+
+        public static SDAResistorValue To_USB2GPIO_Data_Resistor_Value(SMBusAdapter.ResistorValue value)
+        {
+            return (SDAResistorValue)Array.IndexOf(Resistor_Values, value);
+        }
+
+        public static SCLResistorValue To_USB2GPIO_Clock_Resistor_Value(SMBusAdapter.ResistorValue value)
+        {
+            return (SCLResistorValue)((int)To_USB2GPIO_Data_Resistor_Value(value) << 4);
+        }
+
+        /// <summary>
+        /// Only 2.2 kΩ and open drain exist for SMBALERT#; other values throw.
+        /// </summary>
+        public static ALERTResistorValue To_USB2GPIO_Alert_Resistor_Value(SMBusAdapter.ResistorValue value)
+        {
+            return (ALERTResistorValue)Alert_Resistor_Translate(value);
+        }
+
+        /// <summary>
+        /// The bits of the board's resistor configuration that hold one line's code.
+        /// </summary>
+        public static int To_USB2GPIO_Resistor_Mask(SMBusAdapter.ResistorMask mask)
+        {
+            switch (mask)
+            {
+                case SMBusAdapter.ResistorMask.Alert: return 0x80;
+                case SMBusAdapter.ResistorMask.Clock: return 0x70;
+                default: return 0x07;
+            }
+        }
+
+        /// <summary>
+        /// Opens the board again. A failed open leaves Handle at the native error code.
+        /// </summary>
+        public bool Connect()
+        {
+            bool connected = Communication.Connectdevice(Index);
+            Handle = Communication.handle;
+            disposedValue = false;
+            return connected;
         }
 
         void Device_DeviceChange(object sender, HidDevice.DeviceChangeEventArgs e)
@@ -90,8 +223,8 @@ namespace CALTERIX.USB2GPIO2
 
         private bool Init_Board()
         {
-            // Connectdevice is attempted only when FindPAMBoards returns 0.
-            return Communication.FindPAMBoards() == 0 && Communication.Connectdevice(1) == true;
+            // Connect is attempted only when FindPAMBoards returns 0.
+            return Communication.FindPAMBoards() == 0 && Connect();
         }
 
         internal bool Recreate()
@@ -135,18 +268,22 @@ namespace CALTERIX.USB2GPIO2
         }
 
         /// <summary>
-        /// Features not listed here throw rather than returning false. Only None returns false.
+        /// Features not listed here throw rather than returning false. The board has no parallel
+        /// mode, group command through this driver or GPIO.
         /// </summary>
         public bool Is_Feature_Supported(SAAFeature feature)
         {
             switch (feature)
             {
-                case SAAFeature.None:
+                case SAAFeature.ParallelMode:
+                case SAAFeature.GroupCommand:
+                case SAAFeature.GPIO:
                     return false;
 
-                case SAAFeature.TI_Backdoor_Enable:
-                case SAAFeature.TI_Backdoor:
-                case SAAFeature.SetPWM:
+                case SAAFeature.ProcessCall:
+                case SAAFeature.BlockWriteBlockReadProcessCall:
+                case SAAFeature.SMBAlert:
+                case SAAFeature.PullupResistors:
                     return true;
 
                 default:
@@ -178,13 +315,14 @@ namespace CALTERIX.USB2GPIO2
                 if (disposing)
                 {
                     Communication.DisconnectDevice();
+                    Handle = 0;
                 }
 
                 disposedValue = true;
             }
         }
 
-        ~USB2GPIO2Driver()
+        ~USB2GPIODriver()
         {
             // Do not change this code. Put cleanup code in Dispose(bool disposing) above.
             Dispose(false);
@@ -205,7 +343,10 @@ namespace CALTERIX.USB2GPIO2
         // ********************************************************
         public SAAStatus Receive_Byte(byte addr, out byte data)
         {
-            throw new NotSupportedException();
+            int dataByte = 0;
+            int status = SMBus_Commands.SMBus_ReceiveByte(Communication.handle, addr, ref dataByte);
+            data = (byte)dataByte;
+            return status == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
         }
 
         public SAAStatus Read_Byte(byte addr, byte cmd_code, out byte data)
@@ -243,6 +384,20 @@ namespace CALTERIX.USB2GPIO2
             {
                 return SAAStatus.InvalidResponse;
             }
+        }
+
+        /// <summary>
+        /// Unlike Read_Block, keeps the bytes the board reported when the status is an error.
+        /// </summary>
+        public SAAStatus Read_Block_Force_Copy_Data(byte addr, byte cmd_code, out byte[] data)
+        {
+            int count = 0;
+            IntPtr buffer = Marshal.AllocHGlobal(255);
+            int status = SMBus_Commands.SMBus_ReadBlock(Communication.handle, addr, cmd_code, buffer, ref count);
+            data = new byte[Math.Min(Math.Max(count, 0), 255)];
+            Marshal.Copy(buffer, data, 0, data.Length);
+            Marshal.FreeHGlobal(buffer);
+            return status == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
         }
 
         public SAAStatus Read_Block(byte addr, byte cmd_code, out byte[] data)
@@ -285,7 +440,7 @@ namespace CALTERIX.USB2GPIO2
 
         public SAAStatus Write_Word(byte addr, byte cmd_code, byte hi_byte, byte lo_byte)
         {
-            if (SMBus_Commands.SMBusWriteDataWord(addr, cmd_code, hi_byte.To_UInt16(lo_byte)) == 0)
+            if (SMBus_Commands.SMBusWriteDataWord(addr, cmd_code, BitUtils.To_UInt16(hi_byte, lo_byte)) == 0)
             {
                 return SAAStatus.Success;
             }
@@ -309,12 +464,26 @@ namespace CALTERIX.USB2GPIO2
 
         public SAAStatus Process_Call(byte addr, byte cmd_code, byte writeHi, byte writeLo, out byte readHi, out byte readLo)
         {
-            throw new NotSupportedException();
+            int readWord = 0;
+            int status = SMBus_Commands.SMBus_ProcessCall(Communication.handle, addr, cmd_code, BitUtils.To_UInt16(writeHi, writeLo), ref readWord);
+            readHi = (byte)(readWord >> 8);
+            readLo = (byte)readWord;
+            return status == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
         }
 
         public SAAStatus Block_Write_Block_Read_Process_Call(byte addr, byte cmd_code, int byteCount, byte[] Write_Block, out byte[] Read_Block)
         {
-            throw new NotSupportedException();
+            // The board reports up to 255 read bytes.
+            int readCount = 0;
+            IntPtr write = Marshal.AllocHGlobal(Math.Max(byteCount, 1));
+            IntPtr read = Marshal.AllocHGlobal(255);
+            Marshal.Copy(Write_Block, 0, write, byteCount);
+            int status = SMBus_Commands.SMBus_ProcessCallBlock(Communication.handle, addr, cmd_code, write, read, byteCount, ref readCount);
+            Read_Block = new byte[Math.Min(Math.Max(readCount, 0), 255)];
+            Marshal.Copy(read, Read_Block, 0, Read_Block.Length);
+            Marshal.FreeHGlobal(write);
+            Marshal.FreeHGlobal(read);
+            return status == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
         }
 
         public SAAStatus Set_Bus_Speed(SMBusAdapter.BusSpeed speed)
@@ -450,7 +619,7 @@ namespace CALTERIX.USB2GPIO2
             throw new NotSupportedException();
         }
 
-        public SAAStatus Get_Bus_Speed(out SMBusAdapter.BusSpeed? speed)
+        public SAAStatus Get_Bus_Speed(out SMBusAdapter.BusSpeed speed)
         {
             int status;
 
@@ -459,13 +628,12 @@ namespace CALTERIX.USB2GPIO2
             status = SMBus_Commands.SMBusGetBusSpeed(out busSpeed);
 
             // The value is decoded before the status is checked, so an unrecognized value throws
-            // even when the call failed. A known value with a failed status is replaced by null
-            // below.
+            // even when the call failed.
             switch (busSpeed)
             {
                 case 0: speed = SMBusAdapter.BusSpeed.Speed100KHz; break;
                 case 1: speed = SMBusAdapter.BusSpeed.Speed400KHz; break;
-                case 2: speed = SMBusAdapter.BusSpeed.Speed1MHz; break;
+                case 2: speed = SMBusAdapter.BusSpeed.Speed1000KHz; break;
                 default: throw new Exception("unknown value " + busSpeed);
             }
 
@@ -475,9 +643,45 @@ namespace CALTERIX.USB2GPIO2
             }
             else
             {
-                speed = null;
                 return SAAStatus.InvalidResponse;
             }
+        }
+
+        /// <summary>
+        /// Reads the bits of the resistor configuration in mask, unshifted.
+        /// </summary>
+        public SAAStatus Get_Pull_Ups(int mask, out int value)
+        {
+            return Communication.GetPullupResistorConfig(mask, out value) == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
+        }
+
+        public SAAStatus Set_Pull_Ups(int mask, int value)
+        {
+            return Communication.SetPullupResistorConfig(mask, value) == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
+        }
+
+        public SAAStatus Get_PEC_Enabled(out bool enabled)
+        {
+            enabled = false;
+            return SMBus_Commands.SMBus_GetPecStatus(Communication.handle, ref enabled) == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
+        }
+
+        public SAAStatus Set_Board_Name(string board_name)
+        {
+            return Sys_SetUSB2GPIOBoardName(Communication.handle, board_name) == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
+        }
+
+        public SAAStatus Set_Clock_TimeOut(int clk_time_out)
+        {
+            return SMBus_Commands.SMBus_SetClockTimeout(Communication.handle, clk_time_out) == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
+        }
+
+        /// <summary>
+        /// Stores the current settings in the board's flash, which it loads when powered up.
+        /// </summary>
+        public SAAStatus Save_Setting_To_NVM()
+        {
+            return Communication.Sys_SaveConfigurationsToFlash(Communication.handle) == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
         }
 
         public SAAStatus Get_Pull_Ups(out SMBusAdapter.PullupValues pullups)
@@ -583,7 +787,7 @@ namespace CALTERIX.USB2GPIO2
             }
         }
 
-        private Int32 Alert_Resistor_Translate(SMBusAdapter.ResistorValue alert)
+        private static Int32 Alert_Resistor_Translate(SMBusAdapter.ResistorValue alert)
         {
             switch (alert)
             {
@@ -647,7 +851,11 @@ namespace CALTERIX.USB2GPIO2
 
         public SAAStatus I2C_Write(byte addr, byte command, int dataLen, byte[] data)
         {
-            if (I2C_Commands.I2CWrite(addr, data, dataLen) == 0)
+            // The command goes first, as in I2C_Read, so it selects the register the data is for.
+            var frame = new byte[dataLen + 1];
+            frame[0] = command;
+            if (data != null) Array.Copy(data, 0, frame, 1, Math.Min(dataLen, data.Length));
+            if (I2C_Commands.I2CWrite(addr, frame, frame.Length) == 0)
             {
                 return SAAStatus.Success;
             }

@@ -1,24 +1,17 @@
-using System.Collections.Generic;
-using Free.Hid;
-using CALTERIX.SAA;
+using System.Linq;
+using Hid;
 
-namespace CALTERIX.USB2GPIO2 {
+namespace CALTERIX.SAA {
 	/// <summary>
-	/// Each HID device matching the adapter's vendor and product ID becomes one driver; an empty
-	/// list means no adapter is attached.
+	/// The drivers USB2GPIOFactory has made, one per board, so that discovering again reuses the
+	/// driver of a board it already knows.
 	/// </summary>
-	public class USB2GPIO2DriverFactory : IAdapterDriverFactory {
-		protected const ushort HID_VENDOR_ID = 0x1CBE;
-		protected const ushort HID_PRODUCT_ID = 0x0101;
-
-		public IList<IAdapterDriver> Discover() {
-			var devices = new ElleNix<IAdapterDriver>();
-			var enumView = HidDeviceFactory.Enumerate(HID_VENDOR_ID, HID_PRODUCT_ID);
-			foreach (HidDevice dev in enumView) {
-				var driver = new USB2GPIO2Driver(dev);
-				devices.Add(driver);
-			}
-			return devices;
+	public class USB2GPIODrivers : ElleNix<USB2GPIODriver> {
+		/// <summary>
+		/// The driver of the board at the device's path, or null.
+		/// </summary>
+		public USB2GPIODriver Find(HidDevice device) {
+			return this.FirstOrDefault(driver => driver.USB_Pathname == device.Pathname);
 		}
 	}
 }

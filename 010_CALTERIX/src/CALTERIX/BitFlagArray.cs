@@ -1,9 +1,7 @@
 using System;
 using Com.Elbetec;
 using System.Drawing;
-using Com.Elbetec.Utils;
 using System.Collections;
-using Com.Elbetec.Utils.CsvProduction.Production;
 
 namespace CALTERIX
 {

@@ -1,5 +1,4 @@
 using System.Drawing;
-using Com.Elbetec.Essential;
 
 namespace CALTERIX
 {

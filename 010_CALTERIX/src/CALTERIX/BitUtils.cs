@@ -8,6 +8,7 @@ using System.Text.RegularExpressions;
 using Microsoft.VisualBasic;
 using System.Linq;
 using System.Globalization;
+using Com.Elbetec;
 
 namespace CALTERIX
 {

@@ -3,7 +3,6 @@ using System.Text;
 using System.IO;
 using System.Security.Cryptography;
 using System.IO.Compression;
-using Com.Elbetec.Testing;
 using StringUtils = CALTERIX.StringUtils;
 using ConvertUtils = CALTERIX.ConvertUtils;
 
@@ -205,9 +204,9 @@ namespace CALTERIX
 
         public void Dispose()
         {
-            File_Stream.Dispose();
-            Crypto_Stream.Dispose();
-            if (Is_Compressed) Deflate_Stream.Dispose();
+            // Close disposes the streams in the order the mode needs: when encrypting, the file
+            // must stay open until the compressor and cipher have flushed into it.
+            Close();
         }
 
         #endregion

@@ -280,7 +280,7 @@ namespace CALTERIX
                     {
                         // The clamp keeps the row inside the block, so only the final row can be
                         // shorter; a block of 8 bytes at 0x08 gives one row 0x08-0x0F.
-                        ulong end_addr = start_addr + 16;
+                        ulong end_addr = start_addr + 15;
                         if (end_addr > block.Ending_Address)
                             end_addr = block.Ending_Address;
 

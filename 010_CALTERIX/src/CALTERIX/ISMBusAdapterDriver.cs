@@ -1,5 +1,4 @@
 using CALTERIX.SAA;
-using TsfApp.Properties;
 
 namespace CALTERIX
 {

@@ -1,5 +1,4 @@
 using System;
-using CALTERIX.TsfCore.ComSupport;
 using System.Runtime.InteropServices;
 
 namespace CALTERIX

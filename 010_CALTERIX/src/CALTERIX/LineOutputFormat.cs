@@ -8,6 +8,10 @@ namespace CALTERIX {
 	public enum LineOutputFormat {
 		Tab,
 		CSV,
-		HTML
+		HTML,
+		/// <summary>
+		/// The name task callers use for comma-separated output (they give it a .csv file).
+		/// </summary>
+		Tabular = CSV
 	}
 }

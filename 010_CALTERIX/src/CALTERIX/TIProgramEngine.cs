@@ -218,7 +218,7 @@ namespace CALTERIX {
 				// folder. If none exists, the field keeps the last candidate, five levels up, not
 				// an empty string.
 				foreach (String relative_path in
-					ToArray.String("..", 
+					OldToArray.String("..", 
 								   @"..\..",
 								   @"..\..\..", 
 								   @"..\..\..\..", 

@@ -79,7 +79,7 @@ public class TextBlockFormatter
 						// Trailing delimiters of the breaking match stay on the emitted line; the
 						// word carries over to the next one.
 						cur_line = Gen_Indent(space_indent, num_lines, line_was_split) + cur_line + m.Result("$1");
-						if (num_lines > 0) ret_string_builder.Append(Newline);
+						if (num_lines > 1) ret_string_builder.Append(Newline);
 						ret_string_builder.Append(cur_line);
 						cur_line = leftover;
 						line_was_split = true;

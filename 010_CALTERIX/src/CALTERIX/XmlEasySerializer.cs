@@ -74,7 +74,7 @@ public class XmlEasySerializer <T> : IEasySerializer <T>
     ///
     /// </summary>
     static XmlEasySerializer () {
-        string [] vars = ToArray.String ("http_proxy", "ftp_proxy", "https_proxy");
+        string [] vars = OldToArray.String ("http_proxy", "ftp_proxy", "https_proxy");
         // Runs once per closed generic type, before its first use. It removes these proxy
         // variables for the whole process, not just for this serializer.
         foreach (string var in vars) Environment.SetEnvironmentVariable (var, null);

@@ -48,7 +48,7 @@ namespace CALTERIX.Memory {
 			// Each piece lands in Read_Data, so the result is assembled by address, not in call
 			// order.
 			Read_Or_Write(Mode.Read, address, null, 0, length);
-			Byte[] b = Read_Data.Block_Range(address, (UInt32) (address + length - 1));
+			Byte[] b = Read_Data.Block_Range(address, (UInt32) (address + length - 1), null);
 			Read_Data = null;
 			return b;
 		}

@@ -901,7 +901,7 @@ namespace CALTERIX.SAA
             {
                 // Current_Request is set here because sendAndReceive takes byte 0 and the expected
                 // reply from it.
-                Adapter.Current_Request = new SMBusAdapter.SAARequest(SMBusAdapter.SAARequestID.SAA_EEPROM_Block_Write, SAAResponseID.eepromBlockWriteResponse, true);
+                Adapter.Current_Request = new SMBusAdapter.SAARequest(SMBusAdapter.SAARequestID.EpromBlockWrite, SAAResponseID.eepromBlockWriteResponse, true);
                 Adapter.Current_Request.Set_Written("Address " + address.ToString() + "d, " + BitUtils.Format_Hex(numBytes, data));
 
                 if (address < 0 || address >= USB_Adapter_Memory_Size) return Adapter.Release(SAAStatus.InvalidAddress);
@@ -932,7 +932,7 @@ namespace CALTERIX.SAA
             Adapter.Lock_SAA();
             try
             {
-                Adapter.Current_Request = new SMBusAdapter.SAARequest(SMBusAdapter.SAARequestID.SAA_EEPROM_Block_Read, SAAResponseID.eepromBlockReadResponse, true);
+                Adapter.Current_Request = new SMBusAdapter.SAARequest(SMBusAdapter.SAARequestID.EepromBlockRead, SAAResponseID.eepromBlockReadResponse, true);
                 Adapter.Current_Request.Set_Written("Address " + address.ToString() + "d");
 
                 if (address < 0 || address >= USB_Adapter_Memory_Size) return Adapter.Release(SAAStatus.InvalidAddress);
@@ -966,7 +966,7 @@ namespace CALTERIX.SAA
             Adapter.Lock_SAA();
             try
             {
-                Adapter.Current_Request = new SMBusAdapter.SAARequest(SMBusAdapter.SAARequestID.SAA_Test_Program, SAAResponseID.runTestProgramResponse, true);
+                Adapter.Current_Request = new SMBusAdapter.SAARequest(SMBusAdapter.SAARequestID.RunTestProgram, SAAResponseID.runTestProgramResponse, true);
                 byte[] inBuf = new byte[65];
 
                 SAAStatus answer = sendAndReceive(inBuf);

@@ -165,8 +165,7 @@ namespace CALTERIX.SAA {
     }
 
     /// <summary>
-    /// Every member has an explicit byte value, so reordering is harmless. 16 and 153 are not
-    /// assigned. Values from 128 up have no classic SAA equivalent.
+    /// Every member has an explicit byte value, so reordering is harmless. 153 is not assigned. Values from 128 up have no classic SAA equivalent.
     /// </summary>
     [Serializable,Guid("362c07ff-c882-4e5b-b064-43657aa130fa"),ComVisible(true)]
     public enum SAARequestID : byte {
@@ -186,6 +185,7 @@ namespace CALTERIX.SAA {
       SetReset = 13,
       SetWriteProtect = 14,
       PollPmbusSignalLines = 15,
+      PollSMBusAlertLine = 16,
       SetPecMode = 17,
       BlockWrite96 = 18,
       BlockRead96 = 19,
@@ -993,9 +993,8 @@ namespace CALTERIX.SAA {
     public WordEncodedResult Process_Call (byte addr, byte cmd_code, byte writeHi, byte writeLo) {
       var result = new WordEncodedResult(true);
 
-      // This overload passes Bytes[1] as readHi and Bytes[0] as readLo, the reverse of the
-      // Read_Word wrapper's index order.
-      result.SAA_Status = Process_Call(addr, cmd_code, writeHi, writeLo, out result.Data.Bytes[1], out result.Data.Bytes[0]);
+      // Bytes[0] receives the high byte and Bytes[1] the low byte, as in Read_Word.
+      result.SAA_Status = Process_Call(addr, cmd_code, writeHi, writeLo, out result.Data.Bytes[0], out result.Data.Bytes[1]);
 
       return result;
     }
@@ -1273,7 +1272,7 @@ namespace CALTERIX.SAA {
         var result = new LogicLevelResult ();
 
         if (!Is_Attached) {
-          Release (SAAStatus.AdapterDetached);
+          Release (result.SAA_Status = SAAStatus.AdapterDetached);
           return result;
         }
         LogicLevel value;
@@ -1318,7 +1317,7 @@ namespace CALTERIX.SAA {
         var result = new LogicLevelResult();
 
         if (!Is_Attached) {
-          Release(SAAStatus.AdapterDetached);
+          Release(result.SAA_Status = SAAStatus.AdapterDetached);
           return result;
         }
 

@@ -2,7 +2,6 @@ namespace CALTERIX.SAA
 {
   using System;
   using System.Threading;
-  using StringUtils;
 
   /// <summary>
   /// A single bus transaction, or a timed pause, that can run itself on an adapter; instances are
@@ -274,7 +273,7 @@ namespace CALTERIX.SAA
       if (ID == SMBusAdapter.SAARequestID.NotACommand)
       {
         // Pause text, e.g. a 50 ms pause shows as "Pause 50 ms".
-        ret = StringUtils.StringUtils.Format("{} {} ms", 
+        ret = StringUtils.Format("{} {} ms", 
                                               ID_Display, 
                                               Delay_Time);
       }
@@ -283,7 +282,7 @@ namespace CALTERIX.SAA
         if (ID == SMBusAdapter.SAARequestID.I2CRead || ID == SMBusAdapter.SAARequestID.I2CReadGeneric)
         {
           // I2C reads show Num_Bytes because Data holds only the requested length, not payload.
-          ret = StringUtils.StringUtils.Format("Address = {:X2}h; {}; Code = {:X2}h; Num Bytes = {};", 
+          ret = StringUtils.Format("Address = {:X2}h; {}; Code = {:X2}h; Num Bytes = {};", 
                                                 Address, 
                                                 ID_Display, 
                                                 Code, 
@@ -291,7 +290,7 @@ namespace CALTERIX.SAA
         }
         else if (Is_Read_Command)
         {
-          ret = StringUtils.StringUtils.Format("Address = {:X2}h; {}; Code = {:X2}h;", 
+          ret = StringUtils.Format("Address = {:X2}h; {}; Code = {:X2}h;", 
                                                 Address, 
                                                 ID_Display, 
                                                 Code);
@@ -300,7 +299,7 @@ namespace CALTERIX.SAA
         {
           // Write commands end with the hex dump of Data; the trailing space separates it from the
           // code.
-          ret =  StringUtils.StringUtils.Format("Address = {:X2}h; {}; Code = {:X2}h; ", 
+          ret =  StringUtils.Format("Address = {:X2}h; {}; Code = {:X2}h; ", 
                                                 Address, 
                                                 ID_Display, 
                                                 Code);

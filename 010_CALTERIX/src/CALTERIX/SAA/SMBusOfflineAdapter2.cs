@@ -98,7 +98,7 @@ namespace CALTERIX.SAA
 
         public SAAStatus Send_Byte(byte addr, byte cmd_code)
         {
-            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.SEND_BYTE, SAADriver.SAAResponseID.sendByteResponse, true,
+            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.SendByte, SAADriver.SAAResponseID.sendByteResponse, true,
                 addr, cmd_code, null);
             OnRequest(stimMessage);
             return SAAStatus.Success;
@@ -106,7 +106,7 @@ namespace CALTERIX.SAA
 
         public SAAStatus Write_Byte(byte addr, byte cmd_code, byte data_byte)
         {
-            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.WRITE_BYTE, SAADriver.SAAResponseID.writeByteResponse, true,
+            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.WriteByte, SAADriver.SAAResponseID.writeByteResponse, true,
                 addr, cmd_code, new byte[] { data_byte });
             OnRequest(stimMessage);
             return SAAStatus.Success;
@@ -114,7 +114,7 @@ namespace CALTERIX.SAA
 
         public SAAStatus Write_Word(byte addr, byte cmd_code, byte hi_byte, byte lo_byte)
         {
-            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.WRITE_WORD, SAADriver.SAAResponseID.writeWordResponse, true,
+            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.WriteWord, SAADriver.SAAResponseID.writeWordResponse, true,
                 addr, cmd_code, new byte[] { lo_byte, hi_byte });
             OnRequest(stimMessage);
             return SAAStatus.Success;
@@ -126,7 +126,7 @@ namespace CALTERIX.SAA
             // only the first three bytes.
             if (len != data.Length) data = Shorten(len, data);
 
-            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.WRITE_BLOCK, SAADriver.SAAResponseID.blockWriteResponse, true,
+            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.BlockWrite, SAADriver.SAAResponseID.blockWriteResponse, true,
                 addr, cmd_code, data);
             OnRequest(stimMessage);
             return SAAStatus.Success;
@@ -181,7 +181,7 @@ namespace CALTERIX.SAA
             // The write block is handed back as the result data, but the status still marks the
             // result as a simulated error.
             var ret = new BlockEncodedResult(SAAStatus.SimulatedError, write_block);
-            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.BLOCK_RW, SAADriver.SAAResponseID.blockReadProcessCallResponse,
+            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.BlockProcessCall, SAADriver.SAAResponseID.blockReadProcessCallResponse,
                 true, addr, cmd_code, write_block);
             OnRequest(stimMessage);
             return ret;
@@ -189,7 +189,7 @@ namespace CALTERIX.SAA
 
         public SAAStatus Block_Write_Block_Read_Process_Call(byte addr, byte cmd_code, int byteCount, byte[] write_block, ref byte[] expected_read_block)
         {
-            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.BLOCK_RW, SAADriver.SAAResponseID.blockReadProcessCallResponse,
+            SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.BlockProcessCall, SAADriver.SAAResponseID.blockReadProcessCallResponse,
                 true, addr, cmd_code, write_block, expected_read_block);
             OnRequest(stimMessage);
             // The request is still reported to listeners, but callers always get SimulatedError,
@@ -346,7 +346,7 @@ namespace CALTERIX.SAA
                 data = new byte[dataLen];
                 for (int idx = 0; (idx < data.Length); idx++)
                     data[idx] = 0;
-                SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.I2C_READ, SAADriver.SAAResponseID.i2cReadResponse,
+                SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.I2CRead, SAADriver.SAAResponseID.i2cReadResponse,
                     true, addr, command, data);
                 OnRequest(stimMessage);
                 return SAAStatus.Success;
@@ -367,7 +367,7 @@ namespace CALTERIX.SAA
                 // because a null array would throw on Length.
                 if (dataLen != data.Length)
                     data = Shorten(dataLen, data);
-                SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.I2C_WRITE, SAADriver.SAAResponseID.i2cWriteResponse,
+                SMBusAdapter.SAASMBusRequest stimMessage = new SMBusAdapter.SAASMBusRequest(SMBusAdapter.SAARequestID.I2CWrite, SAADriver.SAAResponseID.i2cWriteResponse,
                     true, addr, command, data);
                 OnRequest(stimMessage);
                 return SAAStatus.Success;
