@@ -316,6 +316,10 @@ namespace CALTERIX.SAA
                 {
                     Communication.DisconnectDevice();
                     Handle = 0;
+                    // The adapter that subscribed goes with this disposal; USB2GPIOFactory hands
+                    // the driver to the next adapter, which subscribes again.
+                    AdapterDetached = null;
+                    AdapterReattached = null;
                 }
 
                 disposedValue = true;
