@@ -15,6 +15,8 @@
  *   string that SMBus, PMBus, I2C and burst writes set and reads return. I2C writes set the
  *   device's register pointer to their first byte; I2C and burst reads read from that register.
  *   A device whose STATUS_BYTE (0x78) is nonzero asserts SMBALERT until it answers the ARA.
+ *   PMBus PAGE_PLUS_WRITE (block write to 0x05: page, command, data) keeps the data per (address,
+ *   page, command); PAGE_PLUS_READ (block process call to 0x06 with page, command) returns it.
  * - script, transfer and receive-FIFO memories and a script engine. A script is a list of 3-byte
  *   frames [op][address][count]: op 1 writes count bytes taken in turn from transfer memory (an I2C
  *   write), 2 reads count bytes into the receive FIFO, 3 pauses, 0 ends. A read that does not fit
@@ -78,6 +80,18 @@ typedef struct { uint8_t set, len; uint8_t d[255]; } reg_t;
 static reg_t regs[128][256];
 static uint8_t ptrs[128], present[128], ara_done[128];
 static struct { uint8_t used, a, c, e, d[2]; } ext[1024];
+/* PMBus PAGE_PLUS_WRITE (0x05) / PAGE_PLUS_READ (0x06): values kept per (address, page, command) */
+static struct { uint8_t used, a, p, c, len, d[255]; } pplus[256];
+
+static int pplus_find(int a, int p, int c, int add)
+{
+    for (int i = 0; i < 256; i++)
+        if (pplus[i].used && pplus[i].a == a && pplus[i].p == p && pplus[i].c == c) return i;
+    if (add)
+        for (int i = 0; i < 256; i++)
+            if (!pplus[i].used) { pplus[i].used = 1; pplus[i].a = a; pplus[i].p = p; pplus[i].c = c; return i; }
+    return -1;
+}
 
 static pthread_mutex_t mon_lock = PTHREAD_MUTEX_INITIALIZER;
 static int mon_on, mon_stopping, mon_min, mon_polls, mon_count;
@@ -456,6 +470,8 @@ API int SMBus_WriteBlock(int h, int a, int c, const uint8_t *d, int n)
     int st = bus_begin(); if (st) RET(st);
     uint8_t b[257]; b[0] = c; b[1] = n; memcpy(b + 2, d, n);
     reg_write(a, c, d, n);
+    int k = (c == 0x05 && n >= 2) ? pplus_find(a, d[0], d[1], 1) : -1;
+    if (k >= 0) { pplus[k].len = n - 2; memcpy(pplus[k].d, d + 2, n - 2); }
     ptrs[a] = c;
     mon_xfer(a, b, n + 2, 0, NULL, 0, 1);
     RET(OK);
@@ -499,12 +515,15 @@ API int SMBus_ProcessCallBlock(int h, int a, int c, const uint8_t *w, uint8_t *r
     if (a < 0 || a > 127 || c < 0 || c > 255 || nw < 0 || nw > 255) RET(E_PARAM);
     int st = bus_begin(); if (st) RET(st);
     uint8_t b[257], rb[256]; b[0] = c; b[1] = nw; memcpy(b + 2, w, nw);
-    reg_write(a, c, w, nw);
-    rb[0] = nw; reg_read(a, c, rb + 1, nw);
-    memcpy(r, rb + 1, nw);
-    *nr = nw;
+    int k = (c == 0x06 && nw >= 2) ? pplus_find(a, w[0], w[1], 0) : -1;
+    int n = nw;
+    if (k >= 0) { n = pplus[k].len; memcpy(rb + 1, pplus[k].d, n); }
+    else { reg_write(a, c, w, nw); reg_read(a, c, rb + 1, nw); }
+    rb[0] = n;
+    memcpy(r, rb + 1, n);
+    *nr = n;
     ptrs[a] = c;
-    mon_xfer(a, b, nw + 2, 1, rb, nw + 1, 1);
+    mon_xfer(a, b, nw + 2, 1, rb, n + 1, 1);
     RET(OK);
 }
 
