@@ -207,13 +207,16 @@ Public Class CommandRunner
 
 	Public Sub Cancel()
 		If Is_Running Then
+			' The readers are aborted before the kill: a kill first ends their pipes, and a reader
+			' that has already left its read loop swallows the abort, so neither OnDone nor
+			' OnCancelled would come.
+			Output_Thread_Mgr.Cancel_All()
 			Try
-				' Kill can fail if the process exits between the check and the call. That case
-				' still goes on to cancel the readers.
+				' Kill can fail if the process exits between the check and the call, or once
+				' OnCancelled has finished it.
 				Proc.Kill()
 			Catch
 			End Try
-			Output_Thread_Mgr.Cancel_All()
 		End If
 	End Sub
 
@@ -224,7 +227,9 @@ Public Class CommandRunner
 		' final status.
 		If Is_Running And Output_Thread_Mgr.Num_Active_Threads = 0 Then
 			_Status = CommandStatus.Completed
-			' Read the exit code before Finished sets Proc to Nothing.
+			' Read the exit code before Finished sets Proc to Nothing. Both pipes can reach end of
+			' stream before the process has been reaped, so wait for its exit first.
+			Proc.WaitForExit()
 			_Exit_Code = Proc.ExitCode
 			Finished()
 			RaiseEvent OnDone(Me)
@@ -308,6 +313,9 @@ Friend Class CommandOutputThreadManager
 	''' the child never blocks on a full pipe.
 	''' </summary>
 	Public Sub Monitor(ByVal proc As Process)  '  21-Jul-2012 12:28:13
+		' The readers wait until both are registered: a reader that finished alone would otherwise
+		' count as the last one and complete the command before the other stream was read.
+		Both_Started.Reset()
 		Dim State As New MyThreadState
 		State.Proc = proc
 		State.Mode = Mode.Stdout
@@ -317,9 +325,12 @@ Friend Class CommandOutputThreadManager
 		State.Proc = proc
 		State.Mode = Mode.Stderr
 		Start(State)
+		Both_Started.Set()
 	End Sub
+	Private Both_Started As New ManualResetEvent(False)
 
 	Protected Overrides Sub Worker()
+		Both_Started.WaitOne()
 		Dim proc As Process = Thread_State().Proc
 		Dim Output As System.IO.StreamReader
 		If Thread_State().Mode = Mode.Stdout Then

@@ -171,12 +171,13 @@ Public Class HTMLUtils
                                            ByVal Attributes As String) _
                                     As String
     ' Doubling $ keeps dollar signs in Attributes literal in the replacement instead of being read
-    ' as group references.
+    ' as group references. The attributes go after the tag's own ones and before any closing
+    ' slash: <br/> gives <br class='x'/>.
     Attributes = Attributes.Replace("$", "$$")
 
     Return Regex.Replace(HTML, _
                          "(<" & Tag & ")((\s+[^>]+)?(/?))>", _
-                         "$1$2 " & Attributes & "$4", _
+                         "$1$3 " & Attributes & "$4>", _
                          RegexOptions.IgnoreCase)
   End Function
 

@@ -138,6 +138,8 @@ Public Class Logger
   Private Shared _Capture_Debug As Boolean = False
   Private Shared _Capture_Trace As Boolean = False
   Private Shared _Auto_Flush_Logfile As Boolean = False
+  ' The listeners added, kept so that switching capture off removes the same instance.
+  Private Shared Debug_Listener, Trace_Listener As Listener
 
   Public Shared Property Capture_Debug() As Boolean
     Get
@@ -147,11 +149,10 @@ Public Class Logger
       ' Adding only on a False-to-True change keeps repeated sets from registering a second
       ' listener.
       If value = True And Not Capture_Debug Then
-        Dim listener As New Listener(Listener.ListenerType.Debug)
-        System.Diagnostics.Debug.Listeners.Add(listener)
+        Debug_Listener = New Listener(Listener.ListenerType.Debug)
+        System.Diagnostics.Debug.Listeners.Add(Debug_Listener)
       ElseIf value = False And Capture_Debug Then
-        Dim listener As New Listener(Listener.ListenerType.Debug)
-        System.Diagnostics.Debug.Listeners.Remove(listener)
+        System.Diagnostics.Debug.Listeners.Remove(Debug_Listener)
       End If
       _Capture_Debug = value
     End Set
@@ -163,11 +164,10 @@ Public Class Logger
     End Get
     Set(value As Boolean)
       If value = True And Not Capture_Trace Then
-        Dim listener As New Listener(Listener.ListenerType.Trace)
-        System.Diagnostics.Trace.Listeners.Add(listener)
+        Trace_Listener = New Listener(Listener.ListenerType.Trace)
+        System.Diagnostics.Trace.Listeners.Add(Trace_Listener)
       ElseIf value = False And Capture_Trace Then
-        Dim listener As New Listener(Listener.ListenerType.Trace)
-        System.Diagnostics.Trace.Listeners.Remove(listener)
+        System.Diagnostics.Trace.Listeners.Remove(Trace_Listener)
       End If
       _Capture_Trace = value
     End Set

@@ -7,7 +7,7 @@ namespace CALTERIX.Factory.TaskLibrary
     /// Public fields and a parameterless constructor keep the type serializable.
     /// </summary>
     [Serializable]
-    class AddressesToIncludeOrExclude
+    public class AddressesToIncludeOrExclude
     {
         public AddressMode Address_Mode;
 
@@ -35,10 +35,10 @@ namespace CALTERIX.Factory.TaskLibrary
             // A mode value outside the enum leaves the prefix empty.
             switch (Address_Mode)
             {
-                case AddressMode.OnlySendDevicesInAddressListToROM:
+                case AddressMode.Only_Send_These_Addresses:
                     s = "+";
                     break;
-                case AddressMode.SendAllDevicesNotInAddressListToROM:
+                case AddressMode.Send_All_Except_These_Addresses:
                     s = "-";
                     break;
             }
@@ -67,6 +67,6 @@ namespace CALTERIX.Factory.TaskLibrary
 
         [Serializable]
         public enum AddressMode
-        { OnlySendDevicesInAddressListToROM, SendAllDevicesNotInAddressListToROM }
+        { Only_Send_These_Addresses, Send_All_Except_These_Addresses }
     }
 }

@@ -1,4 +1,5 @@
 using System;
+using System.ComponentModel;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -810,7 +811,7 @@ namespace CALTERIX.Factory.TaskLibrary {
             // up front instead of quietly doing nothing.
             if ((address_to_include_or_exclude.Address_Mode == AddressesToIncludeOrExclude.AddressMode.Only_Send_These_Addresses)
              && (address_to_include_or_exclude.Addresses.Length == 0)) {
-                throw new TIArgumentException("In OnlySendDevicesInAddressListToROM mode, you must specify at least one device (PMBus) address; but the address list is empty");
+                throw new TIArgumentException("In Only_Send_These_Addresses mode, you must specify at least one device (PMBus) address; but the address list is empty");
             }
 
             string address_list_as_string = StringUtils.Pluralize(address_to_include_or_exclude.Addresses.Length, "address") + " " + StringUtils.Join(",", address_to_include_or_exclude.Addresses);
@@ -1190,7 +1191,7 @@ namespace CALTERIX.Factory.TaskLibrary {
         public static RunStatus Write_I2C_General(byte cmd_byte, string hex_data, byte address) {
             byte[] data = null;
             try {
-                data = BitUtils.Parse_Hex_Bytes(hex_data, format_allowed: false);
+                data = BitUtils.Parse_Hex_Bytes(hex_data, false, false);
             }
             catch (Exception e) {
                 return new RunStatus(RunStatus.Result.Fail, e.Message + ": I2CWrite( 0x" + address.ToString("X") + ", 0x" + cmd_byte.ToString("X") + ", " + hex_data + "(hex))");
@@ -1218,7 +1219,7 @@ namespace CALTERIX.Factory.TaskLibrary {
                 // successful read passes.
                 if (!string.IsNullOrEmpty(expected_hex_value)) {
                     byte[] expected_data;
-                    expected_data = BitUtils.Parse_Hex_Bytes(expected_hex_value, format_allowed: false);
+                    expected_data = BitUtils.Parse_Hex_Bytes(expected_hex_value, false, false);
 
                     if (expected_data != null && expected_data.Length != 0) {
                         if (result.Bytes != null) {
@@ -1281,7 +1282,7 @@ namespace CALTERIX.Factory.TaskLibrary {
                 // Both sides are formatted the same way and leading '0' and 'x' characters are
                 // trimmed, so leading zero bytes do not matter. Example: expected 0x0012 and
                 // actual 0x12 both become "12".
-                string expectedString = BitUtils.Format_Hex(BitUtils.Parse_Hex_Bytes(expected_hex_value)).TrimStart('0', 'x');
+                string expectedString = BitUtils.Format_Hex(BitUtils.Parse_Hex_Bytes(expected_hex_value, false, false)).TrimStart('0', 'x');
                 string actualString = BitUtils.Format_Hex(data).TrimStart('0', 'x');
 
                 if (expectedString == actualString) {
@@ -1320,7 +1321,7 @@ namespace CALTERIX.Factory.TaskLibrary {
             byte msb;
 
             if (SMBusAdapter.Adapter.Read_Word(address, cmd_byte, out lsb, out msb) == SAAStatus.Success) {
-                string expectedString = BitUtils.Format_Hex(BitUtils.Parse_Hex_Bytes(expected_hex_value)).TrimStart('0', 'x');
+                string expectedString = BitUtils.Format_Hex(BitUtils.Parse_Hex_Bytes(expected_hex_value, false, false)).TrimStart('0', 'x');
                 // The word is formatted low byte first, so the expected hex must be given low byte
                 // first as well.
                 string actualString = BitUtils.Format_Hex(new byte[] { lsb, msb }).TrimStart('0', 'x');
@@ -1888,7 +1889,7 @@ namespace CALTERIX.Factory.TaskLibrary {
                 case DataFlashOptions.Skip:
                     return RomApi.DataFlashMode.Skip_Download;
                 case DataFlashOptions.Partial: // 1.0.8
-                    return RomApi.DataFlashMode.PartialDownload;
+                    return RomApi.DataFlashMode.Continuous_Data_Pages;
                 default:
                     throw new FactoryScriptErrorException("DataFlashOption didn't have an equivalent RomApi.DataFlashMode");
             }

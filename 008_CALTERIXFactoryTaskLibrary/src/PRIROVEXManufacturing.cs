@@ -7,7 +7,6 @@ using System.IO;
 using CALTERIX;
 using CALTERIX.PMBus;
 using CALTERIX.Misc;
-using CALTERIX.WinForms.Misc;
 using CALTERIX.Factory.Core;
 using CALTERIX.Factory.Core.TaskAttributes;
 using Core = CALTERIX.Factory.Core;
@@ -99,13 +98,13 @@ namespace CALTERIX.Factory.TaskLibrary
             // adapter Default_Adapter_Num names at the time of the call.
             SAA.SMBusAdapter.Default_Adapter_Num = high.Value;
 
-            Manufacturing.Firmware_Download_via_Rom(File_Name2, true, Manufacturing.DataFlashOptions.Download, false, false, -1, false, ProgramFlashBlockSelection.FirmwareDefault, ProgramFlashChecksumCalculation.ChecksumUpdatedAfterMassErase, ProgramChecksumMode.Auto);
+            Manufacturing.Firmware_Download_via_Rom(File_Name2, true, Manufacturing.DataFlashOptions.Download, false, false, -1, false, ProgramFlashBlockSelection.FirmwareDefault, ProgramFlashChecksumCalculation.ChecksumUpdatedAfterMassErase, ProgramChecksumMode.Auto, false, 0, false, false, 0, 0, 0, 63);
 
             // Switching the default before the second call sends File_Name through the low-pin
             // adapter; swapping these steps would swap the images.
             SAA.SMBusAdapter.Default_Adapter_Num = low.Value;
 
-            Manufacturing.Firmware_Download_via_Rom(File_Name, true, Manufacturing.DataFlashOptions.Download, false, false, -1, false, ProgramFlashBlockSelection.FirmwareDefault, ProgramFlashChecksumCalculation.ChecksumUpdatedAfterMassErase, ProgramChecksumMode.Auto);
+            Manufacturing.Firmware_Download_via_Rom(File_Name, true, Manufacturing.DataFlashOptions.Download, false, false, -1, false, ProgramFlashBlockSelection.FirmwareDefault, ProgramFlashChecksumCalculation.ChecksumUpdatedAfterMassErase, ProgramChecksumMode.Auto, false, 0, false, false, 0, 0, 0, 63);
 
             return new RunStatus(RunStatus.Result.Pass, "great!");
         }

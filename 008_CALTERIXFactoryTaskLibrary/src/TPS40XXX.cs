@@ -3,15 +3,12 @@ using System.ComponentModel;
 using System.Diagnostics.CodeAnalysis;
 using CALTERIX.Factory.Core;
 using CALTERIX.Factory.Core.ScriptingSupport.FactoryScript;
-using CALTERIX.Factory.Core.PluginTypes;
-using CALTERIX.Factory.CustomerTypes.CalteZa;
-using CALTERIX.Factory.CustomerTypes.CalteZa.Factory;
+using static CALTERIX.Factory.Core.PluginTypes;
 using CALTERIX.PMBus;
 using CALTERIX.PMBus.CommandSets;
 using CALTERIX.PMBus.CommandSets.TI.PowerConverters.STP40XXX;
 using CALTERIX.PMBus.Commands.DataTypes;
 using CALTERIX.SAA;
-using CALTERIX.SAA.Exceptions;
 
 
 namespace CALTERIX.Factory.TaskLibrary

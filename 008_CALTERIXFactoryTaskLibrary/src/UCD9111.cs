@@ -4,7 +4,7 @@ using System.Diagnostics.CodeAnalysis;
 using System.Collections.Generic;
 using System.IO;
 using CALTERIX.Factory.Core;
-using CALTERIX.Factory.Core.PluginTypes;
+using static CALTERIX.Factory.Core.PluginTypes;
 using CALTERIX.Factory.Core.ResultDataTypes;
 using CALTERIX.Factory.Core.ScriptingSupport.FactoryScript;
 using CALTERIX.Factory.Core.ScriptingSupport.TaskLibraries;
@@ -14,7 +14,6 @@ using CALTERIX.PMBus.CommandSets.TI.PowerConverters.UCD91XX;
 using CALTERIX.PMBus.Commands.DataTypes;
 using CALTERIX.PMBus.ParameterControl.Base;
 using CALTERIX.PMBus.Standard.Commands;
-using CALTERIX.SAA.Exceptions;
 namespace CALTERIX.Factory.TaskLibrary
 {		
 	public class UCD9111

@@ -21,7 +21,7 @@ namespace CALTERIX.Factory.TaskLibrary
         /// </summary>
         public enum ConditionForFlash
         {
-            AlwaysFlash,
+            AllowAlways,
             DeviceVersionDiffers,
             DeviceVersionIsLower
         }

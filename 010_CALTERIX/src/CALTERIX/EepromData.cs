@@ -962,8 +962,9 @@ namespace CALTERIX
                 {
                     file_to_use = Path.GetTempFileName();
 
-                    // format.Value is safe here because only the default case sets rewrote_file.
-                    Run_Cat(infile, "-" + Format2Arg(format.Value), "-Output", file_to_use, "-Cosmac");
+                    // format.Value is safe here because only the default case sets rewrote_file. A
+                    // UCD9125 SREC file is read as the SREC it is, as Write makes it.
+                    Run_Cat(infile, "-" + Format2Arg(format == Format.UCD9125SREC ? Format.SREC : format.Value), "-Output", file_to_use, "-Cosmac");
                     
                     // srec_cat can exit 0 and still leave the file empty; reading it would give a
                     // "no data" error that hides the cause.
