@@ -1320,7 +1320,7 @@ namespace CALTERIX.Factory.TaskLibrary {
             byte lsb;
             byte msb;
 
-            if (SMBusAdapter.Adapter.Read_Word(address, cmd_byte, out lsb, out msb) == SAAStatus.Success) {
+            if (SMBusAdapter.Adapter.Read_Word(address, cmd_byte, out msb, out lsb) == SAAStatus.Success) {
                 string expectedString = BitUtils.Format_Hex(BitUtils.Parse_Hex_Bytes(expected_hex_value, false, false)).TrimStart('0', 'x');
                 // The word is formatted low byte first, so the expected hex must be given low byte
                 // first as well.

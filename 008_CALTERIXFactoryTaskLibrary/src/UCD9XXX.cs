@@ -184,10 +184,12 @@ namespace CALTERIX.Factory.TaskLibrary
 
         public static void UCD9XXX_start_conversion(PMBusDevice device, int page_index, int sleep_time_msec)
         {
-            // Page index 255 starts every output through the all-rails helper.
+            // Page index 255 starts every output through the all-rails helper, with the same pause.
             if (page_index == 255)
             {
                 Start_Conversion_With_Clear_Faults();
+                PMBusUtils.Pause(sleep_time_msec);
+                return;
             }
 
             Start_Conversion_With_Clear_Faults(page_index);

@@ -3,8 +3,11 @@
 //   TaskRunner.exe list [filter]
 //   TaskRunner.exe run <Task> [Name=value ...] [options]
 //   TaskRunner.exe script <file> [options]        (one task a line: Task Name=value ...; # comments)
-// options: --part UCD9240 (device part)  --address 88 (its PMBus address)  --fast (no pauses)
-//          --bench 12 (supply, Agilent SCPI at GPIB 5; Chroma load at 7; meter at 22; bench temperature 25 C)
+// options: --part UCD9240 (device part)  --address 88 (its PMBus address; 88,89 puts one such device at
+//          each, the first is the current device)  --fast (no pauses)
+//          --saa-control 10 (hex: the SAA adapter's control lines 1-5 as strapped on the rig, bit 4 = line 5)
+//          --adapter 1 (the SMBus adapter the tasks use: 1 SAA, 2 USB-TO-GPIO2 board)
+//          --bench (supply, Agilent SCPI at GPIB 5; Chroma load at 7; meter at 22; bench temperature 25 C)
 // Dialogs and typed readings are answered from standard input: Enter = OK/default, c = cancel.
 using System;
 using System.Collections.Generic;
@@ -26,7 +29,7 @@ namespace TaskRunner
             var words = args.Where(a => !a.StartsWith("--") && !Is_Option_Value(args, a)).ToList();
             if (words.Count == 0)
             {
-                Console.Error.WriteLine("usage: TaskRunner.exe list [filter] | run <Task> [Name=value ...] | script <file>  [--part P] [--address A] [--fast] [--bench]");
+                Console.Error.WriteLine("usage: TaskRunner.exe list [filter] | run <Task> [Name=value ...] | script <file>  [--part P] [--address A] [--adapter N] [--saa-control HEX] [--fast] [--bench]");
                 return 2;
             }
             var script = new FactoryScript(typeof(Manufacturing).Assembly);
@@ -38,9 +41,13 @@ namespace TaskRunner
             }
 
             PartID part = (PartID)Enum.Parse(typeof(PartID), Option(args, "--part", "UCD9240"), true);
-            byte address = byte.Parse(Option(args, "--address", "88"));
+            byte[] addresses = Option(args, "--address", "88").Split(',').Select(byte.Parse).ToArray();
             if (options.Contains("--fast")) PMBusUtils.Pause_Scale = 0;
-            Plugin.Device = SimulatedBus.Attach(part, address);
+            Hid.Simulation.SimulatedHidDevice.SAA_Adapter.Control_Lines = Convert.ToByte(Option(args, "--saa-control", "0"), 16);
+            CALTERIX.SAA.SMBusAdapter.Discover();
+            PMBusDevice.Exceptions_On_SAA_Error = true;
+            CALTERIX.SAA.SMBusAdapter.Default_Adapter_Num = int.Parse(Option(args, "--adapter", "1"));
+            foreach (byte address in addresses.Reverse()) Plugin.Device = SimulatedBus.Attach(part, address);
             Plugin.Run_Directory = Directory.GetCurrentDirectory();
             SimulatedBench.Instruments[5] = new SimulatedScpiSupply("HP,6032A,0,SIM", 60, 50);
             SimulatedBench.Instruments[7] = new SimulatedChromaLoad("CHROMA,63103,0,SIM", 4);
@@ -70,7 +77,7 @@ namespace TaskRunner
         private static bool Is_Option_Value(string[] args, string word)
         {
             int i = Array.IndexOf(args, word);
-            return i > 0 && (args[i - 1] == "--part" || args[i - 1] == "--address");
+            return i > 0 && (args[i - 1] == "--part" || args[i - 1] == "--address" || args[i - 1] == "--adapter" || args[i - 1] == "--saa-control");
         }
 
         private static string Option(string[] args, string name, string fallback)

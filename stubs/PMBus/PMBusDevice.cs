@@ -114,7 +114,12 @@ namespace CALTERIX.PMBus
         }
 
         public static readonly List<PMBusDevice> Devices = new List<PMBusDevice>();
-        public static bool Exceptions_On_SAA_Error = true;
+        /// <summary>Whether an adapter error (a NACK, a bad status) throws: the adapter's own switch.</summary>
+        public static bool Exceptions_On_SAA_Error
+        {
+            get { return SMBusAdapter.Exceptions_On_Error; }
+            set { SMBusAdapter.Exceptions_On_Error = value; }
+        }
 
         public readonly byte Address;
         public readonly Part Part;

@@ -6,6 +6,8 @@ using CALTERIX.Factory.Core.Instrumentation.Simulation;
 using CALTERIX.Factory.Core.ScriptingSupport.FactoryScript;
 using CALTERIX.Factory.TaskLibrary;
 using CALTERIX.PMBus;
+using CALTERIX.SAA;
+using Hid.Simulation;
 using Xunit;
 
 namespace FactoryTaskLibrary.Tests
@@ -182,6 +184,136 @@ namespace FactoryTaskLibrary.Tests
             Bench();
             Pass("TPS4042X_Calibrate_Vout instrumented=true target_output_voltage_V=1.0");
             Assert.Equal(1.0, device.Simulation.Vout(0), 6);
+        }
+
+        private void Adapter(int number, byte strapped_control_lines = 0)
+        {
+            SimulatedHidDevice.SAA_Adapter.Control_Lines = strapped_control_lines;
+            // DriverLoader names its temp folder after the entry assembly, which the test host
+            // lacks; the board stand-in binds from next to CALTERIX.dll.
+            CALTERIX.USB2GPIO2.DriverLoader.Loaded = true;
+            SMBusAdapter.Discover();
+            SMBusAdapter.Default_Adapter_Num = number;
+            PMBusDevice.Exceptions_On_SAA_Error = true;
+        }
+
+        private string Firmware(string version)
+        {
+            string file = Path.Combine(dir, version + ".bin");
+            File.WriteAllText(file, "firmware " + version + " image");
+            return file;
+        }
+
+        [Fact]
+        public void Flashing_rom_lists_partial_data_flash_and_flash_conditions()
+        {
+            Adapter(1);
+            var other = SimulatedBus.Attach(PartID.UCD9240, 89);
+            Assert.Equal(RunStatus.Result.Fail, Run("Send_Any_Device_To_ROM2 address_to_include_or_exclude=+").End_Result);
+            Pass("Send_Any_Device_To_ROM2 address_to_include_or_exclude=\"- 88\"");
+            Assert.Equal(DeviceMode.Program, device.Mode);
+            Assert.Equal(DeviceMode.ROM, other.Mode);
+            Pass("Send_All_To_Program_Mode");
+            Pass("Erase_Data_Flash");
+            Pass("Send_Any_Device_To_ROM2 address_to_include_or_exclude=\"+ 88\"");
+            Assert.Equal(DeviceMode.Program, other.Mode);
+            Pass("Firmware_Download_via_Rom File_Name=" + Firmware("6.1.2") + " Data_Flash_Option=Partial Data_Flash_Option_Begin_Page=2 Data_Flash_Option_Final_Page=5");
+            Assert.Equal(new[] { 2, 3, 4, 5 }, Enumerable.Range(0, 64).Where(i => device.Data_Flash_Pages[i]));
+            Assert.Equal("6.1.2", device.Firmware.Version.ToString());
+            Assert.Equal(RunStatus.Result.Aborted, Run("Firmware_Update FileLocation=" + Firmware("6.0.0") + " Version_Number=6.0.0").End_Result);
+            Assert.Equal(RunStatus.Result.Aborted, Run("Firmware_Update FileLocation=" + Firmware("6.1.2") + " Condition_For_Flash=DeviceVersionDiffers Version_Number=6.1.2").End_Result);
+            Pass("Firmware_Update FileLocation=" + Firmware("6.0.0") + " Condition_For_Flash=AllowAlways");
+            Assert.Equal("6.0.0", device.Firmware.Version.ToString());
+            Assert.Equal(DeviceMode.Program, device.Mode);
+        }
+
+        [Theory]
+        [InlineData(1)]
+        [InlineData(2)]
+        public void Raw_bus_and_i2c_tasks_read_back_through_the_adapter(int adapter)
+        {
+            Adapter(adapter);
+            Pass("Write_Word_General cmd_byte=0x22 hex_data=0x1234 address=0x30");
+            Pass("Read_Word_General cmd_byte=0x22 expected_hex_value=0x3412 address=0x30");
+            Pass("Write_Block cmd_byte=0x99 hex_data=0x0102030405");
+            Pass("Read_Block cmd_byte=0x99 expected_hex_value=0x0102030405 program_mode=true");
+            Pass("Write_I2C_General cmd_byte=0x10 hex_data=0xA1B2C3 address=0x50");
+            Assert.Equal(RunStatus.Result.Fail, Run("Read_I2C_General cmd_byte=0x10 number_of_bytes=3 expected_hex_value=0xA1B2C4 address=0x50").End_Result);
+            Pass("Write_Byte cmd_byte=0x21 data=0x34");
+            var wrong = Run("Read_Byte_General cmd_byte=0x21 expected_value=0x35 address=88");
+            Assert.Equal(RunStatus.Result.Fail, wrong.End_Result);
+            Assert.Contains("0x34 does not equal", wrong.Message);
+            Assert.Equal(RunStatus.Result.Fail, Run("Read_Byte cmd_byte=0x21 expected_value=0x34 program_mode=false").End_Result);
+            Pass("Set_Control level=High");
+            Assert.Equal(LogicLevel.High, SMBusAdapter.Adapter.Get_Control().Level);
+            Pass("Send_ENABLE_ROM_Command pmbus_address=88");
+            if (adapter == 1) // the SAA adapter NACKs the reserved addresses
+                Assert.Equal(RunStatus.Result.Fail, Run("Send_ENABLE_ROM_Command pmbus_address=0 max_num_attempts=2").End_Result);
+        }
+
+        [Fact]
+        public void Priovex_dual_adapter_flash_and_typed_serial()
+        {
+            var second = SimulatedBus.Attach(PartID.UCD9240, 89);
+            Adapter(1);
+            Pass("Send_Any_Device_To_ROM2 address_to_include_or_exclude=\"- 0\"");
+            var unstrapped = Run("Dual_SAA_Adapter File_Name=" + Firmware("6.1.2") + " File_Name2=" + Firmware("7.0.0"));
+            Assert.Contains("control pin 5 high", unstrapped.Message);
+            Adapter(1, 0x10);
+            Pass("Dual_SAA_Adapter File_Name=" + Firmware("6.1.2") + " File_Name2=" + Firmware("7.0.0"));
+            Assert.Equal(new[] { "7.0.0", "6.1.2" }, new[] { device, second }.Select(d => d.Firmware.Version.ToString()).OrderByDescending(v => v));
+            Answers("12345", "ABCD");
+            Pass("Set_Serial_Number2 length=4");
+            Assert.Equal("ABCD", Plugin.Serial_Number);
+        }
+
+        [Fact]
+        public void Ucd9240_load_tests_instrumented_typed_and_without_instruments()
+        {
+            Assert.Contains("No DC load", Run("UCD9240_Test_All_Rails_DCLOAD duration_of_test_ms=0").Message);
+            Answers("", "", "0.4", "0.4", "", "");
+            Pass("UCD9240_Test_Rail_DCLOAD rail_num=2 current_A=8 instrumented=false num_of_pmbus_reads=1 num_of_meter_reads=2");
+            Bench();
+            var uncalibrated = Run("UCD9240_Test_Rail_DCLOAD rail_num=2 current_A=8 num_of_pmbus_reads=1 num_of_meter_reads=1");
+            Assert.Contains("has failed the current load test", uncalibrated.Message);
+            Pass("UCD9240_Test_All_Rails_DCLOAD rail1_current_A=30 rail2_current_A=20 rail3_current_A=10 rail4_current_A=5 duration_of_test_ms=0");
+            Pass("Validate_Iout_Device_Reading_Any rail_num=1 number_of_samples=2 sample_interval_ms=1 expected_iout_A=0.4");
+            Assert.Equal(RunStatus.Result.Fail, Run("Validate_Iout_Device_Reading_All_Rails expected_iout_A=0 current_variation_A=0.3").End_Result);
+        }
+
+        [Fact]
+        public void Ucd91xx_vout_calibration_reads_the_console_and_evm_tests_write_results()
+        {
+            device = Plugin.Device = SimulatedBus.Attach(PartID.UCD9111, 91);
+            SimulatedBench.Connect(device);
+            var console = System.Console.In;
+            System.Console.SetIn(new StringReader("\n"));
+            try
+            {
+                Answers(device.Simulation.Vout(0).ToString("R", System.Globalization.CultureInfo.InvariantCulture), "1.0", "1.0", "1.0");
+                Pass("Calibrate_Vout91XX");
+            }
+            finally { System.Console.SetIn(console); }
+            Assert.Equal(1.0, device.Simulation.Vout(0), 6);
+            Assert.Equal(1.0, device.Commands.READ_VOUT(0).Immediate.Value, 3);
+            Answers(Enumerable.Repeat("\n0", 30).ToArray());
+            var evm = Run("UCD9111_Tests");
+            Assert.Equal("test has failed: 3, 4, 6", evm.Message);
+            string html = File.ReadAllText(Path.Combine(dir, "Test_Results.html"));
+            Assert.Contains("<td>#7</td><td>Verify voltage calibration</td>", html);
+        }
+
+        [Fact]
+        public void Discrete_operation_mode_is_undone_and_undo_needs_it_first()
+        {
+            Assert.Equal(RunStatus.Result.Fail, Run("Undo_Configure_Discrete_Operation_Mode").End_Result);
+            device.Commands.ON_OFF_CONFIG(1).Write_Force(0x16);
+            device.Control_Line = false;
+            Assert.False(device.Is_Configured_To_Regulate(1));
+            Pass("Configure_Discrete_Operation_Mode");
+            Assert.True(device.Is_Configured_To_Regulate(1));
+            Pass("Undo_Configure_Discrete_Operation_Mode");
+            Assert.Equal((byte)0x16, device.Commands.ON_OFF_CONFIG(1).Latest);
         }
 
         [Fact]
