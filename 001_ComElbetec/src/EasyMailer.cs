@@ -30,7 +30,7 @@ namespace Com.Elbetec
 			{
 				// HTML is preferred when set explicitly, or when the format is Default and the
 				// client accepts HTML.
-				return (Format == EmailFormat.Html || (Format == EmailFormat.Default && Client_Info.Accepts_HTML));
+				return (Format == EmailFormat.Html || (Format == EmailFormat.ClientDefault && Client_Info.Accepts_HTML));
 			}
 		}
 		
@@ -246,6 +246,8 @@ namespace Com.Elbetec
 			// MAPI runs on its own thread so the caller is not blocked while the compose window is
 			// open.
 			Thread T = new Thread(MAPI_Send);
+			// MAPI is set to single-threaded apartment before any MAPI call on this thread.
+			T.SetApartmentState(ApartmentState.STA);
            	
            	T.Start();
            	
@@ -264,9 +266,6 @@ namespace Com.Elbetec
 		{
 			try
 			{
-				// MAPI is set to single-threaded apartment before any MAPI call on this thread.
-				Thread.CurrentThread.ApartmentState = ApartmentState.STA;
-				
 				Mapi mapi = new Mapi();
 				
 				if (! mapi.Logon(0))
@@ -489,9 +488,10 @@ namespace Com.Elbetec
 				_Body_Used = Body;
 				
 				// Every part is URL-encoded before measuring, so the limit applies to the encoded
-				// length. The 6 removed from the template length is the three @x@ placeholders of
-				// three characters each.
-				return Truncate_Body (HttpUtility.UrlEncode (Body), HttpUtility.UrlEncode (Subject), HttpUtility.UrlEncode (Truncated_Body_Sufix), HttpUtility.UrlEncode ("</BODY>"), (Client_Info.Webmail_URL_Template.Length - 6));
+				// length. The 9 removed from the template length is the three @x@ placeholders of
+				// three characters each; Truncate_Body counts the recipients unencoded, so the
+				// overhead adds what encoding them adds.
+				return Truncate_Body (HttpUtility.UrlEncode (Body), HttpUtility.UrlEncode (Subject), HttpUtility.UrlEncode (Truncated_Body_Sufix), HttpUtility.UrlEncode ("</BODY>"), (Client_Info.Webmail_URL_Template.Length - 9 + HttpUtility.UrlEncode (Recipients_As_String).Length - Recipients_As_String.Length));
 			}
 		}
 		
