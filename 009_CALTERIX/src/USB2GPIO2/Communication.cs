@@ -32,7 +32,7 @@ namespace CALTERIX.USB2GPIO2
         [DllImport("USB2GPIOv2.dll", CharSet = CharSet.Unicode, CallingConvention = CallingConvention.Cdecl)]
         private static extern int Sys_Close(int handle);
         [DllImport("USB2GPIOv2.dll", CharSet = CharSet.Unicode, CallingConvention = CallingConvention.Cdecl)]
-        private static extern int Sys_SetUSB2GPIOBoardName(int handle, string boardName);
+        internal static extern int Sys_SetUSB2GPIOBoardName(int handle, string boardName);
         [DllImport("USB2GPIOv2.dll", CharSet = CharSet.Unicode, CallingConvention = CallingConvention.Cdecl)]
         private static extern int Sys_SetToDFUMode(int handle);
         [DllImport("USB2GPIOv2.dll", CharSet = CharSet.Unicode, CallingConvention = CallingConvention.Cdecl)]

@@ -40,9 +40,6 @@ namespace CALTERIX.SAA
             Create(device);
         }
 
-        [DllImport("USB2GPIOv2.dll", CharSet = CharSet.Unicode, CallingConvention = CallingConvention.Cdecl)]
-        private static extern int Sys_SetUSB2GPIOBoardName(int handle, string boardName);
-
         /// <summary>
         /// Request codes of the board's SMBus commands.
         /// </summary>
@@ -672,7 +669,7 @@ namespace CALTERIX.SAA
 
         public SAAStatus Set_Board_Name(string board_name)
         {
-            return Sys_SetUSB2GPIOBoardName(Communication.handle, board_name) == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
+            return Communication.Sys_SetUSB2GPIOBoardName(Communication.handle, board_name) == 0 ? SAAStatus.Success : SAAStatus.InvalidResponse;
         }
 
         public SAAStatus Set_Clock_TimeOut(int clk_time_out)
