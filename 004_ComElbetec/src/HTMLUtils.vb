@@ -176,7 +176,7 @@ Public Class HTMLUtils
     Attributes = Attributes.Replace("$", "$$")
 
     Return Regex.Replace(HTML, _
-                         "(<" & Tag & ")((\s+[^>]+)?(/?))>", _
+                         "(<" & Tag & ")((\s+[^>]*?)?(/?))>", _
                          "$1$3 " & Attributes & "$4>", _
                          RegexOptions.IgnoreCase)
   End Function

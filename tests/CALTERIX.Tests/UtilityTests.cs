@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
+using System.Linq;
 using System.Threading;
 using CALTERIX;
 using CALTERIX.ColorMapper;
@@ -186,15 +187,16 @@ namespace CALTERIX.Tests
         }
 
         [Fact]
-        public void Crypto_stream_round_trips_when_disposed()
+        public void Crypto_stream_round_trips_when_disposed_and_a_save_replaces_a_longer_file()
         {
             string file = Temp("data.des");
-            using (var enc = EasySymetricCryptoStream.Encrypter("secret", file, true))
-            {
-                var w = new StreamWriter(enc.Stream);
-                w.Write("payload");
-                w.Flush();
-            }
+            foreach (string value in new[] { string.Concat(Enumerable.Range(0, 200).Select(i => Guid.NewGuid())), "payload" })
+                using (var enc = EasySymetricCryptoStream.Encrypter("secret", file, true))
+                {
+                    var w = new StreamWriter(enc.Stream);
+                    w.Write(value);
+                    w.Flush();
+                }
             using (var dec = EasySymetricCryptoStream.Decrypter("secret", file, true))
                 Assert.Equal("payload", new StreamReader(dec.Stream).ReadToEnd());
         }

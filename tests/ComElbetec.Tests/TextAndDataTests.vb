@@ -20,6 +20,8 @@ Public Class TextAndDataTests
         Assert.Equal("bold" & NL & NL & "text<x", HTMLUtils.Strip_Markup2("<b>bold</b><p>text<x"))
         Assert.Equal("<b id=1 class='c'>x</b>", HTMLUtils.Insert_Attributes("<b id=1>x</b>", "b", "class='c'"))
         Assert.Equal("<br class='c'/>", HTMLUtils.Insert_Attributes("<br/>", "br", "class='c'"))
+        Assert.Equal("<b id=7 class='c'/>", HTMLUtils.Insert_Attributes("<b id=7/>", "b", "class='c'"))
+        Assert.Equal("<a href='a/b' class='c'>", HTMLUtils.Insert_Attributes("<a href='a/b'>", "a", "class='c'"))
         Assert.Equal("FFA500", HTMLUtils.Color_Triple(Drawing.Color.Orange))
     End Sub
 

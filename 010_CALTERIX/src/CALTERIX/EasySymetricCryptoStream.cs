@@ -44,7 +44,7 @@ namespace CALTERIX
         {
             Stream stream;
             if (mode == ModeID.Encrypt)
-                stream = new FileStream(file, System.IO.FileMode.OpenOrCreate, FileAccess.Write);
+                stream = new FileStream(file, System.IO.FileMode.Create, FileAccess.Write);
             else stream = new FileStream(file, System.IO.FileMode.Open, FileAccess.Read);
 
             Construct(mode, key, stream, use_compression);
