@@ -1,5 +1,4 @@
 using System;
-using System.ComponentModel;
 using System.IO;
 using System.Linq;
 using System.Runtime.InteropServices;
@@ -123,28 +122,28 @@ namespace Com.Elbetec.Tests
 			Assert.Equal ("Via: " + via + "\nTo: a@x.example\nTo: b@y.example\nSubject: Hi there\nAttachment: " + attachment + "\n\n" + body, File.ReadAllText (file));
 		}
 
-		[Fact]
-		public void Compose_opens_the_webmail_URL_in_the_browser ()
+		// Hotmail starts iexplore.exe by name; the mailto: and bare-URL links go through
+		// Process.Start(url) to xdg-open (the test host runs with libshell32.so preloaded)
+		[Theory]
+		[InlineData (EmailClient.Hotmail, "iexplore.exe", "http://www.hotmail.com/secure?action=compose&to=a%40x.example%2cb%40y.example&subject=Hi+there&body=text+body")]
+		[InlineData (EmailClient.Yahoo_Mail, "xdg-open", "http://compose.mail.yahoo.com/?To=a%40x.example%2cb%40y.example&Subj=Hi+there&Body=text+body")]
+		[InlineData (EmailClient.AOL, "xdg-open", "mailto:a@x.example,b@y.example?subject=Hi there&body=html body")]
+		public void Compose_opens_the_link_in_its_handler (EmailClient client, String via, String link)
 		{
-			Assert.Null (Compose (Mailer (EmailClient.Hotmail), out String file));
-			Assert.Equal ("Via: iexplore.exe\n\nhttp://www.hotmail.com/secure?action=compose&to=a%40x.example%2cb%40y.example&subject=Hi+there&body=text+body\n", File.ReadAllText (file));
+			Assert.Null (Compose (Mailer (client), out String file));
+			Assert.Equal ("Via: " + via + "\n\n" + link + "\n", File.ReadAllText (file));
 		}
 
-		// Mono 6.8 can't start a program for a bare URL or mailto: link (Process.Start throws);
-		// where it can, the recorded link must keep to the client's limit.
 		[Theory]
 		[InlineData (EmailClient.Hotmail, 900, "+...+%5btruncated%5d")]
+		[InlineData (EmailClient.Yahoo_Mail, 2030, "+...+%5btruncated%5d")]
 		[InlineData (EmailClient.AOL, 505, " ... [truncated]")]
 		public void Bodies_past_the_size_limit_are_truncated (EmailClient client, int limit, String suffix)
 		{
 			EasyMailer m = Mailer (client);
 			m.Body_Text = new String ('x', 3000);
-			Exception error = Compose (m, out String file);
-			if (error != null)
-			{
-				Assert.IsType<Win32Exception> (error.InnerException);
-				return;
-			}
+			m.Format = EmailFormat.Text;
+			Assert.Null (Compose (m, out String file));
 			String url = File.ReadAllLines (file)[2];
 			Assert.True (url.Length <= limit, url.Length + " > " + limit);
 			Assert.EndsWith (suffix, url);
