@@ -1,6 +1,7 @@
 // Stands in for the factory host SDK's Plugin facade (CALTERIX.Factory.Core.Plugin) as a console
 // host: the log (to Output and a log file in the run directory), dialogs and value prompts answered
-// from Input (an empty line takes the default, end of input cancels), the current PMBus device and
+// from Input (an empty line takes the default, end of input cancels; a line such as "load 1 2.5"
+// before the answer is the operator's hands on the simulated bench), the current PMBus device and
 // instruments, the unit's serial number, the run directory and test-file names, and math helpers.
 using System;
 using System.Collections.Generic;
@@ -75,11 +76,17 @@ namespace CALTERIX.Factory.Core
                 throw new FactoryScriptErrorException(Device + " does not support " + string.Join(", ", missing));
         }
 
+        /// <summary>Reads the answer; lines before it that are the operator's actions on the bench are done first.</summary>
         private static string Ask(string prompt)
         {
-            Output.Write(prompt + " > ");
-            string line = Input.ReadLine();
-            Output.WriteLine(line ?? "(end of input)");
+            string line;
+            do
+            {
+                Output.Write(prompt + " > ");
+                line = Input.ReadLine();
+                Output.WriteLine(line ?? "(end of input)");
+            }
+            while (Instrumentation.Simulation.SimulatedBench.Operator_Action(line));
             return line;
         }
 

@@ -9,7 +9,9 @@
 // (PAGE_PLUS_READ) name the page and command in their first two bytes. A process call writes the
 // register and reads it back. Send byte and I2C writes set the device's register pointer, which
 // receive byte and reads without a command read.
-// A device whose STATUS_BYTE (0x78) is nonzero pulls SMBALERT# low.
+// A device whose STATUS_BYTE (0x78) is nonzero pulls SMBALERT# low. A device simulated elsewhere
+// (Bus_Device, a PMBus device) answers send byte, write/read byte and word and block write/read at
+// its address in place of the register device; setting the control lines tells Control_Lines_Set.
 // The adapter: 8 KiB EEPROM that holds the firmware image sent to it, control lines, GPIO,
 // pull-ups, bus speed, PEC and parallel mode (firmware 1.0.14 and later only).
 using System;
@@ -18,6 +20,14 @@ using System.Linq;
 
 namespace Hid.Simulation
 {
+    /// <summary>A device simulated outside this library on the adapter's bus; a member that throws NACKs.</summary>
+    public interface ISimulatedBusDevice
+    {
+        void Send_Byte(byte command);
+        void Write(byte command, byte[] data);
+        byte[] Read(byte command);
+    }
+
     public class SimulatedSaaAdapter : SimulatedHidDevice
     {
         public const int EEPROM_SIZE = 8 * 1024;
@@ -39,6 +49,10 @@ namespace Hid.Simulation
         /// </summary>
         public readonly byte[] Pull_Ups = { 1, 1, 1 };
 
+        /// <summary>The device simulated elsewhere at an address, or null for the register device.</summary>
+        public Func<int, ISimulatedBusDevice> Bus_Device = address => null;
+        public event Action<byte> Control_Lines_Set;
+
         private readonly Dictionary<int, byte[]> Registers = new Dictionary<int, byte[]>();
         private readonly Dictionary<int, byte> Pointers = new Dictionary<int, byte>();
         private byte[] Block96_Part1;
@@ -54,6 +68,8 @@ namespace Hid.Simulation
             byte id = r[0];
             reply[0] = id == 127 ? (byte)0xFF : (byte)(0x80 | id);
             int a = r[1] >> 1;
+            var device = id >= 1 && id <= 9 && id != 2 && id != 7 ? Bus_Device(a) : null;
+            if (device != null) return Answer(device, id, r, reply);
             switch (id)
             {
                 case 0: // version
@@ -104,6 +120,7 @@ namespace Hid.Simulation
                 case 12: // set control: [levels of control lines 1-5 in bits 0-4]
                     Control_Lines = (byte)(r[1] & 0x1F);
                     reply[1] = Control_Lines;
+                    Control_Lines_Set?.Invoke(Control_Lines);
                     break;
                 case 15: // poll signal lines: control lines in bits 0-4, SMBALERT# in bit 5
                     reply[1] = (byte)(Control_Lines | (Alert_Asserted() ? 0 : 0x20));
@@ -179,6 +196,26 @@ namespace Hid.Simulation
                 default: // a report the firmware does not know gets no reply
                     return null;
             }
+            return reply;
+        }
+
+        private static byte[] Answer(ISimulatedBusDevice device, byte id, byte[] r, byte[] reply)
+        {
+            try
+            {
+                switch (id)
+                {
+                    case 1: device.Send_Byte(r[2]); break;
+                    case 3: case 4: device.Write(r[2], Slice(r, 3, id == 3 ? 1 : 2)); break;
+                    case 5: case 6:
+                        var value = device.Read(r[2]);
+                        Array.Copy(value, 0, reply, 2, Math.Min(value.Length, id == 5 ? 1 : 2));
+                        break;
+                    case 8: if (Count_Fits(r[3], 60, reply)) device.Write(r[2], Slice(r, 4, r[3])); break;
+                    case 9: Reply_Block(device.Read(r[2]), reply); break;
+                }
+            }
+            catch (Exception) { reply[1] = 1; }
             return reply;
         }
 

@@ -86,6 +86,14 @@ namespace CALTERIX.PMBus
     {
         public static readonly List<PMBusDevice> Devices = new List<PMBusDevice>();
 
+        /// <summary>The devices answer at their addresses on the SAA adapter's bus, and see its CONTROL line (line 1).</summary>
+        static SimulatedBus()
+        {
+            var adapter = Hid.Simulation.SimulatedHidDevice.SAA_Adapter;
+            adapter.Bus_Device = address => Devices.FirstOrDefault(d => d.Address == address);
+            adapter.Control_Lines_Set += lines => Devices.ForEach(d => d.Control_Line = (lines & 1) != 0);
+        }
+
         public static PMBusDevice Attach(PartID part, byte address)
         {
             Devices.RemoveAll(d => d.Address == address);
@@ -95,7 +103,7 @@ namespace CALTERIX.PMBus
         }
     }
 
-    public class PMBusDevice
+    public partial class PMBusDevice
     {
         public const byte ROM_ADDRESS = 11;
 
@@ -132,7 +140,7 @@ namespace CALTERIX.PMBus
         public DefaultPageSelect Default_Page_Selection = DefaultPageSelect.Specific_Page(0);
         public ValidateWrites Validate_Writes_With_Readback = ValidateWrites.Always;
         /// <summary>The CONTROL line the device sees (asserted high).</summary>
-        public bool Control_Line = true;
+        public bool Control_Line { get; set; } = true;
         public ulong Program_Flash_Checksum = 0x5A5A1234;
         public bool Program_Flash_Checksum_Valid = true;
         /// <summary>Which of the 64 data-flash pages hold downloaded data.</summary>
@@ -260,7 +268,7 @@ namespace CALTERIX.PMBus
                 case CommandID.MFR_REVISION: return "A";
                 case CommandID.MFR_LOCATION: case CommandID.MFR_DATE: case CommandID.MFR_SERIAL: return "";
                 case CommandID.SECURITY_BIT_MASK: return new byte[32];
-                case CommandID.FAN_CONFIG_1_2: var fans = new FansConfig(); fans[0].Installed = true; return fans;
+                case CommandID.FAN_CONFIG_1_2: var fans = new FansConfig(); fans[0].Installed = true; fans[1].Installed = Commands.Has_Command(CommandID.FAN_COMMAND_2); return fans;
                 case CommandID.REMOTE_TEMP_CAL: return new UCD91XXRemoteTemperatureCalibration();
             }
             return CommandSet.Data_Type(id) == CommandDataType.Block ? (object)new byte[4] : 0.0;

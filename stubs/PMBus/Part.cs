@@ -69,8 +69,8 @@ namespace CALTERIX.PMBus.Parts.UCD9XXX
         public static readonly CommandSet UCD92XX = new CommandSet(CommandSet.Standard, CommandID.VOUT_CAL_OFFSET, CommandID.VOUT_SCALE_LOOP,
             CommandID.VOUT_SCALE_MONITOR, CommandID.VOUT_CAL_MONITOR, CommandID.IOUT_CAL_GAIN, CommandID.IOUT_CAL_OFFSET,
             CommandID.TEMPERATURE_CAL_OFFSET, CommandID.READ_TEMPERATURE_2, CommandID.PHASE_INFO, CommandID.FAN_CONFIG_1_2,
-            CommandID.FAN_COMMAND_1, CommandID.READ_FAN_SPEED_1, CommandID.STATUS_FANS_1_2, CommandID.STATUS_FANS_3_4,
-            CommandID.ENABLE_ROM_MODE);
+            CommandID.FAN_COMMAND_1, CommandID.READ_FAN_SPEED_1, CommandID.FAN_COMMAND_2, CommandID.READ_FAN_SPEED_2,
+            CommandID.STATUS_FANS_1_2, CommandID.STATUS_FANS_3_4, CommandID.VIN_SCALE, CommandID.ENABLE_ROM_MODE);
 
         public static readonly CommandSet UCD90XX = new CommandSet(CommandSet.Standard, CommandID.READ_TEMPERATURE_2,
             CommandID.FAN_CONFIG_1_2, CommandID.FAN_COMMAND_1, CommandID.READ_FAN_SPEED_1, CommandID.ENABLE_ROM_MODE);

@@ -68,8 +68,10 @@ namespace CALTERIX.PMBus
                 return Enumerable.Range(0, device.Pages[page].Num_Phases).Sum(f => Reported_Iout(page, f));
             if (!device.Is_Phase_Enabled(page, phase)) return 0;
             double phase_current = Load_Current(page) / device.Num_Enabled_Phases(page);
-            return phase_current * True_Iout_Gain[page] / Configured(CommandID.IOUT_CAL_GAIN, page, True_Iout_Gain[page], phase)
-                   + Iout_Offset_Error_A + Configured(CommandID.IOUT_CAL_OFFSET, page, 0, phase);
+            double gain = Configured(CommandID.IOUT_CAL_GAIN, page, True_Iout_Gain[page], phase), offset = Configured(CommandID.IOUT_CAL_OFFSET, page, 0, phase);
+            // UCD91XX parts add the offset to the sensed signal before the gain; the others add it to the reading.
+            if (device.Part.Is_UCD91XX) return (phase_current * True_Iout_Gain[page] + Iout_Offset_Error_A + offset) / gain;
+            return phase_current * True_Iout_Gain[page] / gain + Iout_Offset_Error_A + offset;
         }
 
         public double Reported_Temperature_2(int page, int phase)

@@ -32,6 +32,7 @@ namespace FactoryTaskLibrary.Tests
             SimulatedBench.Instruments[7] = new SimulatedChromaLoad("CHROMA,63103,0,SIM", 4);
             SimulatedBench.Instruments[22] = new SimulatedMeter("GENERIC,DMM,0,SIM");
             SimulatedBench.Connect(device);
+            SimulatedBench.Manual_Load_A.Clear();
             Plugin.Instruments = new FactoryInstrumentation();
             Answers("");
         }
@@ -117,11 +118,12 @@ namespace FactoryTaskLibrary.Tests
         }
 
         [Fact]
-        public void Power_supply_task_sets_the_input_the_device_reads()
+        public void Power_supply_task_sets_the_input_the_calibrated_device_reads()
         {
             Bench();
             Pass("Power_Supply_Setting Input_Voltage_V=9 Current_Limit_A=3 instrumented=true");
             Pass("Turn_DCSource_Output_On instrumented=true");
+            Pass("UCD9XXX_Calibrate_Vin percent_pass=1");
             Assert.Equal(9, device.Commands.READ_VIN().Immediate.Value, 3);
             Answers("", "", "");
             Pass("Cycle_Input_Power input_voltage_V=10 instrumented=false time_to_keep_off_ms=0");
@@ -158,6 +160,16 @@ namespace FactoryTaskLibrary.Tests
             Pass("UCD92XX_Calibrate_Temp_Rail rail_num=1 Instrumented=true");
             Assert.Equal(25, device.Commands.READ_TEMPERATURE_2(0, 1).Immediate.Value, 6);
             Pass("Validate_Temp_2_Device_Reading_All_Rails expected_temp_C=25 temp_variation_C=3.5");
+        }
+
+        [Fact]
+        public void Iout_calibration_on_loads_the_operator_sets_removes_the_sensor_errors()
+        {
+            Answers("load 3 2", "2", "load 3 18", "18", "load 3 2", "2", "open 3", "");
+            Pass("UCD92XX_Calibrate_Iout_Low_High_Rail rail_num=3");
+            Assert.Equal(device.Simulation.True_Iout_Gain[2], device.Commands.IOUT_CAL_GAIN(2, 0).Latest.Value, 6);
+            Assert.Equal(-device.Simulation.Iout_Offset_Error_A, device.Commands.IOUT_CAL_OFFSET(2, 0).Latest.Value, 6);
+            Assert.Empty(SimulatedBench.Manual_Load_A);
         }
 
         [Fact]
@@ -247,8 +259,11 @@ namespace FactoryTaskLibrary.Tests
             Pass("Set_Control level=High");
             Assert.Equal(LogicLevel.High, SMBusAdapter.Adapter.Get_Control().Level);
             Pass("Send_ENABLE_ROM_Command pmbus_address=88");
-            if (adapter == 1) // the SAA adapter NACKs the reserved addresses
+            if (adapter == 1) // the device answers on the SAA adapter's bus; the reserved addresses NACK
+            {
+                Assert.Equal(DeviceMode.ROM, device.Mode);
                 Assert.Equal(RunStatus.Result.Fail, Run("Send_ENABLE_ROM_Command pmbus_address=0 max_num_attempts=2").End_Result);
+            }
         }
 
         [Fact]
