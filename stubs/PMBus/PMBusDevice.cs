@@ -140,7 +140,7 @@ namespace CALTERIX.PMBus
         public DefaultPageSelect Default_Page_Selection = DefaultPageSelect.Specific_Page(0);
         public ValidateWrites Validate_Writes_With_Readback = ValidateWrites.Always;
         /// <summary>The CONTROL line the device sees (asserted high).</summary>
-        public bool Control_Line { get; set; } = true;
+        public bool Control_Line = true;
         public ulong Program_Flash_Checksum = 0x5A5A1234;
         public bool Program_Flash_Checksum_Valid = true;
         /// <summary>Which of the 64 data-flash pages hold downloaded data.</summary>
