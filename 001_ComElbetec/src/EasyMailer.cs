@@ -584,6 +584,9 @@ namespace Com.Elbetec
 			// added below would be escaped a second time.
 			ret = Regex.Replace (ret, @"\%", "%25");
 			ret = Regex.Replace (ret, "&", "%26");
+			ret = Regex.Replace (ret, "#", "%23");
+			ret = Regex.Replace (ret, @"\?", "%3F");
+			ret = Regex.Replace (ret, @"\+", "%2B");
 			ret = Regex.Replace (ret, "=", "%3D");
 			ret = Regex.Replace (ret, "\"", "%22");
 			// Carriage returns are dropped and line feeds are encoded, so a CRLF line ending
