@@ -11,6 +11,8 @@ namespace CALTERIX.Factory.Instrumentation.Loads
     /// </summary>
     public class Chroma6310X : Load
     {
+        private string voltageRange = ChromaLoad.CHROMA_LOW_OR_LEVEL;
+
         /// <summary>
         /// The version string in the attribute is the only difference in metadata from Chroma6360X.
         /// </summary>
@@ -21,7 +23,7 @@ namespace CALTERIX.Factory.Instrumentation.Loads
 
         /// <summary>
         /// The channel is reselected before the query so the reply comes from this load's channel.
-        /// The range is forced to low, which replaces a high range set by Configure_Load_Voltage.
+        /// The range last set by Configure_Load_Voltage is resent, or low if none was set.
         /// </summary>
         public override double Measure_Voltage()
         {
@@ -32,7 +34,7 @@ namespace CALTERIX.Factory.Instrumentation.Loads
             //?    :/CONF:VOLT:LATC
 
             GPIBVISA_Device.Write(ChromaLoad.CHROMA_CHANNEL + " " + Channel);
-            GPIBVISA_Device.Write(SCPI.CONFIGURE + SCPI.COLON + SCPI.VOLTAGE + SCPI.COLON + ChromaLoad.CHROMA_RANGE + " " + ChromaLoad.CHROMA_LOW_OR_LEVEL);
+            GPIBVISA_Device.Write(SCPI.CONFIGURE + SCPI.COLON + SCPI.VOLTAGE + SCPI.COLON + ChromaLoad.CHROMA_RANGE + " " + voltageRange);
             GPIBVISA_Device.Write(SCPI.MEASURE + ":" + SCPI.VOLTAGE + "?");
             // double.Parse uses the current culture and throws on an empty or non-numeric reply.
             return double.Parse(GPIBVISA_Device.ReadString());
@@ -139,6 +141,7 @@ namespace CALTERIX.Factory.Instrumentation.Loads
 
             // Low range reuses the "L" token, which is also the level prefix.
             var range = voltage_range_high ? ChromaLoad.CHROMA_HIGH : ChromaLoad.CHROMA_LOW_OR_LEVEL;
+            voltageRange = range;
             GPIBVISA_Device.Write(SCPI.CONFIGURE + SCPI.COLON + SCPI.VOLTAGE + SCPI.COLON + ChromaLoad.CHROMA_RANGE + " " + range);
 
             var latch = voltage_latch_on ? SCPI.ON : SCPI.OFF;
