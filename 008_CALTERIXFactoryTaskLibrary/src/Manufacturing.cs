@@ -492,9 +492,9 @@ namespace CALTERIX.Factory.TaskLibrary {
            ) {
 
             bool match_part_id = ((config_value.Config_Option == CALTERIX.Factory.CustomerTypes.ConfigValue.ConfigOption.Any_Address_MatchAll_Part_IDs) || (config_value.Config_Option == CALTERIX.Factory.CustomerTypes.ConfigValue.ConfigOption.Matching_Address_Only));
-            // Unlike Configure_and_Validate, address matching here is turned on by the
-            // Specific_Address option, not by Matching_Address_Only.
-            bool match_address = config_value.Config_Option == CALTERIX.Factory.CustomerTypes.ConfigValue.ConfigOption.Specific_Address;
+            // As in Configure_and_Validate, address matching here is turned on by the
+            // Matching_Address_Only option.
+            bool match_address = config_value.Config_Option == CALTERIX.Factory.CustomerTypes.ConfigValue.ConfigOption.Matching_Address_Only;
             int specified_address = config_value.Specific_Address;
 
             if (config_value.Config_Option == CALTERIX.Factory.CustomerTypes.ConfigValue.ConfigOption.Any_Address_MatchAll_Part_IDs) {
@@ -841,10 +841,10 @@ namespace CALTERIX.Factory.TaskLibrary {
 
             int sent_count = 0;
             foreach (PMBusDevice device in PMBusDevice.Devices) {
-                // With a part filter set, a device is skipped only when its part differs and the
-                // filter is not an actual part, so a filter that names a real part does not skip
-                // devices of other parts here.
-                if ((part_id != PartID.None) && (device.Part_ID != part_id) && (!Part.Is_Actual_Part(part_id))) {
+                // With a part filter set, a device is skipped when its part differs and the
+                // filter is an actual part, so a filter that names a real part skips devices of
+                // other parts here.
+                if ((part_id != PartID.None) && (device.Part_ID != part_id) && (Part.Is_Actual_Part(part_id))) {
                     Plugin.Log("SKIPPED " + device.ToString(DeviceFormat.Medium) + ": is not a " + part_id);
                 }
                 else if (!device.Part.IC.Has_Firmware_Download) {
