@@ -31,9 +31,10 @@ namespace CALTERIX.Factory.TaskLibrary
 			return UCD9XXX.UCD91XX_Calibrate_Vout(Current_Factory_Device, Vout_Setting_V, Trim_Range_Percent, Scale_Range_Percent, Trim_Tolerance_Percent, Scale_Tolerance_Percent);
 		}
 		/// <summary>
-		/// Shared static flag. Each test may only clear it; UCD9111_Tests sets it true at the
-		/// start. Concurrent runs share this one flag.
+		/// Per-thread static flag. Each test may only clear it; UCD9111_Tests sets it true at the
+		/// start. Each thread running tests has its own copy of this flag.
 		/// </summary>
+		[ThreadStatic]
 		public static bool Tests_Passed = true;
 		/// <summary>
 		/// Runs tests 1 to 7 in order and writes one HTML table row per result to Test_Results.html
