@@ -69,9 +69,9 @@ namespace CALTERIX.SAA {
         SMBusAdapter _Adapter;
         /// <summary>
         /// Holds the reply of the most recent transfer: index 0 unused, 1..64 the 64 reply bytes.
-        /// It is static, so every driver instance shares this one buffer.
+        /// Each driver instance has its own buffer.
         /// </summary>
-        internal static byte[] Rx_Buffer = new byte[65];
+        internal byte[] Rx_Buffer = new byte[65];
  
         public static Version Version_Acceptable = new Version(1, 0, 5);
         public static Version Version_Acceptable_And_Dont_Offer_Upgrade = new Version(1, 0, 10);
@@ -196,7 +196,7 @@ namespace CALTERIX.SAA {
             }
             if (len < 0) return false;
             if (len <= 32) return true;
-            if (len <= 58 && Adapter.Version == Version_Supports_58_Bytes_Data) return true;
+            if (len <= 58 && Adapter.Version >= Version_Supports_58_Bytes_Data) return true;
             if ((len == 192 || len == 194) & write_operation) return true; // allow block_write_96
             return false;
         }
@@ -946,7 +946,7 @@ namespace CALTERIX.SAA {
 
         // I2C master write (USB HID version > 1.0.4) [also known as 'generic']
         public SAAStatus I2C_Write(byte addr, byte command, int dataLen, byte[] data) {
-            if (dataLen < 1 || dataLen > 61) {
+            if (dataLen < 1 || dataLen > 60) {
                 return SAAStatus.InvalidLength;
             }
             byte[] inBuf = new byte[65];
@@ -1143,7 +1143,7 @@ namespace CALTERIX.SAA {
         }
 
         protected void Trace_RxBuffer() {
-            Trace.WriteLine("SMBusAdapter rxbuffer=" + BitUtils.Format_Hex(HexFormat.Spaces, SAADriver.Rx_Buffer));
+            Trace.WriteLine("SMBusAdapter rxbuffer=" + BitUtils.Format_Hex(HexFormat.Spaces, Rx_Buffer));
         }
 
         void OnAdapterReattached() {
