@@ -662,32 +662,40 @@ namespace CALTERIX.SAA {
 
 
       public void Lock(string key) {
-        if (!Mutexes.ContainsKey(key)) {
-          Mutexes[key] = new Mutex(false, "Example-SAA-" + key);
+        Mutex mutex;
+        lock (Mutexes) {
+          if (!Mutexes.ContainsKey(key)) {
+            Mutexes[key] = new Mutex(false, "Example-SAA-" + key);
+          }
+          mutex = Mutexes[key];
         }
 
         try {
           while (true) {
-            if (Mutexes[key].WaitOne(1, false)) break;
+            if (mutex.WaitOne(1, false)) break;
             Thread.Sleep(1);
           }
         } catch (AbandonedMutexException) {
           // an abandoned mutex is still acquired by this thread
         }
 
-        Locked[Key2(key)] = true;
+        lock (Mutexes) {
+          Locked[Key2(key)] = true;
+        }
       }
 
 
       public void Release(string key) {
-        if (!Mutexes.ContainsKey(key)) {
-          throw new Exception("can not call Release(\"" + key + "\") before first caling Lock(\"" + key + "\")");
+        lock (Mutexes) {
+          if (!Mutexes.ContainsKey(key)) {
+            throw new Exception("can not call Release(\"" + key + "\") before first caling Lock(\"" + key + "\")");
+          }
+
+          if (!Locked[Key2(key)]) return;
+
+          Mutexes[key].ReleaseMutex();
+          Locked[Key2(key)] = false;
         }
-
-        if (!Locked[Key2(key)]) return;
-
-        Mutexes[key].ReleaseMutex();
-        Locked[Key2(key)] = false;
       }
     } // class MutexLocks
 
@@ -926,9 +934,8 @@ namespace CALTERIX.SAA {
       var default_exceptions_on_error = Exceptions_On_Error;
       Exceptions_On_Error = true;
 
-      adapter.Get_Control();
-
       try {
+        adapter.Get_Control();
 
         double min = double.MaxValue;
         double max = 0.0;
@@ -1462,7 +1469,7 @@ namespace CALTERIX.SAA {
 
         to_write[0]  = Convert.ToByte(addr * 2); // device address
         to_write[1]  = cmd_code;          // command code
-        to_write[2]  = (byte)to_write.Length;
+        to_write[2]  = 2;                 // byte count
         to_write[3]  = lo_byte;           // low  data byte
         to_write[4]  = hi_byte;           // high data byte
         to_write[5]  = BitUtils.SMBus_CRC8(to_write, 5);
@@ -1564,7 +1571,7 @@ namespace CALTERIX.SAA {
 
     public WordEncodedResult Process_Call(byte addr, byte cmd_code, byte writeHi, byte writeLo) {
       var result = new WordEncodedResult(true);
-      result.SAA_Status = Process_Call(addr, cmd_code, writeHi, writeLo, out result.Data.Bytes[1], out result.Data.Bytes[0]);
+      result.SAA_Status = Process_Call(addr, cmd_code, writeHi, writeLo, out result.Data.Bytes[0], out result.Data.Bytes[1]);
       return result;
     } // Process_Call
 
