@@ -1,5 +1,6 @@
 using System;
 using System.Runtime.InteropServices;
+using System.Threading;
 
 
 namespace CALTERIX.SAA {
@@ -312,6 +313,9 @@ namespace CALTERIX.SAA {
 			/// </summary>
 			private string _GUID;
 
+			private static int _Live_Instances;
+			private bool _Disposed;
+
 			public string GUID {
 				get {
 					return _GUID;
@@ -342,6 +346,7 @@ namespace CALTERIX.SAA {
 			/// </summary>
 			public TIBusAdapters() : base() {
 				_GUID = Guid.NewGuid().ToString();
+				Interlocked.Increment(ref _Live_Instances);
 
 				SMBusAdapter.ControlLineUpdated += SMBusAdapter_ControlLineUpdated;
 				SMBusAdapter.RequestComplete += SMBusAdapter_RequestComplete;
@@ -703,12 +708,18 @@ namespace CALTERIX.SAA {
 				
 
 				/// <summary>
-				/// Undiscover runs first and also clears adapters that other live instances still
-				/// use; the handlers are then removed so the static events stop holding this
+				/// Undiscover runs only when the last live instance is disposed; the handlers are
+				/// then removed so the static events stop holding this
 				/// instance.
 				/// </summary>
 				public void Dispose() {
-					Undiscover();
+					if (_Disposed) {
+						return;
+					}
+					_Disposed = true;
+					if (Interlocked.Decrement(ref _Live_Instances) == 0) {
+						Undiscover();
+					}
 					SMBusAdapter.ControlLineUpdated -= SMBusAdapter_ControlLineUpdated;
 					SMBusAdapter.RequestComplete -= SMBusAdapter_RequestComplete;
 					SMBusAdapter.Warning -= SMBusAdapter_Warning;
