@@ -34,7 +34,7 @@ namespace CALTERIX.USB2GPIO2
         //I2CWriteRead
         public static int I2CWriteRead(int slaveAddress, byte[] writeDataArray, int NumberOfWriteBytes, int NumberOfReadBytes, out byte[] readData)
         {
-            IntPtr pnt1 = Marshal.AllocHGlobal(255);
+            IntPtr pnt1 = Marshal.AllocHGlobal(Math.Max(255, NumberOfReadBytes));
             // The unmanaged copy is sized from the array, while the native call is told
             // NumberOfWriteBytes. The two are passed separately, so the count sent on the bus is
             // NumberOfWriteBytes.
@@ -67,7 +67,7 @@ namespace CALTERIX.USB2GPIO2
         //I2CRead
         public static int I2CRead(int slaveAddress, int NumberOfReadBytes, out byte[] readData)
         {
-            IntPtr pnt1 = Marshal.AllocHGlobal(255);
+            IntPtr pnt1 = Marshal.AllocHGlobal(Math.Max(255, NumberOfReadBytes));
             int status = Sys_I2CRead(handle, slaveAddress, pnt1, NumberOfReadBytes);
             readData = new byte[NumberOfReadBytes];
             Marshal.Copy(pnt1, readData, 0, NumberOfReadBytes);
