@@ -867,9 +867,8 @@ namespace CALTERIX.USB2GPIO2
                                 Console.Write("0x");
                                 sl_addr = Console.ReadLine();
                                 Console.WriteLine("Please enter the Number of Read Bytes...");
-                                Console.Write("0x");
-                                // A "0x" prompt is printed, but the count is parsed as decimal.
-                                // For example, typing 10 reads ten bytes, not sixteen.
+                                // The count is decimal, as in the other menus, so no "0x" prompt
+                                // is printed. For example, typing 10 reads ten bytes.
                                 no_of_bytes = Console.ReadLine();
                                 I2C_Commands.I2CRead(int.Parse(sl_addr, System.Globalization.NumberStyles.HexNumber), int.Parse(no_of_bytes),out sl_buff);
                                 break;
