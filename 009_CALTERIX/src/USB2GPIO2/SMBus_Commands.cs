@@ -366,8 +366,8 @@ namespace CALTERIX.USB2GPIO2
             IntPtr ptr2 = Marshal.AllocHGlobal(byteData.Length);
             Marshal.Copy(byteData, 0, ptr2, byteData.Length);
             // NumberOfWriteBytes is passed separately from the buffer length. The driver is told
-            // this count, not byteData.Length.
-            int stat = SMBus_ProcessCallBlock(handle, slaveAddress, command, ptr2, ptr, NumberOfWriteBytes, ref readByteCount);
+            // this count, capped at byteData.Length.
+            int stat = SMBus_ProcessCallBlock(handle, slaveAddress, command, ptr2, ptr, Math.Min(NumberOfWriteBytes, byteData.Length), ref readByteCount);
             byte[] array = new byte[255];
             // Only readByteCount bytes are copied out. The rest of the 255-byte array stays zero
             // and is never printed.
@@ -431,14 +431,15 @@ namespace CALTERIX.USB2GPIO2
             SMBusWriteBlock(slaveAddress, command,NumberOfBytes,byte_array);
         }
         /// <summary>
-        /// The unmanaged copy is sized to the array, but NumberOfBytes is what the driver receives
-        /// as the count. The buffer is freed right after the call, before the result is checked.
+        /// The unmanaged copy is sized to the array, and NumberOfBytes, capped at the array length,
+        /// is what the driver receives as the count. The buffer is freed right after the call,
+        /// before the result is checked.
         /// </summary>
         public static int SMBusWriteBlock(int slaveAddress, int command , int NumberOfBytes, byte[] writeDataArray)
         {
             IntPtr ptr = Marshal.AllocHGlobal(writeDataArray.Length);
             Marshal.Copy(writeDataArray, 0, ptr, writeDataArray.Length);
-            int result = SMBus_WriteBlock(handle, slaveAddress, command, ptr, NumberOfBytes);
+            int result = SMBus_WriteBlock(handle, slaveAddress, command, ptr, Math.Min(NumberOfBytes, writeDataArray.Length));
             Marshal.FreeHGlobal(ptr);
             if (result == 0)
             {
