@@ -50,9 +50,10 @@ namespace CALTERIX
 			// Only files named after T's full type name are picked up, so messengers of different
 			// types can share one directory.
 			Watcher.Filter = typeof(T) + "-*.xml";
-			// Only Created is handled, so files already in the folder before Monitor runs are
-			// never read.
+			// Only Created and Renamed are handled, so files already in the folder before Monitor
+			// runs are never read.
 			Watcher.Created += new FileSystemEventHandler(Watcher_Created);
+			Watcher.Renamed += new RenamedEventHandler(Watcher_Created);
 			Watcher.EnableRaisingEvents = true;
 		}
 
@@ -85,8 +86,8 @@ namespace CALTERIX
 			try
 			{
 				XmlEasySerializer<T> x = new XmlEasySerializer<T>();
-				// Created can fire before the sender has finished writing, so the read can fail.
-				// That failure is reported as a MonitorError, and the file is left in place.
+				// The sender renames the file only after writing it, so the read sees a whole
+				// message. A read failure is reported as a MonitorError, and the file is left in place.
 				OnNewMessege(x.Restore(e.FullPath));
 				// The file is deleted only after the handlers return. If a handler throws, the
 				// message stays on disk and is reported as an error.
