@@ -581,9 +581,8 @@ namespace CALTERIX
                 if (BitUtils.Extract_From_Block(bytes, i) == 1)
                 {
                     int bit_challenger = i - lo_bit_index;
-                    // bit_challenger is cast to int, so it is only exact for bit weights below
-                    // 2^31. Wider fields lose their upper weights.
-                    sum += ((bit_challenger == 0) ? 1 : (int)Math.Pow(2, bit_challenger));
+                    // Each bit weight is cast to long, so every weight of a 64-bit field fits.
+                    sum += ((bit_challenger == 0) ? 1 : (long)Math.Pow(2, bit_challenger));
                 }
             }
             if (BitUtils.Extract_From_Block(bytes, hi_bit_index) == 1)
@@ -1037,8 +1036,8 @@ namespace CALTERIX
             if (format == HexFormat.MultiLine)
             {
                 // The width of the index column comes from the last index. end_i 255 gives 3
-                // digits. For end_i 0, Log10 gives negative infinity and the conversion throws.
-                num_digits_for_line_numbering = 1 + Convert.ToInt32(Math.Floor(Math.Log10(end_i)));
+                // digits. An end_i of 0 is counted as 1, so it gives 1 digit.
+                num_digits_for_line_numbering = 1 + Convert.ToInt32(Math.Floor(Math.Log10(Math.Max(end_i, 1))));
             }
 
             for (int i = start_i; i <= end_i; i++)
@@ -1092,7 +1091,7 @@ namespace CALTERIX
             int num_digits_for_line_numbering = 0;
             if (format == HexFormat.MultiLine)
             {
-                num_digits_for_line_numbering = 1 + Convert.ToInt32(Math.Floor(Math.Log10(end_i)));
+                num_digits_for_line_numbering = 1 + Convert.ToInt32(Math.Floor(Math.Log10(Math.Max(end_i, 1))));
             }
 
             for (int i = start_i; i <= end_i; i++)
@@ -1233,9 +1232,7 @@ namespace CALTERIX
 
         public static UInt16 To_UInt16(byte[] bytes, int hi_bit_index, int lo_bit_index)
         {
-            // The 2 here is the block length in bytes, not a bit limit. The check runs against 2
-            // bytes, whatever the length of bytes is.
-            BitUtils.Verify_Block_Bit_Indecies(2, hi_bit_index, lo_bit_index);
+            BitUtils.Verify_Block_Bit_Indecies(bytes, 16, hi_bit_index, lo_bit_index);
 
             return (UInt16)BitUtils.Decode_Unsigned_Integer(bytes, hi_bit_index, lo_bit_index);
         }
