@@ -362,7 +362,7 @@ namespace CALTERIX
             {
                 // Float division never throws here, so the catch path is not taken for the values
                 // this branch sees.
-                try { Hue = (rgb.Green - rgb.Blue) / delta; }
+                try { Hue = (rgb.Green - rgb.Blue) / delta + (rgb.Green < rgb.Blue ? 6 : 0); }
                 catch
                 {
                     System.Drawing.Color color = System.Drawing.Color.FromArgb(rgb.Red, rgb.Green, rgb.Blue);
@@ -375,8 +375,8 @@ namespace CALTERIX
             else if (rgb.Green == max) Hue = 2 + (rgb.Blue - rgb.Red) / delta;
             else Hue = 4 + (rgb.Red - rgb.Green) / delta;
 
-            // The sector value from -1 to 5 becomes degrees, and a negative result is wrapped.
-            // Example: red 255, green 0, blue 128 gives -0.502, then -30.1, then 329.9.
+            // The sector value from 0 to 6 becomes degrees; a negative red sector was wrapped by 6.
+            // Example: red 255, green 0, blue 128 gives -0.502, then 5.498, then 329.9.
             Hue = Hue * 60;
             if (Hue < 0) Hue = Hue + 360;
         }
