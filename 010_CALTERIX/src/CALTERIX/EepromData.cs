@@ -425,7 +425,7 @@ namespace CALTERIX
                     ulong end_addr = this.Ending_Address;
 
                     // we do it this way in order to handle the first address because it might not be 0x..0, it might be e.g. 0x..8
-                    for (ulong addr = start_addr; addr < end_addr; addr += 16)
+                    for (ulong addr = start_addr; addr <= end_addr; addr += 16)
                     {
                         bool is_null = true;
 
