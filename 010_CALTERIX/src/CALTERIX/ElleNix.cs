@@ -142,7 +142,7 @@ namespace CALTERIX {
             return ToString(join_string, empty_string, ToItemHTML);
         }
         public virtual string ToItemString(int index) {
-            return this[index].ToString();
+            return Convert.ToString((object)this[index]);
         }
         public virtual string ToItemHTML(int index) {
             // This reuses the plain text unescaped, so a derived list must override it when items
@@ -162,7 +162,7 @@ namespace CALTERIX {
             return -1;
         }
         public bool Replace(T old_item, T new_item) {
-            int index = FindIndexByReference(old_item);
+            int index = typeof(T).IsValueType ? FindIndexByValue(old_item) : FindIndexByReference(old_item);
             if (index == -1) return false;
             this[index] = new_item;
             return true;
@@ -250,7 +250,8 @@ namespace CALTERIX {
         }
         public StringList(IEnumerable enumerable) :
             base() {
-            AddRange(enumerable);
+            if (enumerable is string) Add((string)enumerable);
+            else AddRange(enumerable);
         }
         public void AddRange(params object[] objects) {
             foreach (object obj in objects) Add(obj.ToString());
