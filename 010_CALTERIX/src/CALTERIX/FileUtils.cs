@@ -301,18 +301,21 @@ namespace CALTERIX
 
                 StringBuilder out_buffer = new StringBuilder();
                 int size = 2048;
-                // Each chunk is decoded on its own, so a multi-byte character split across two
-                // reads would be decoded wrongly; with single-byte encodings like ASCII this
-                // cannot happen.
+                // One decoder is used for every chunk, so a multi-byte character split across two
+                // reads is carried over and decoded whole.
                 Byte[] in_buffer = new Byte[2049];
+                Decoder decoder = encoding.GetDecoder();
+                char[] char_buffer = new char[encoding.GetMaxCharCount(in_buffer.Length)];
 
                 while (true)
                 {
                     size = in_stream.Read(in_buffer, 0, size);
                     if (size <= 0)
                         break;
-                    out_buffer.Append(encoding.GetString(in_buffer, 0, size));
+                    int count = decoder.GetChars(in_buffer, 0, size, char_buffer, 0);
+                    out_buffer.Append(char_buffer, 0, count);
                 }
+                out_buffer.Append(char_buffer, 0, decoder.GetChars(in_buffer, 0, 0, char_buffer, 0, true));
 
                 return out_buffer.ToString();
             }
