@@ -136,6 +136,8 @@ namespace CALTERIX
             //restore quotes and commas
             for (int i = 0; i < results.Length; i++)
             {
+                // a field that is only "" is an empty quoted field
+                if (results[i] == "__DQUOTE__") results[i] = "";
                 results[i] = results[i].Replace("__DQUOTE__", "\"");
                 results[i] = results[i].Replace("__COMMA__", ",");
             }
