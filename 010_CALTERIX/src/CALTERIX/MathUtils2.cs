@@ -23,8 +23,8 @@ namespace CALTERIX
 
             // A multiplier of 1 or below never moves past the next decade, so the loop only ends
             // for multipliers above 1.
-            if (multiplier <= 0)
-                throw new ArgumentException("multiplier must be a positive number");
+            if (multiplier <= 1)
+                throw new ArgumentException("multiplier must be greater than 1");
 
             List<double> dbls = new List<double>();
             double next = start;
