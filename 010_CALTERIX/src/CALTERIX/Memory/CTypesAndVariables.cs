@@ -193,9 +193,9 @@ namespace CALTERIX.Memory {
             public int                Num_Bits                                   { get { 
                                                                                         if (_Num_Bits != 0) return _Num_Bits;
                                                                                         if (Is_Pointer) {
-                                                                                            // This multiplies the pointer size by 4, not by 8.
-                                                                                            // With a 4-byte pointer it gives 16 bits.
-                                                                                            _Num_Bits = 4 * Cpp.Num_Bytes_In_Pointer;
+                                                                                            // This multiplies the pointer size by 8.
+                                                                                            // With a 4-byte pointer it gives 32 bits.
+                                                                                            _Num_Bits = 8 * Cpp.Num_Bytes_In_Pointer;
                                                                                         } else {
                                                                                             // A bit width is used only with a primitive type. A
                                                                                             // bit field declared with an enum type takes the
@@ -335,8 +335,8 @@ namespace CALTERIX.Memory {
                     int larg_prim_num_bytes = 1;
                     foreach(var f in Fields) {
                         if (f.Is_Bit_Field) {
-                            // A bit field's own offset is never set, so it keeps its default of
-                            // zero.
+                            // A bit field's offset is the byte that holds its first bit.
+                            f.Address_Offset = (uint) (total + accum_bits / 8);
                             accum_bits += f.Num_Bits;
                             pending_bits = true;
                             continue;
@@ -1445,7 +1445,7 @@ namespace CALTERIX.Memory {
                     break;
                 }
                 
-                string lbkey = Lookback(buffer, m);
+                string lbkey = Lookback(buffer, m) + m.Value;
                 // A function-like match that follows // on the same line is inside a comment, so
                 // it is copied through unchanged.
                 if (Regex_Inside_Comment.IsMatch(lbkey)) {
