@@ -294,7 +294,7 @@ namespace CALTERIX.Memory
 
 			// write it
 			foreach (uint address in addresses.Keys)  // sorted keys
-				list.Add(Memory[address]);
+				list.Add(Byte(address));
 			return list;
 		}
         #endregion
@@ -351,7 +351,14 @@ namespace CALTERIX.Memory
 
 		private void Write(FieldID write_mode, MemoryByteList memory_bytes, bool clear_byte_to_write)
 		{
-			Driver.Write(memory_bytes.Bytes.First.Address, memory_bytes.To_Byte_Array(write_mode));
+			FieldID field = (write_mode == FieldID.ToWrite) ? FieldID.ToWriteOrLastRead : write_mode;
+			byte[] data = memory_bytes.To_Byte_Array(field);
+			if (data == null)
+			{
+				Read(memory_bytes, false);
+				data = memory_bytes.To_Byte_Array(field);
+			}
+			Driver.Write(memory_bytes.Bytes.First.Address, data);
 			Read(memory_bytes.Bytes.First.Address, memory_bytes.Num_Bytes, true);
 		}
 
