@@ -2,6 +2,7 @@ using System;
 
 namespace CALTERIX.Memory
 {
+  [Serializable]
   public class MapConstructOptions : MapOptions
   {
     /// <summary>
