@@ -1005,8 +1005,8 @@ namespace CALTERIX.SAA
         // USB-TO-GPIO v1.08
         public SAAStatus I2C_Write(byte addr, byte command, int dataLen, byte[] data)
         {
-            // limit dataLen from 1 to 64-3
-            if (dataLen < 1 || dataLen > 61) return SAAStatus.InvalidLength;
+            // limit dataLen from 1 to 64-4
+            if (dataLen < 1 || dataLen > 60) return SAAStatus.InvalidLength;
 
             byte[] inbuf = new byte[65];
             inbuf[1] = Convert.ToByte(addr * 2);
