@@ -95,7 +95,7 @@ namespace CALTERIX.SAA {
       foreach (var type in assembly.GetTypes()) {
         var interface_instance = type.GetInterface (adapter_interface.Name, true);
         bool instance_implements_interface = interface_instance != null;
-        if (type.IsPublic && (type.IsAssignableFrom (adapter_interface) || instance_implements_interface)) {
+        if (type.IsPublic && !type.IsInterface && !type.IsAbstract && (adapter_interface.IsAssignableFrom (type) || instance_implements_interface)) {
           IAdapterDriverFactory instance = (IAdapterDriverFactory)Activator.CreateInstance (type);
           Log.Info ("Found SMBusAdapter driver plug-in {}:{}", assembly, type);
           Register_Driver (instance);
