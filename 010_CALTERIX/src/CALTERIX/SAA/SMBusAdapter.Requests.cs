@@ -20,7 +20,7 @@ namespace CALTERIX.SAA {
         case USB2GPIODriver.SMBusCmdID.SMBUS_RECEIVE_BYTE:
           return SAARequestID.ReceiveByte;
         case USB2GPIODriver.SMBusCmdID.SMBUS_WRITE_BYTE:
-          return SAARequestID.NotACommand;
+          return SAARequestID.WriteByte;
         case USB2GPIODriver.SMBusCmdID.SMBUS_WRITE_WORD:
           return SAARequestID.WriteWord;
         case USB2GPIODriver.SMBusCmdID.SMBUS_READ_BYTE:
@@ -332,8 +332,8 @@ namespace CALTERIX.SAA {
     public static void Measure_Remoting_Client_Speed(SMBusAdapter adapter, int num_requests) {
       var orig_exceptions_on_error = Exceptions_On_Error;
       Exceptions_On_Error = true;
-      adapter.Get_Control ();
       try {
+        adapter.Get_Control ();
         var min_time = double.MaxValue; var max_time = 0.0; var total_time = 0.0;
         var watch = new Stopwatch ();
         for (var i = 1; i <= num_requests; i++) {
