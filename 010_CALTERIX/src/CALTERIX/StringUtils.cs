@@ -44,7 +44,7 @@ public class StringUtils
 
 	/// <summary>Use _this_ Format_Std if you want to take an ArrayList, rather than a set of parameters.</summary>
 	public static string Format_Std(string format_string, ArrayList args)
-		{ return Format(CultureInfo.InvariantCulture, format_string, new object[] {args}); }
+		{ return Format(CultureInfo.InvariantCulture, format_string, args.ToArray()); }
 
 	/// <summary>Format a string (as described at <a ref="Format">Format</a>) with a format provider; the IFormatProvider can be something
 	/// like string_format.CultureInfo.InvariantCulture..</summary>
@@ -191,7 +191,7 @@ public class StringUtils
 	/// <summary>Returns an MD5 checksum, in hex form, evaluated on the passed file input</summary>
 	public static string MD5Sum_From_File(string filename)
 		{
-		using (FileStream fs = new FileStream(filename, FileMode.Open))
+		using (FileStream fs = new FileStream(filename, FileMode.Open, FileAccess.Read, FileShare.Read))
 			return BitUtils.Format_Hex(new MD5CryptoServiceProvider().ComputeHash(fs));
 		}
 
