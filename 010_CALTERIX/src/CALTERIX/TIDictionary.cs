@@ -170,7 +170,7 @@ public TKey Find_First (TValue value)
     // Returns whichever matching key enumeration reaches first, which depends on insertion and
     // removal history, not on key order.
     foreach (KeyValuePair<TKey,TValue> kv in  this)
-	if (kv.Value.Equals(value))
+	if (object.Equals(kv.Value, value))
 	    return kv.Key;
     throw new TIException ("value {} not found in the dictionary");
 }
