@@ -131,7 +131,7 @@ public class TypeDebugger
       DD.WriteElementString("module", Type.Module.ToString());
       DD.WriteElementString("assembly", Type.Assembly.ToString());
       DD.WriteElementString("member_type", Type.MemberType.ToString());
-      DD.WriteElementString("base_type", Type.BaseType.FullName);
+      DD.WriteElementString("base_type", Type.BaseType?.FullName);
       DD.WriteEndElement();
       DD.WriteStartElement("constructors");
       Add_Member(MemberTypes.Constructor, Type.GetConstructors(Static_Flags), ObjectTypes.Static);
@@ -295,6 +295,11 @@ public class SimpleDataTable : System.Data.DataTable
 
    public virtual void Add_Row(System.Collections.IEnumerable Row)
    {
+      if (Row is string)
+      {
+         Rows.Add(Row);
+         return;
+      }
       var Row_Arr = new System.Collections.ArrayList();
       foreach (var item in Row)
          Row_Arr.Add(item);
@@ -376,6 +381,7 @@ public class SimpleMutex
       }
       catch (System.Threading.AbandonedMutexException)
       {
+         Aquired = true;
       }
       catch (Exception)
       {
@@ -635,15 +641,16 @@ public class SimpleTextSearcher
                throw new ApplicationException("the regular expression '" + RegEx_Term + "' in your query is not valid: " + Ex.Message);
             }
 
-            RegEx_Term = Regex.Replace(RegEx_Term, @"\((.*?)\)", "(?:$1)");
+            RegEx_Term = "(?n:" + RegEx_Term + ")";
          }
          else
          {
             // In plain mode, any whitespace run in a phrase matches any whitespace run in the
             // text, and "*" is a wildcard for non-space characters. Other regex metacharacters in
-            // the text are not escaped.
-            RegEx_Term = Regex.Replace(RegEx_Term, @"\s+", @"\s+");
-            RegEx_Term = Regex.Replace(RegEx_Term, @"\*", @"\S*");
+            // the text are matched literally.
+            RegEx_Term = Regex.Escape(RegEx_Term);
+            RegEx_Term = Regex.Replace(RegEx_Term, @"(?:\\\s)+", @"\s+");
+            RegEx_Term = Regex.Replace(RegEx_Term, @"\\\*", @"\S*");
          }
 
          if (Query_Options.Whole_Words_Only)
