@@ -173,6 +173,11 @@ namespace Com.Elbetec {
                     }
                 } while (!ee);
 
+                if (Proc != null) {
+                    Proc.WaitForExit();
+                    Exit_Code = Proc.ExitCode;
+                }
+
             }
             catch (ThreadAbortException) {
                 throw;
@@ -188,23 +193,17 @@ namespace Com.Elbetec {
 
         #region Raise_Output
         /// <summary>
-        /// This runs on the worker thread and calls handlers directly, without marshaling to a
+        /// This runs on the worker thread and hands the line to the raiser that marshals to a
         /// form.
         /// </summary>
         private void Raise_Output(OnOutputEventArgs e) {
             if (Thread_State().Mode == Mode.Stdout) 
             {
-                if (OnStdoutEvent is object) 
-                {
-                    OnStdoutEvent(e);
-                }
+                Raise_OnStdout(e);
             }
             else 
             {
-                if (OnStderrEvent is object) 
-                {
-                    OnStderrEvent(e);
-                }
+                Raise_OnStderr(e);
             }
 
         }
