@@ -448,7 +448,7 @@ namespace Com.Elbetec {
                 // Every single quote in the command is replaced by '"'"' so the command can sit
                 // inside the single-quoted remote string: it closes the quote, adds a
                 // double-quoted quote, then reopens. For example, echo it's becomes echo it'"'"'s.
-                template1 = "ls -l /usr/local/elbetec; cp /usr/local/elbetec/ssh-id-generic/id_rsa /tmp/aspnet_id_rsa; chmod 600 /tmp/aspnet_id_rsa; ssh -q -i /tmp/aspnet_id_rsa builduser@winhost.example '. .bash_login; " + System.Text.RegularExpressions.Regex.Replace(Info.Command + " " + Info.Arguments, @"'", @"'""'""'") + "'";
+                template1 = "ls -l /usr/local/elbetec; K=$(umask 077; mktemp /tmp/aspnet_id_rsa.XXXXXX) || exit 1; trap 'rm -f \"$K\"' EXIT; cp /usr/local/elbetec/ssh-id-generic/id_rsa \"$K\"; chmod 600 \"$K\"; ssh -q -i \"$K\" builduser@winhost.example '. .bash_login; " + System.Text.RegularExpressions.Regex.Replace(Info.Command + " " + Info.Arguments, @"'", @"'""'""'") + "'";
                 // The script is written to a temporary file and only its path is passed to bash,
                 // so the script text never has to be quoted as a bash argument.
                 template1 = FileUtils.Write_To_Tmpfile(template1);
