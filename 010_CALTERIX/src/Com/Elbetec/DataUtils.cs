@@ -122,9 +122,9 @@ namespace Com.Elbetec
             else if ((object)value.GetType() == typeof(ulong))
                 return value.ToString();
             else if ((object)value.GetType() == typeof(decimal))
-                return value.ToString();
+                return ((decimal)value).ToString(System.Globalization.CultureInfo.InvariantCulture);
             else if ((object)value.GetType() == typeof(double))
-                return value.ToString();
+                return ((double)value).ToString(System.Globalization.CultureInfo.InvariantCulture);
             else
                 return "'" + Select_Escape(value.ToString()) + "'";
         }
