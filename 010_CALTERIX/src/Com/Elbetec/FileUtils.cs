@@ -190,13 +190,16 @@ namespace Com.Elbetec
             var Sb = new StringBuilder();
             int Buffer_Length = 2048;
             byte[] Temp = new byte[2049];
+            var Decoder = Encoding.GetDecoder();
+            char[] Chars = new char[Encoding.GetMaxCharCount(Temp.Length)];
             while (true)
             {
                 Buffer_Length = In_Stream.Read(Temp, 0, Buffer_Length);
                 if (Buffer_Length <= 0)
                     break;
-                Sb.Append(Encoding.GetString(Temp, 0, Buffer_Length));
+                Sb.Append(Chars, 0, Decoder.GetChars(Temp, 0, Buffer_Length, Chars, 0));
             }
+            Sb.Append(Chars, 0, Decoder.GetChars(Temp, 0, 0, Chars, 0, true));
             In_Stream.Close();
             return Sb.ToString();
         }
