@@ -171,7 +171,7 @@ namespace Com.Elbetec
             Attributes = Attributes.Replace("$", "$$");
             // $ was doubled above so the attribute text is not read as a group reference. Every
             // matching tag is changed.
-            return Regex.Replace(HTML, "(<" + Tag + ")((\\s+[^>]+)?(/?))>", "$1$2 " + Attributes + "$4", RegexOptions.IgnoreCase);
+            return Regex.Replace(HTML, "(<" + Tag + ")((\\s+[^>]*?)?(/?))>", "$1$3 " + Attributes + "$4>", RegexOptions.IgnoreCase);
         }
 
         public static string JS_Wrap(string script)
