@@ -145,6 +145,7 @@ namespace Com.Elbetec
         public void Remove_Query()
         {
             Query_Args.Clear();
+            Query = "";
         }
 
         public void Remove_Query(string Key)
@@ -153,7 +154,7 @@ namespace Com.Elbetec
             {
                 Key = Encode(Key);
                 // Removes every encoded key=value occurrence from the accumulated text.
-                Query = Regex.Replace(Query, Key + @"=[^=&]*", "");
+                Query = Regex.Replace(Query, "(^|&)" + Regex.Escape(Key) + @"=[^=&]*", "").TrimStart('&');
             }
             else
             {
