@@ -83,9 +83,9 @@ namespace Com.Elbetec
 
             StringBuilder sb = new StringBuilder(Num_Chars);
             while (sb.Length < Num_Chars) {
-                // With the default Word_Size of 0 every step appends a space, so the result is all
-                // spaces.
-                if (Num_In_Word >= Word_Size) {
+                // With the default Word_Size of 0 no spaces are added, so the result is one
+                // unbroken word.
+                if (Word_Size > 0 && Num_In_Word >= Word_Size) {
                     sb.Append(" ");
                     Num_In_Word = 0;
                 } else {
@@ -217,14 +217,16 @@ namespace Com.Elbetec
         private static String Join_List(String sep,  IEnumerable list,  bool Skip_Empty)
         {
             StringBuilder sb = new StringBuilder();
+            bool First = true;
             foreach ( Object o in list) {
                 // A null item and an item whose ToString is empty are treated the same.
                 bool Empty = (o == null || "" == o.ToString());
                 if (Empty && Skip_Empty)
                     continue;
-                // The separator goes in only once something is already written, so if the first
-                // kept items are empty they add no separator.
-                if (sb.Length > 0) sb.Append(sep);
+                // The separator goes before every kept item except the first, so empty items
+                // keep their positions.
+                if (!First) sb.Append(sep);
+                First = false;
                 if (Empty)
                     sb.Append("");
                 else
