@@ -71,8 +71,8 @@ namespace Com.Elbetec
         }
 
         /// <summary>
-        /// Incremented in Start without a lock, so UIDs stay unique only if Start is called from
-        /// one thread at a time.
+        /// Incremented in Start under Req_Table_Lock_Target, so UIDs stay unique when Start is
+        /// called from several threads.
         /// </summary>
         private int Last_UID = 0;
         private Hashtable Thread_To_Request_State = new Hashtable();  // maps Thread to 'struct' that hold request stuff.
@@ -188,14 +188,17 @@ namespace Com.Elbetec
         protected int Start(ThreadState Thread_State)
         {
             // UIDs start at 1 and rise by one for each Start on this instance.
-            Last_UID += 1;
-            Thread_State.UID = Last_UID;
+            lock (Req_Table_Lock_Target) {
+                Last_UID += 1;
+                Thread_State.UID = Last_UID;
+            }
             Log.Info("Starting thread with UID {}", Thread_State.UID);
 
             Thread_State.Thread = new Thread(Thread_Wrapper);
             // The entry must be in the table before Start, because the new thread looks itself up
             // at once in Thread_Wrapper.
-            Thread_To_Request_State[Thread_State.Thread] = Thread_State;
+            lock (Req_Table_Lock_Target)
+                Thread_To_Request_State[Thread_State.Thread] = Thread_State;
             Thread_State.Thread.Start();
 
             return Thread_State.UID;
