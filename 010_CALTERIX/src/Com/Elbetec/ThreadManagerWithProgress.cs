@@ -71,9 +71,10 @@ namespace Com.Elbetec
 
         protected void Raise_OnProgress(object x, object y)
         {
-            // Plain event args are made here, so any custom CreateOnProgressEventArgs is not used
-            // on this path.
-            OnProgressEventArgs e = new OnProgressEventArgs();
+            // Event args come from the thread state's CreateOnProgressEventArgs when the state
+            // supports it.
+            ThreadWithProgressState state = base.Thread_State() as ThreadWithProgressState;
+            OnProgressEventArgs e = state != null ? state.CreateOnProgressEventArgs() : new OnProgressEventArgs();
             e.Set_Percent_Complete(x, y);
             Raise_OnProgress(e);
         }
