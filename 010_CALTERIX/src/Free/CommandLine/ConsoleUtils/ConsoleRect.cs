@@ -20,7 +20,7 @@ namespace Free.CommandLine.ConsoleUtils {
 	[StructLayout(LayoutKind.Sequential)] public struct ConsoleScreenBufferInfo {
 		public ConsolePoint Size;
 		public ConsolePoint CursorPosition;
-		public int Attributes;
+		public short Attributes;
 		public ConsoleRect Window;
 		public ConsolePoint MaximumWindowSize;
 	}
