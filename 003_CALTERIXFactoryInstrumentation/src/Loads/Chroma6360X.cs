@@ -14,6 +14,8 @@ namespace CALTERIX.Factory.Instrumentation.Loads
     /// </summary>
     public class Chroma6360X : Load
     {
+        private string voltageRange = ChromaLoad.CHROMA_LOW_OR_LEVEL;
+
         [Equipment(EquipmentAttribute.EquipmentType.DCLoad, "1.0.0", null)]
         public Chroma6360X()
         {
@@ -21,8 +23,7 @@ namespace CALTERIX.Factory.Instrumentation.Loads
 
         /// <summary>
         /// Channel is selected before every query so the reading comes from this load's channel.
-        /// The range is then forced to low, so any high range set by Configure_Load_Voltage is
-        /// replaced before reading.
+        /// The range last set by Configure_Load_Voltage is then resent, or low if none was set.
         /// </summary>
         public override double Measure_Voltage()
         {
@@ -33,7 +34,7 @@ namespace CALTERIX.Factory.Instrumentation.Loads
             //?    :/CONF:VOLT:LATC
 
             GPIBVISA_Device.Write(ChromaLoad.CHROMA_CHANNEL + " " + Channel);
-            GPIBVISA_Device.Write(SCPI.CONFIGURE + SCPI.COLON + SCPI.VOLTAGE + SCPI.COLON + ChromaLoad.CHROMA_RANGE + " " + ChromaLoad.CHROMA_LOW_OR_LEVEL);
+            GPIBVISA_Device.Write(SCPI.CONFIGURE + SCPI.COLON + SCPI.VOLTAGE + SCPI.COLON + ChromaLoad.CHROMA_RANGE + " " + voltageRange);
             GPIBVISA_Device.Write(SCPI.MEASURE + ":" + SCPI.VOLTAGE + "?");
             // double.Parse uses the current culture and throws if the reply is empty or not
             // numeric. No exception is caught here.
@@ -41,7 +42,7 @@ namespace CALTERIX.Factory.Instrumentation.Loads
         }
 
         /// <summary>
-        /// Unlike Measure_Voltage, this does not change the voltage range. It reads the current
+        /// Unlike Measure_Voltage, this does not resend the voltage range. It reads the current
         /// from the channel selected just before.
         /// </summary>
         public override double Measure_Current()
@@ -149,6 +150,7 @@ namespace CALTERIX.Factory.Instrumentation.Loads
             // Low range is sent as "L", the same token that Configure_Load and Set_Load_Current
             // use for the level prefix.
             var range = voltage_range_high ? ChromaLoad.CHROMA_HIGH : ChromaLoad.CHROMA_LOW_OR_LEVEL;
+            voltageRange = range;
             GPIBVISA_Device.Write(SCPI.CONFIGURE + SCPI.COLON + SCPI.VOLTAGE + SCPI.COLON + ChromaLoad.CHROMA_RANGE + " " + range);
 
             var latch = voltage_latch_on ? SCPI.ON : SCPI.OFF;
