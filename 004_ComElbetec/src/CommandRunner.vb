@@ -142,8 +142,9 @@ Public Class CommandRunner
 			' '"'"' (close the quote, add a double-quoted quote, reopen). For example, echo it's
 			' becomes echo it'"'"'s.
 			Dim Tmp_Script_Fname_With_Command = FileUtils.Write_To_Tmpfile("ls -l /usr/local/elbetec; " & _
-				"cp /usr/local/elbetec/ssh-id-generic/id_rsa /tmp/aspnet_id_rsa; chmod 600 /tmp/aspnet_id_rsa; " & _
-				"ssh -q -i /tmp/aspnet_id_rsa appuser@buildhost.example '. .bash_login; " & _
+				"K=$(umask 077; mktemp /tmp/aspnet_id_rsa.XXXXXX) || exit 1; trap 'rm -f ""$K""' EXIT; " & _
+				"cp /usr/local/elbetec/ssh-id-generic/id_rsa ""$K""; chmod 600 ""$K""; " & _
+				"ssh -q -i ""$K"" appuser@buildhost.example '. .bash_login; " & _
 				Regex.Replace(Ci.Command & " " & Ci.Arguments, "'", "'""'""'") & "'")
 			PSI.Arguments = Tmp_Script_Fname_With_Command
 			Any_Msg_About_The_Command = StringUtils.Format("running this script:\n\n{}\n\nas an argument to {}", Tmp_Script_Fname_With_Command, PSI.FileName)
@@ -363,6 +364,10 @@ Friend Class CommandOutputThreadManager
 					Exit While
 				End If
 			End While
+			If proc IsNot Nothing Then
+				proc.WaitForExit()
+				Exit_Code = proc.ExitCode
+			End If
 		Catch ex As ThreadAbortException
 			Throw ex
 		Catch ex As Exception
@@ -373,9 +378,9 @@ Friend Class CommandOutputThreadManager
 
 	Private Sub Raise_Output(ByVal e As OnOutputEventArgs)
 		If Thread_State().Mode = Mode.Stdout Then
-			RaiseEvent OnStdout(e)
+			Raise_OnStdout(e)
 		Else
-			RaiseEvent OnStderr(e)
+			Raise_OnStderr(e)
 		End If
 	End Sub
 

@@ -95,9 +95,9 @@ Public Class DataUtils
         ElseIf value.GetType Is GetType(UInt64) Then
             Return value.ToString
         ElseIf value.GetType Is GetType(Decimal) Then
-            Return value.ToString
+            Return CDec(value).ToString(System.Globalization.CultureInfo.InvariantCulture)
         ElseIf value.GetType Is GetType(Double) Then
-            Return value.ToString
+            Return CDbl(value).ToString(System.Globalization.CultureInfo.InvariantCulture)
         Else
             Return "'" & Select_Escape(value.ToString) & "'"
         End If

@@ -102,7 +102,7 @@ Friend Class FileUtils
     End Sub
 
     Public Overloads Shared Function MD5Sum(ByVal Filename As String) As String
-        Dim File_Stream = System.IO.File.Open(Filename, FileMode.Open)
+        Dim File_Stream = System.IO.File.Open(Filename, FileMode.Open, FileAccess.Read, FileShare.Read)
         MD5Sum = MD5Sum(File_Stream)
         File_Stream.Close()
 
@@ -230,14 +230,17 @@ Friend Class FileUtils
         Const Buffer_Size As Integer = 2048
         Dim Buffer_Read_Size As Integer = Buffer_Size
         Dim Buffer(Buffer_Size) As Byte
+        Dim Decoder = Encoding.GetDecoder()
+        Dim Chars(Encoding.GetMaxCharCount(Buffer.Length) - 1) As Char
         Do
-            ' Each chunk is decoded on its own. With the default ASCII, each byte is one
-            ' character.
+            ' One decoder reads every chunk, so a character split across two chunks is kept
+            ' whole. With the default ASCII, each byte is one character.
             Buffer_Read_Size = in_stream.Read(Buffer, 0, Buffer_Read_Size)
             If Buffer_Read_Size <= 0 Then Exit Do
 
-            out_string.Append(Encoding.GetString(Buffer, 0, Buffer_Read_Size))
+            out_string.Append(Chars, 0, Decoder.GetChars(Buffer, 0, Buffer_Read_Size, Chars, 0))
         Loop
+        out_string.Append(Chars, 0, Decoder.GetChars(Buffer, 0, 0, Chars, 0, True))
         ' Always closes in_stream, so a caller cannot keep using it.
         in_stream.Close()
 

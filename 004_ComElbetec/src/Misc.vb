@@ -490,7 +490,7 @@ Public Class TypeDebugger
             .WriteElementString("module", Me.Type.Module.ToString)
             .WriteElementString("assembly", Me.Type.Assembly.ToString)
             .WriteElementString("member_type", Me.Type.MemberType.ToString)
-            .WriteElementString("base_type", Me.Type.BaseType.FullName)
+            .WriteElementString("base_type", Me.Type.BaseType?.FullName)
             .WriteEndElement() ' meta_data
 
             ' constructors
@@ -649,10 +649,14 @@ Public Class SimpleDataTable
     End Sub
 
     ''' <summary>
-    ''' A single String argument binds to this overload, not the ParamArray one, and becomes one
-    ''' column value per character.
+    ''' A single String argument binds to this overload, not the ParamArray one, and is added as
+    ''' one column value.
     ''' </summary>
     Public Overridable Sub Add_Row(ByVal Row As IEnumerable)
+        If TypeOf Row Is String Then
+            Me.Rows.Add(New Object() {Row})
+            Return
+        End If
         Dim Arr As New ArrayList
         For Each Obj As Object In Row
             Arr.Add(Obj)
@@ -731,10 +735,10 @@ Public Class SimpleMutex
                 Me.Mutex = Nothing
             End If
         Catch ex As System.Threading.AbandonedMutexException
+            Me.Aquired = True
         Catch ex As Exception
         End Try
-        ' Every exception, including AbandonedMutexException, leaves Aquired False, so the result
-        ' is False.
+        ' Every other exception leaves Aquired False, so the result is False.
         Return Me.Aquired
     End Function
 

@@ -251,12 +251,14 @@ Public Class SimpleTextSearcher
 
                 ' Turns the user's groups into non-capturing ones so that each term still owns
                 ' exactly one group.
-                Part = Regex.Replace(Part, "\((.*?)\)", "(?:$1)")
+                Part = "(?n:" & Part & ")"
 
             Else
                 ' Example: "noob errors" becomes "noob\s+errors", and "net*" becomes "net\S*".
-                Part = Regex.Replace(Part, "\s+", "\s+")
-                Part = Regex.Replace(Part, "\*", "\S*")
+                ' Other regex metacharacters in the text are matched literally.
+                Part = Regex.Escape(Part)
+                Part = Regex.Replace(Part, "(?:\\\s)+", "\s+")
+                Part = Regex.Replace(Part, "\\\*", "\S*")
             End If
 
             ' Example: "noob errors" becomes \b(?:noob\s+errors)\b.

@@ -266,13 +266,15 @@ Friend Class StringUtils
         ) As String
 
         Dim builder As New StringBuilder()
+        Dim first As Boolean = True
 
         For Each obj As Object In list
             Dim is_empty As Boolean = (obj Is Nothing) OrElse (obj.ToString() = "")
             If is_empty And Skip_Empty Then Continue For
-            ' A separator is added only once the builder holds text, so leading empty items leave
-            ' no trace. Example: Join(",", "", "a", "") gives "a,".
-            If builder.Length <> 0 Then builder.Append(sep)
+            ' A separator goes before every kept item but the first, so empty items keep their
+            ' positions. Example: Join(",", "", "a", "") gives ",a,".
+            If Not first Then builder.Append(sep)
+            first = False
             If is_empty Then builder.Append("") Else builder.Append(obj.ToString())
         Next
 

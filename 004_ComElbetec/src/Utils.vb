@@ -127,15 +127,19 @@ Public MustInherit Class ThreadManager
 
 	Protected Function Start(ByVal Thread_State As ThreadState) As Integer
 		' UIDs start at 1 and increase with each Start on this manager.
-		Last_UID += 1
-		Thread_State.UID = Last_UID
+		SyncLock Req_Table_Lock_Target
+			Last_UID += 1
+			Thread_State.UID = Last_UID
+		End SyncLock
 		Log.Info("Starting thread with UID {}", Thread_State.UID)
 
 		Thread_State.Thread = New Thread(AddressOf Thread_Wrapper)
 
 		' The entry must exist before Start, because Thread_Wrapper reads its own state from this
 		' table as soon as it runs.
-		Thread_To_Request_State(Thread_State.Thread) = Thread_State
+		SyncLock Req_Table_Lock_Target
+			Thread_To_Request_State(Thread_State.Thread) = Thread_State
+		End SyncLock
 		Thread_State.Thread.Start()
 		Return Thread_State.UID
 	End Function
@@ -301,7 +305,8 @@ Public MustInherit Class ThreadManagerWithProgress
 	End Sub
 
 	Protected Sub Raise_OnProgress(x As Object, y As Object)
-		Dim e As New OnProgressEventArgs
+		Dim State As ThreadWithProgressState = TryCast(MyBase.Thread_State(), ThreadWithProgressState)
+		Dim e As OnProgressEventArgs = If(State IsNot Nothing, State.CreateOnProgressEventArgs(), New OnProgressEventArgs)
 		e.Set_Percent_Complete(x, y)
 		Raise_OnProgress(e)
 	End Sub
@@ -480,11 +485,12 @@ Public Class UrlBuilder
 	End Sub
 	Public Sub Remove_Query()
 		Query_Args.Clear()
+		Query = ""
 	End Sub
 	Public Sub Remove_Query(ByVal Key As String)
 		If Allow_Duplicate_Keys Then
 			Key = Encode(Key)
-			Query = Regex.Replace(Query, Key & "=[^=&]*", "")
+			Query = Regex.Replace(Query, "(^|&)" & Regex.Escape(Key) & "=[^=&]*", "").TrimStart("&"c)
 		Else
 			If Query_Args.Contains(Key) Then Query_Args.Remove(Key)
 		End If

@@ -369,12 +369,14 @@ public class StringUtils
 	private static string Join_List(string sep, IEnumerable list, bool skip_empty)
 		{
 		StringBuilder sb = new StringBuilder();
+		bool first = true;
 		foreach (object o in list)
 			{
 			// Null and empty elements are treated alike; when kept they still receive a separator.
 			bool is_empty = (o == null || o.ToString() == "");
 			if (is_empty && skip_empty) continue;
-			if (sb.Length != 0) sb.Append(sep);
+			if (!first) sb.Append(sep);
+			first = false;
 			if (is_empty) sb.Append(""); else sb.Append(o.ToString());
 			}
 		return sb.ToString();

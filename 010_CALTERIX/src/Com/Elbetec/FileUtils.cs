@@ -90,9 +90,8 @@ namespace Com.Elbetec
 
         public static string MD5Sum(string Filename)
         {
-            // FileMode.Open without an access argument opens for read and write, so the file must
-            // be writable.
-            var stream = File.Open(Filename, FileMode.Open);
+            // Opened for reading only, so the file need not be writable.
+            var stream = File.Open(Filename, FileMode.Open, FileAccess.Read, FileShare.Read);
             var MD5Result = MD5Sum(stream);
             stream.Close();
             return MD5Result;
