@@ -2676,8 +2676,8 @@ namespace CALTERIX.SAA {
       var expected_interface_type = typeof(IAdapterDriverFactory);
       foreach (var t in assembly.GetTypes()) {
         bool is_interface    = (t.GetInterface(expected_interface_type.Name, ignoreCase: true) != null);
-        bool is_implementing = t.IsAssignableFrom(expected_interface_type);
-        if (t.IsPublic && (is_interface || is_implementing)) {
+        bool is_implementing = expected_interface_type.IsAssignableFrom(t);
+        if (t.IsPublic && !t.IsInterface && !t.IsAbstract && (is_interface || is_implementing)) {
           var driver = (IAdapterDriverFactory)Activator.CreateInstance(t);
           Log.Info("Found SMBusAdapter driver plug-in {}:{}", assembly, t);
           Register_Driver(driver);

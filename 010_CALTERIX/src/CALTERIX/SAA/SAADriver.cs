@@ -153,11 +153,11 @@ namespace CALTERIX.SAA
         private static Logger Log = new Logger();
 
         /// <summary>
-        /// This is static, so it holds the reply of the most recent exchange made through any
-        /// SAADriver; read it before the next exchange. It has 65 bytes: index 0 is left unused and
-        /// 1..64 take the 64-byte reply.
+        /// Holds the reply of the most recent exchange made through this SAADriver; read it before
+        /// the next exchange. It has 65 bytes: index 0 is left unused and 1..64 take the 64-byte
+        /// reply.
         /// </summary>
-        internal static byte[] Rx_Buffer = new byte[65];
+        internal byte[] Rx_Buffer = new byte[65];
 
         public Win32DeviceSet Device;
         private SMBusAdapter _Adapter;
@@ -265,7 +265,7 @@ namespace CALTERIX.SAA
                 return false;
             else if (len <= 32)
                 return true;
-            else if (len <= 58 && Adapter.Version == Version_Supports_58_Bytes_Data)
+            else if (len <= 58 && Adapter.Version >= Version_Supports_58_Bytes_Data)
                 return true;
             else if ((len == 192 || len == 194) & write_operation)
                 return true;

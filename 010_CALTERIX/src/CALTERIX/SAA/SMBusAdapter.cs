@@ -885,8 +885,8 @@ namespace CALTERIX.SAA {
         // addr above 127.
         buf [0] = Convert.ToByte (addr*2);
         buf [1] = cmd_code;
-        // This byte holds the whole frame length, 7.
-        buf [2] = (byte)(buf.Length);
+        // The byte count: two data bytes.
+        buf [2] = 2;
         // The low byte goes out before the high byte.
         buf [3] = lo_byte;
         buf [4] = hi_byte;
@@ -2584,31 +2584,37 @@ namespace CALTERIX.SAA {
 
       public void Lock (string key) {
         var real_key = Key2 (key);
-        // A named mutex can be opened by any process that uses the same name.
-        if (!Mutexes.ContainsKey (real_key)) Mutexes[real_key] = new Mutex (false, "TI-Dallas-DP-SAA-" + real_key);
+        Mutex mutex;
+        lock (Mutexes) {
+          // A named mutex can be opened by any process that uses the same name.
+          if (!Mutexes.ContainsKey (real_key)) Mutexes[real_key] = new Mutex (false, "TI-Dallas-DP-SAA-" + real_key);
+          mutex = Mutexes[real_key];
+        }
         try {
           while (true) {
             // Polls in 1 ms slices until the mutex is acquired; there is no timeout.
-            if (Mutexes[real_key].WaitOne (1, false)) {
+            if (mutex.WaitOne (1, false)) {
               break;
             } else {
               System.Threading.Thread.Sleep (1);
             }
           }
         } catch (AbandonedMutexException) { }
-        Locked[real_key] = true;
+        lock (Mutexes) Locked[real_key] = true;
 
       }
 
       public void Release (string key) {
         var real_key = Key2 (key);
-        // Releasing a key never locked on this thread throws.
-        if (!Mutexes.ContainsKey (real_key)) throw new Exception ("can not call Release(\"" + real_key + "\") before first caling Lock(\"" + real_key + "\")");
-        // A key that is not currently locked returns quietly, so a second unlock after Release is
-        // harmless.
-        if (!Locked[real_key]) return;
-        Mutexes[real_key].ReleaseMutex ();
-        Locked[real_key] = false;
+        lock (Mutexes) {
+          // Releasing a key never locked on this thread throws.
+          if (!Mutexes.ContainsKey (real_key)) throw new Exception ("can not call Release(\"" + real_key + "\") before first caling Lock(\"" + real_key + "\")");
+          // A key that is not currently locked returns quietly, so a second unlock after Release is
+          // harmless.
+          if (!Locked[real_key]) return;
+          Mutexes[real_key].ReleaseMutex ();
+          Locked[real_key] = false;
+        }
       }
 
       private string Key2 (string key) {

@@ -97,6 +97,8 @@ namespace CALTERIX.SAA
         }
 
         private string _GUID;
+        private static int _Live_Instances;
+        private bool _Disposed;
         public string GUID {
             get { return (_GUID); }
         }
@@ -120,6 +122,7 @@ namespace CALTERIX.SAA
             // A new identifier per instance, copied into USBDetachedEventArgs.Adapters_GUID so a
             // COM client holding more than one instance can tell which one raised the detach.
             _GUID = Guid.NewGuid().ToString();
+            System.Threading.Interlocked.Increment(ref _Live_Instances);
 
             // These subscriptions are to static events, so each instance gets every adapter event
             // in the process; without the matching removals in Dispose the static events keep this
@@ -395,9 +398,13 @@ namespace CALTERIX.SAA
         public void Dispose()
         {
 
-            // Undiscover() empties the shared static adapter list, so disposing one instance also
-            // leaves every other instance with Num_Adapters at zero until Discover() runs again.
-            Undiscover();
+            // Undiscover() empties the shared static adapter list, so it runs only when the last
+            // live instance is disposed.
+            if (_Disposed)
+                return;
+            _Disposed = true;
+            if (System.Threading.Interlocked.Decrement(ref _Live_Instances) == 0)
+                Undiscover();
 
             // Each removal must name the same handler that the constructor added, or that
             // subscription stays on the static event.
