@@ -95,8 +95,8 @@ namespace CALTERIX.USB2GPIO2
             IntPtr writeDataIntPtr = Marshal.AllocHGlobal(writedataByteArray.Length);
             Marshal.Copy(writedataByteArray, 0, writeDataIntPtr, writedataByteArray.Length);
 
-            // NumberOfWriteBytes, not the length parsed from the text, is what the driver is told
-            // to send, so the two should agree.
+            // NumberOfWriteBytes, capped at the length parsed from the text, is what the driver is
+            // told to send.
             var return_result = Sys_BurstI2CWriteRead(handle,
                                                         slaveAddress,
                                                         TxChunkSize,
@@ -105,7 +105,7 @@ namespace CALTERIX.USB2GPIO2
                                                         InterTransferDelay,
                                                         writeDataIntPtr,
                                                         readdata,
-                                                        NumberOfWriteBytes,
+                                                        Math.Min(NumberOfWriteBytes, writedataByteArray.Length),
                                                         ref NumberOfXferdBytes,
                                                         ref NumberOfBytesRead);
 
@@ -220,14 +220,14 @@ namespace CALTERIX.USB2GPIO2
             IntPtr writeDataIntPtr = Marshal.AllocHGlobal(writedataByteArray.Length);
             Marshal.Copy(writedataByteArray, 0, writeDataIntPtr, writedataByteArray.Length);
 
-            // The driver is given NumberOfBytes rather than the parsed length; a larger value
-            // would make it read past the buffer allocated above.
+            // The driver is given NumberOfBytes, capped at the parsed length, so it never reads
+            // past the buffer allocated above.
             var return_result = Sys_BurstI2CWrite(handle,
                                                     slaveAddress,
                                                     TxChunkSize,
                                                     InterTransferDelay,
                                                     writeDataIntPtr,
-                                                    NumberOfBytes,
+                                                    Math.Min(NumberOfBytes, writedataByteArray.Length),
                                                     ref NumberOfBytesWritten);
 
             Marshal.FreeHGlobal(writeDataIntPtr);

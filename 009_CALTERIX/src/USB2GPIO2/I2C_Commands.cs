@@ -36,11 +36,11 @@ namespace CALTERIX.USB2GPIO2
         {
             IntPtr pnt1 = Marshal.AllocHGlobal(Math.Max(255, NumberOfReadBytes));
             // The unmanaged copy is sized from the array, while the native call is told
-            // NumberOfWriteBytes. The two are passed separately, so the count sent on the bus is
-            // NumberOfWriteBytes.
+            // NumberOfWriteBytes, capped at the array length. The two are passed separately, so
+            // the count sent on the bus is that capped count.
             IntPtr pnt2 = Marshal.AllocHGlobal(writeDataArray.Length);
             Marshal.Copy(writeDataArray, 0, pnt2, writeDataArray.Length);
-            int status = Sys_I2CWriteRead(handle, slaveAddress, pnt2, pnt1, NumberOfWriteBytes, NumberOfReadBytes);
+            int status = Sys_I2CWriteRead(handle, slaveAddress, pnt2, pnt1, Math.Min(NumberOfWriteBytes, writeDataArray.Length), NumberOfReadBytes);
             readData = new byte[NumberOfReadBytes];
             Marshal.Copy(pnt1, readData, 0, NumberOfReadBytes);
             // Both buffers are freed here, after readData has been copied out, so the native
@@ -93,7 +93,7 @@ namespace CALTERIX.USB2GPIO2
         {
             IntPtr pnt1 = Marshal.AllocHGlobal(writeDataArray.Length);
             Marshal.Copy(writeDataArray, 0, pnt1, writeDataArray.Length);
-            int status = Sys_I2CWrite(handle, slaveAddress, pnt1, NumberOfBytes);
+            int status = Sys_I2CWrite(handle, slaveAddress, pnt1, Math.Min(NumberOfBytes, writeDataArray.Length));
             // The native call has already returned, so the buffer can be freed before the status
             // is reported.
             Marshal.FreeHGlobal(pnt1);
