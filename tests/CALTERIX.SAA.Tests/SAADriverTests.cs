@@ -48,6 +48,11 @@ namespace CALTERIX.SAA.Tests
             Assert.Equal(SAAStatus.Success, Saa.Set_Control(2, true));
             Assert.Equal(LogicLevel.High, Saa.Get_Control(2).Level);
             Assert.Equal(LogicLevel.High, Saa.Get_SMBus_Alert().Level);
+            // With PEC on, the MSP430 word write is a raw frame whose byte count is 2.
+            Saa.Set_PEC_Enabled(true);
+            Assert.Equal(SAAStatus.Success, Saa.Write_Word_MSP430(Dev, 0x45, 0x12, 0x34));
+            Saa.Set_PEC_Enabled(false);
+            Assert.Equal(2, Saa.Read_Byte(Dev, 0x45).Byte);
         }
 
         [Fact]
@@ -83,6 +88,13 @@ namespace CALTERIX.SAA.Tests
             Assert.Equal(SAAStatus.InvalidLength, Saa.Write_Block(Dev, 0x30, new byte[40]));
             Assert.Equal(SAAStatus.Success, Saa.Write_Block(Dev, 0x30, new byte[32]));
             Assert.Throws<Exception>(() => Saa.Driver_SAA.Download_Firmware(new Version(1, 0, 12), false));
+            SimulatedHidDevice.SAA_Adapter.Firmware_Version = new Version(1, 0, 14);
+            try
+            {
+                var newer = SMBusAdapterTests.Discover(a => a.Driver_SAA != null);
+                Assert.Equal(SAAStatus.Success, newer.Write_Block(Dev, 0x30, new byte[40]));
+            }
+            finally { SimulatedHidDevice.SAA_Adapter.Firmware_Version = new Version(1, 0, 11); }
         }
 
         [Fact]

@@ -187,6 +187,8 @@ namespace CALTERIX.SAA.Tests
                 Assert.False(Board.Is_Attached);
                 Assert.Equal(SAAStatus.AdapterDetached, Board.Read_Byte(Dev, 0x02).SAA_Status);
                 Assert.Equal(SAAStatus.AdapterDetached, Board.Get_Control().SAA_Status);
+                Assert.ThrowsAny<Exception>(() => SMBusAdapter.Measure_Remoting_Client_Speed(Board, 1));
+                Assert.False(SMBusAdapter.Exceptions_On_Error);
                 SimulatedHidDevice.USB2GPIO_Board.Attach();
                 Assert.Equal(0x77, Board.Read_Byte(Dev, 0x02).Byte);
             }
@@ -222,6 +224,8 @@ namespace CALTERIX.SAA.Tests
                 facade.RequestComplete += e => messages.Add(e.Adapter_Number + " " + e.Message);
                 facade.ControlLineUpdated += e => messages.Add(e.Message);
                 Assert.Equal(2, facade.Discover());
+                new TIBusAdapters().Dispose();
+                Assert.Equal(2, facade.Num_Adapters);
                 var n = SMBusAdapter.Adapters.Single(a => a.Driver_USB2GPIO != null).Number;
                 Assert.True(facade.Write_Word(n, Dev, 0x23, "BEEF").Success);
                 Assert.Equal("ACK 0xBEEF", facade.Read_Word(n, Dev, 0x23).ToString());
@@ -259,6 +263,15 @@ namespace CALTERIX.SAA.Tests
             clone.Data[0] = 0;
             Assert.Equal(0xCA, script[0].Data[0]);
             Assert.Throws<Exception>(() => new SMBusI2CCommand(null, Dev, SMBusAdapter.SAARequestID.ReadByte, 0, null).Execute());
+        }
+
+        [Fact]
+        public void Driver_plug_ins_are_found_in_an_assembly()
+        {
+            // CALTERIX also holds the factory interface itself, which is no plug-in.
+            var found = SMBusAdapter.Find_And_Register_Driver(typeof(SMBusAdapter).Assembly);
+            found.ForEach(f => SMBusAdapter.Driver_Factories.Remove(f));
+            Assert.Contains(found, f => f is SAADriverFactory);
         }
 
         [Fact]

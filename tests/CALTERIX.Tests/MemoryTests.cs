@@ -68,6 +68,7 @@ namespace CALTERIX.Tests
             var data = Sample();
             data.Write(EepromData.Format.HexDump, Path.Combine(dir, "dump"));
             Assert.StartsWith("00000100: 00 01 02 03", File.ReadAllText(Path.Combine(dir, "dump")));
+            Assert.Contains("100 AB ", new EepromData(0x100, new byte[] { 0xAB }).ToLongString(EepromData.StringMode.HexDump));
             data.Write("Intel", Path.Combine(dir, "i.hex"));
             Assert.Equal(EepromData.Format.Intel, new EepromData(Path.Combine(dir, "i.hex")).Format_If_Read);
             File.WriteAllBytes(Path.Combine(dir, "x.bin"), new byte[40]);
@@ -139,6 +140,16 @@ namespace CALTERIX.Tests
             Assert.Equal("R16@20 R2@30 ", device.Log);
             Assert.Throws<TIException>(() => device.Read(0x22, 8));
             Assert.Throws<TIException>(() => device.Read(0x20, 0));
+        }
+
+        [Fact]
+        public void Memory_map_input_checksum_reads_a_map_file_open_for_reading()
+        {
+            string map = Path.Combine(Dir(), "app.map");
+            File.WriteAllText(map, "abc");
+            string checksum = MemoryMapInput.From_Files(map).MD5_Checksum();
+            using (new FileStream(map, FileMode.Open, FileAccess.Read, FileShare.Read))
+                Assert.Equal(checksum, MemoryMapInput.From_Files(map).MD5_Checksum());
         }
     }
 }

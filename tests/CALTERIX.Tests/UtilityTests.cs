@@ -60,6 +60,9 @@ namespace CALTERIX.Tests
             Assert.Equal(0xB3, BitUtils.SMBus_CRC8(bytes));
             Assert.True(BitUtils.Are_Equal(bytes, (byte[])bytes.Clone()));
             Assert.False(BitUtils.Are_Equal(bytes, new byte[] { 0x16 }));
+            Assert.Equal("0 AB", BitUtils.Format_Hex(HexFormat.MultiLine, new byte[] { 0xAB }));
+            Assert.Equal(0x80000000L, BitUtils.To_Int64(new byte[] { 0x00, 0x80, 0x00, 0x00, 0x00 }, 39, 0));
+            Assert.Equal(0x1234, BitUtils.To_UInt16(new byte[] { 0x12, 0x34, 0x00, 0x00 }, 31, 16));
         }
 
         [Fact]
@@ -160,6 +163,9 @@ namespace CALTERIX.Tests
 
             var hsv = new ColorRGB(255, 128, 0).ToHSV();
             Assert.Equal("R=255, G=128, B=0", hsv.ToColorRGB().ToString());
+            var pink = new ColorRGB(255, 0, 128).ToHSV();
+            Assert.Equal(329.9, pink.Hue, 1);
+            Assert.Equal(1f, pink.Value);
             Assert.Equal(Color.FromArgb(0, 255, 0).ToArgb(), ColorUtils.Within_Range(Color.Red, Color.Blue, 0.5f).ToArgb());
             Assert.Equal(Color.Blue.ToArgb(), ColorUtils.Within_Range(Color.Red, Color.Blue, 0, 10, 50).ToArgb());
         }
@@ -213,6 +219,8 @@ namespace CALTERIX.Tests
             var lines = new LineInput(LineOutputFormat.CSV, csv).ReadLines();
             Assert.Equal(new[] { "x,y", "say \"hi\"" }, lines[1].Fields);
             Assert.Equal(new[] { "p", "q" }, LineInput.Split_Tab("p\tq"));
+            Assert.Equal(new[] { "a", "", "b" }, LineInput.Split_CSV("a,\"\",b"));
+            Assert.Equal(",b", LineOutput.Format_CSV(new[] { "", "b" }));
 
             var html = new LineOutput(LineOutput.OtherMode.StringBuilder, LineOutputFormat.HTML);
             html.Write_Params(LogMessageType.Error, "bad");
@@ -256,6 +264,13 @@ namespace CALTERIX.Tests
             var copy = (ElleNix<Cloned>)list.Clone(CloneMode.Deep);
             Assert.NotSame(list[0], copy[0]);
             Assert.Equal("x", copy[0].Label);
+            Assert.Equal("a, ", new ElleNix<string>("a", null).ToString());
+            var ints = new ElleNix<int> { 1, 2 };
+            Assert.True(ints.Replace(2, 5));
+            Assert.Equal(5, ints[1]);
+            Assert.Equal("abc", Assert.Single(new StringList("abc")));
+            string split = new string('a', 2047) + "é";
+            Assert.Equal(split, FileUtils.Slurp_Stream(new MemoryStream(System.Text.Encoding.UTF8.GetBytes(split)), System.Text.Encoding.UTF8, false));
             Assert.Equal("1 + 2", new TIStringBuilder("{} + {}", 1, 2).ToString());
             Assert.Equal(EepromData.Format.Cosmac, TIUtils.Parse_Enum<EepromData.Format>(false, "cosmac"));
             Assert.Equal("1.2", TIUtils.Compact_Version(new Version(1, 2, 0, 0)));

@@ -24,6 +24,18 @@ Public Class CommandRunnerTests
             Assert.Equal("/" & NL, CR.Stdout)
             Assert.Contains("/no-such-dir", CR.Stderr)
         Next
+
+        Dim Form As System.Windows.Forms.Form = Nothing, Ready As New ManualResetEvent(False), UI_Thread As Thread = Nothing, Line_Threads As New List(Of Thread)
+        UI_Thread = New Thread(Sub()
+                                   Form = New System.Windows.Forms.Form : Dim Handle = Form.Handle : Ready.Set()
+                                   System.Windows.Forms.Application.Run()
+                               End Sub)
+        UI_Thread.IsBackground = True : UI_Thread.Start() : Ready.WaitOne()
+        Dim On_Form As New CommandRunner With {.Any_Form = Form}
+        AddHandler On_Form.OnStdout, Sub(S, L) Line_Threads.Add(Thread.CurrentThread)
+        Run(On_Form, "/bin/echo", "hi")
+        Form.Invoke(New Action(AddressOf System.Windows.Forms.Application.ExitThread))
+        Assert.Equal({UI_Thread}, Line_Threads)                   ' output handlers run on the form's thread
     End Sub
 
     <Fact>

@@ -11,6 +11,8 @@ Public Class TextAndDataTests
         Dim Words As String = StringUtils.Gen_Random(40, 4)
         Assert.Matches("^[A-Za-z0-9 ]{40}$", Words)
         Assert.All(Words.Split(" "c), Sub(W) Assert.InRange(W.Length, 0, 4))
+        Assert.Equal(",a,", StringUtils.Join(",", "", "a", ""))
+        Assert.Equal("a", StringUtils.Join_Non_Empty(",", "", "a", ""))
         Assert.Equal("5 parts, 1 part, 0 parts", String.Join(", ", StringUtils.Pluralize(5, "part", True), StringUtils.Pluralize(1, "part", True), StringUtils.Pluralize(0, "part", True)))
     End Sub
 
@@ -44,16 +46,28 @@ Public Class TextAndDataTests
         Assert.Equal({"R1", "O'Hm"}, T.Select(DataUtils.Select_Equal("Kind", "resistor")).Select(Function(R) R("Name")))
         Assert.Single(T.Select(DataUtils.Select_Equal("Name", "O'Hm")))
         Assert.Equal("Id=42", DataUtils.Select_Equal("Id", 42))
+        Dim Culture = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal("V=2.5 or W=0.25", DataUtils.Select_Equal("V", 2.5) & " or " & DataUtils.Select_Equal("W", 0.25D))
+        Finally
+            Thread.CurrentThread.CurrentCulture = Culture
+        End Try
         Dim Schema = DataUtils.Clone_Table_Schema(T, No_Clone:=DataUtils.ColumnProperties.ColumnName)
         Assert.Equal(0, Schema.Rows.Count)
         Assert.Equal({"Column1", "Column2"}, Schema.Columns.Cast(Of DataColumn).Select(Function(C) C.ColumnName))
         Assert.Equal(3, New SimpleDataTable(T, True).Rows.Count)
+        Dim One As New SimpleDataTable("Name")
+        One.Add_Row("R1")
+        Assert.Equal("R1", One.Rows(0)("Name"))
     End Sub
 
     <Fact>
     Public Sub FileUtils_Writes_Reads_Hashes_And_Copies()
         Dim Name As String = FileUtils.Write_To_Tmpfile("abc")
         Assert.Equal("abc", FileUtils.Slurp_Text_File(Name))
+        Dim Split_Text As String = New String("x"c, 2047) & ChrW(&HE9)
+        Assert.Equal(Split_Text, FileUtils.Slurp_Stream(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(Split_Text)), System.Text.Encoding.UTF8))
         Assert.Equal("900150983cd24fb0d6963f7d28e17f72", FileUtils.MD5Sum(Name))
         Assert.Equal(StringUtils.MD5Sum("abc"), FileUtils.MD5Sum(FileUtils.Stream_To_Tmpfile(File.OpenRead(Name))))
         FileUtils.Delete_If_Exists(Name)
@@ -102,6 +116,13 @@ Public Class TextAndDataTests
         Assert.False(SimpleTextSearcher.Validate_Query("   ").Is_Valid)
         Dim R As New SimpleTextSearcher With {.Query_Options = New SimpleTextSearcher.QueryOptions With {.RegEx_Terms = True}}
         Assert.Throws(Of ApplicationException)(Sub() R.Query = "a(")
+        Dim P As New SimpleTextSearcher("v1.2")
+        Assert.True(P.Match("version v1.2 out").Is_Match)
+        Assert.False(P.Match("version v1x2 out").Is_Match)
+        Dim R2 As New SimpleTextSearcher With {.Query_Options = New SimpleTextSearcher.QueryOptions With {.RegEx_Terms = True}}
+        R2.Query = "((a|b)c) +zz"
+        Assert.False(R2.Match("bc").Is_Match)                     ' required term zz is missing
+        Assert.True(R2.Match("bc zz").Is_Match)
     End Sub
 
     <Fact>
@@ -113,6 +134,12 @@ Public Class TextAndDataTests
         Assert.Equal("a b&c", U.Get_Query_Value("q"))
         Assert.Contains("z=1/2,3+%27", U.Url)
         Assert.StartsWith("http://h.invalid/p?", U.Url)
+        Dim D As New UrlBuilder("http://h.invalid/p") With {.Allow_Duplicate_Keys = True}
+        D.Add_Query("a", 1) : D.Add_Query("ba", 2) : D.Add_Query("a", 3)
+        D.Remove_Query("a")
+        Assert.Equal("http://h.invalid/p?ba=2", D.Url)
+        D.Remove_Query()
+        Assert.Equal("http://h.invalid/p", D.Url)
         Dim H = BetterUri.Decode_Query_String("?A=1&b=x=y&flag&&A=2", True)
         Assert.Equal({"", "a", "b", "flag"}, H.Keys.Cast(Of String).OrderBy(Function(K) K))
         Assert.Equal({"", "2", "x=y", ""}, {H(""), H("a"), H("b"), H("flag")})

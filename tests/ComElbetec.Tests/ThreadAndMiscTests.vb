@@ -17,8 +17,8 @@ Public Class ThreadAndMiscTests
             End SyncLock
             If Last Then Finished.Set()
         End Sub
-        Public Function Go() As Integer
-            Return Start(New ThreadWithProgressState)
+        Public Function Go(Optional ByVal State As ThreadWithProgressState = Nothing) As Integer
+            Return Start(If(State, New ThreadWithProgressState))
         End Function
         Protected Overrides Sub Worker()
             For I = 1 To Steps
@@ -27,6 +27,16 @@ Public Class ThreadAndMiscTests
                 Raise_OnProgress(I, Steps)
             Next
         End Sub
+    End Class
+
+    Private Class Tagged_Args
+        Inherits ThreadManagerWithProgress.OnProgressEventArgs
+    End Class
+    Private Class Tagged_State
+        Inherits ThreadManagerWithProgress.ThreadWithProgressState
+        Public Overrides Function CreateOnProgressEventArgs() As ThreadManagerWithProgress.OnProgressEventArgs
+            Return New Tagged_Args
+        End Function
     End Class
 
     <Fact>
@@ -49,6 +59,13 @@ Public Class ThreadAndMiscTests
         Assert.Equal("cancelled", K.Events.Last())
         Assert.DoesNotContain("done", K.Events)
         Assert.Throws(Of ApplicationException)(Sub() K.Cancel(99))
+
+        Dim P As New Counter With {.Steps = 1}
+        Dim Tagged As Boolean
+        AddHandler P.OnProgress, Sub(S, E) Tagged = TypeOf E Is Tagged_Args
+        P.Go(New Tagged_State)
+        Assert.True(P.Finished.WaitOne(10000))
+        Assert.True(Tagged)                                         ' the state's own progress args
     End Sub
 
     <Fact>
@@ -81,6 +98,13 @@ Public Class ThreadAndMiscTests
         Assert.False(Other())
         SimpleMutex.Release(Name)
         Assert.True(Other())
+
+        Dim Abandoned As New Mutex(False, Name.Replace(":", "") & "a")
+        Dim Owner As New Thread(Sub() Abandoned.WaitOne())          ' ends still holding it
+        Owner.Start() : Owner.Join()
+        Dim SM As New SimpleMutex(Name & "a")
+        Assert.True(SM.Aquire(1000))
+        SM.Release()
     End Sub
 
     <Fact>
@@ -124,6 +148,9 @@ Public Class ThreadAndMiscTests
         Assert.Equal("Com.Elbetec.IntegerWithBounds", X.Root.Element("meta_data").Element("fullname").Value)
         Assert.Equal("volts", X.Descendants("member").Single(Function(M) M.Element("name").Value = "Label").Element("value").Value)
         Assert.Empty(X.Root.Element("methods").Elements())
+        Dim TI As New TypeDebugger(GetType(IDisposable))              ' an interface has no base type
+        TI.Generate()
+        Assert.Equal("", XDocument.Parse(TI.ToXMLString).Root.Element("meta_data").Element("base_type").Value)
         Assert.Matches("(?m)^ComElbetec\r?\n   Version: ", ReflectionUtilsOld.Loaded_Assemblies_Info())
     End Sub
 

@@ -128,9 +128,12 @@ namespace Com.Elbetec.Tests
 		[InlineData (EmailClient.Hotmail, "iexplore.exe", "http://www.hotmail.com/secure?action=compose&to=a%40x.example%2cb%40y.example&subject=Hi+there&body=text+body")]
 		[InlineData (EmailClient.Yahoo_Mail, "xdg-open", "http://compose.mail.yahoo.com/?To=a%40x.example%2cb%40y.example&Subj=Hi+there&Body=text+body")]
 		[InlineData (EmailClient.AOL, "xdg-open", "mailto:a@x.example,b@y.example?subject=Hi there&body=html body")]
-		public void Compose_opens_the_link_in_its_handler (EmailClient client, String via, String link)
+		[InlineData (EmailClient.AOL, "xdg-open", "mailto:a@x.example,b@y.example?subject=Q%231%3F a%2Bb&body=html body", "Q#1? a+b")]
+		public void Compose_opens_the_link_in_its_handler (EmailClient client, String via, String link, String subject = "Hi there")
 		{
-			Assert.Null (Compose (Mailer (client), out String file));
+			EasyMailer m = Mailer (client);
+			m.Subject = subject;
+			Assert.Null (Compose (m, out String file));
 			Assert.Equal ("Via: " + via + "\n\n" + link + "\n", File.ReadAllText (file));
 		}
 

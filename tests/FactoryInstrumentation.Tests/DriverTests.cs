@@ -77,6 +77,7 @@ public class DriverTests
         load.Activate_Load();
         Assert.Equal(1.5, load.Measure_Current());
         Assert.Equal(5, load.Measure_Voltage());
+        Assert.Equal("H", sim.Channels[2].Voltage_Range);
         load.Set_Load_Current_Mode(false, true); // dynamic: the mode stays
         Assert.Equal(1.5, load.Measure_Current());
         load.Set_Load_Current_Mode(false, false);

@@ -77,6 +77,7 @@ namespace FactoryTaskLibrary.Tests
             Assert.Contains("VOUT_COMMAND[page 2]", failed.Message);
             Pass("Configure_and_Validate file_location=" + file + " device_choice=Any_Address_MatchAll_Part_IDs");
             Pass("Validate_Configuration file_location=" + file + " config_value=Any_Address_MatchAll_Part_IDs");
+            Pass("Validate_Configuration file_location=" + file + " config_value=Matching_Address_Only");
             Pass("Set_Vout_Command rail_number=2 setpoint=1.5");
             Pass("Device_Reset");
             Assert.Equal(1.2, device.Commands.VOUT_COMMAND(1).Latest.Value, 6);
@@ -237,6 +238,10 @@ namespace FactoryTaskLibrary.Tests
             Pass("Firmware_Update FileLocation=" + Firmware("6.0.0") + " Condition_For_Flash=AllowAlways");
             Assert.Equal("6.0.0", device.Firmware.Version.ToString());
             Assert.Equal(DeviceMode.Program, device.Mode);
+            var ucd9111 = SimulatedBus.Attach(PartID.UCD9111, 91);
+            Pass("Send_Any_Device_To_ROM2 part_id=UCD9240 address_to_include_or_exclude=\"- 88\"");
+            Assert.Equal(DeviceMode.ROM, other.Mode);
+            Assert.Equal(DeviceMode.Program, ucd9111.Mode);
         }
 
         [Theory]

@@ -72,7 +72,7 @@ namespace USB2GPIO2.Tests
         public void SMBusWritesReadBack()
         {
             int word = 0;
-            byte[] block = null;
+            byte[] block = null, shortBlock = null;
             string output = Run(() =>
             {
                 Connect();
@@ -82,7 +82,11 @@ namespace USB2GPIO2.Tests
                 SMBus_Commands.SMBusRead64(0x50, 0x11);
                 SMBus_Commands.SMBusWriteBlock(0x50, 0x12, "A1B2C3", 3);
                 SMBus_Commands.SMBusReadBlock(0x50, 0x12, out block);
+                // a count above the bytes typed sends only those bytes
+                SMBus_Commands.SMBusWriteBlock(0x50, 0x13, "D4E5", 4);
+                SMBus_Commands.SMBusReadBlock(0x50, 0x13, out shortBlock);
             });
+            Assert.Equal(new byte[] { 0xE5, 0xD4 }, shortBlock);
             Assert.Equal(0x1234, word);
             Assert.Contains("Received Word: 0x0123456789ABCDEF", output);
             Assert.Equal(new byte[] { 0xC3, 0xB2, 0xA1 }, block);
@@ -136,14 +140,18 @@ namespace USB2GPIO2.Tests
         [Fact]
         public void I2CWriteThenWriteRead()
         {
-            byte[] read = null;
+            byte[] read = null, block = null;
             Run(() =>
             {
                 Connect();
                 I2C_Commands.I2CWrite(0x60, new byte[] { 0x10, 0xCA, 0xFE }, 3);
                 I2C_Commands.I2CWriteRead(0x60, new byte[] { 0x10 }, 1, 2, out read);
+                // a count above the bytes typed sends only those bytes
+                I2C_Commands.I2CWrite(0x60, new byte[] { 0x20, 0xAB }, 4);
+                SMBus_Commands.SMBusReadBlock(0x60, 0x20, out block);
             });
             Assert.Equal(new byte[] { 0xCA, 0xFE }, read);
+            Assert.Equal(new byte[] { 0xAB }, block);
         }
 
         [Fact]
