@@ -263,9 +263,9 @@ namespace CALTERIXExample
             var dict = new TIDictionary<string, int>();
             foreach (string w in text.Split(' ')) dict[w] = w.Length;
             Console.WriteLine("TIDictionary: words of length 5: {0}; 'none' -> {1}", string.Join(",", dict.Find(5)), dict.Value_Or("none", -1));
-            var list = new ElleNix<string>();
+            var list = new TIList<string>();
             list.AddRange(text.Split(' '));
-            Console.WriteLine("ElleNix: {0} items, copy equal: {1}", list.Count, TIUtils.Are_Lists_Equal(list, list.Copy()));
+            Console.WriteLine("TIList: {0} items, copy equal: {1}", list.Count, TIUtils.Are_Lists_Equal(list, list.Copy()));
             var sb = new TIStringBuilder("{} + {}", 1, 2);
             sb.Append(" = {}", 3);
             Console.WriteLine("TIStringBuilder: " + sb);

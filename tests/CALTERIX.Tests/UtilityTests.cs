@@ -260,12 +260,12 @@ namespace CALTERIX.Tests
             var dict = new TIDictionary<string, int> { { "a", 1 }, { "b", 2 } };
             Assert.Equal("b", dict.Find_First(2));
             Assert.Equal(-1, dict.Value_Or("z", -1));
-            var list = new ElleNix<Cloned> { new Cloned { Label = "x" } };
-            var copy = (ElleNix<Cloned>)list.Clone(CloneMode.Deep);
+            var list = new TIList<Cloned> { new Cloned { Label = "x" } };
+            var copy = (TIList<Cloned>)list.Clone(CloneMode.Deep);
             Assert.NotSame(list[0], copy[0]);
             Assert.Equal("x", copy[0].Label);
-            Assert.Equal("a, ", new ElleNix<string>("a", null).ToString());
-            var ints = new ElleNix<int> { 1, 2 };
+            Assert.Equal("a, ", new TIList<string>("a", null).ToString());
+            var ints = new TIList<int> { 1, 2 };
             Assert.True(ints.Replace(2, 5));
             Assert.Equal(5, ints[1]);
             Assert.Equal("abc", Assert.Single(new StringList("abc")));

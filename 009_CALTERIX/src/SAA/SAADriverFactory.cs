@@ -16,7 +16,7 @@ namespace CALTERIX.SAA
         /// </summary>
         public IList<IAdapterDriver> Discover()
         {
-            var allAdapters = new ElleNix<IAdapterDriver>();
+            var allAdapters = new TIList<IAdapterDriver>();
             var hidEnum = Hid.HidDeviceFactory.Enumerate(HID_VENDOR_ID, HID_PRODUCT_ID);
             foreach (Hid.HidDevice hidDevice in hidEnum)
             {

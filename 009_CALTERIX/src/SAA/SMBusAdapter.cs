@@ -511,7 +511,7 @@ namespace CALTERIX.SAA {
     } // class ClientOptions
 
 
-    public class DriverFactoryList : ElleNix<IAdapterDriverFactory> {
+    public class DriverFactoryList : TIList<IAdapterDriverFactory> {
     } // class DriverFactoryList
 
 

@@ -6,7 +6,7 @@ namespace CALTERIX.SAA {
 	/// The drivers USB2GPIOFactory has made, one per board, so that discovering again reuses the
 	/// driver of a board it already knows.
 	/// </summary>
-	public class USB2GPIODrivers : ElleNix<USB2GPIODriver> {
+	public class USB2GPIODrivers : TIList<USB2GPIODriver> {
 		/// <summary>
 		/// The driver of the board at the device's path, or null.
 		/// </summary>

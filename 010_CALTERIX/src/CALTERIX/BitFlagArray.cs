@@ -104,7 +104,7 @@ namespace CALTERIX
         /// <returns></returns>
         public virtual string ToString(BitFlagTextMode mode, string seperator, string ok_label)
         {
-            ElleNix<string> list = new ElleNix<string>();
+            TIList<string> list = new TIList<string>();
             for (int i = 0; i < Length; i++)
             {
                 if (this[i]) list.Add(Text(i,mode));

@@ -56,7 +56,7 @@ namespace CALTERIX
             // reported as all clear.
             if (Components.Count == 0) return No_Components_Text;
 
-            ElleNix<string> items = new ElleNix<string>();
+            TIList<string> items = new TIList<string>();
 
             foreach (Component component in Components)
             {
@@ -83,7 +83,7 @@ namespace CALTERIX
             // color.
             if (Components.Count == 0) return Make_Html(No_Components_Text, Color.Red);
 
-            ElleNix<string> items = new ElleNix<string>();
+            TIList<string> items = new TIList<string>();
 
             foreach (Component component in Components)
             {

@@ -57,7 +57,7 @@ namespace CALTERIX
             {
                 if (encoded.ToLower() == "all")
                 {
-                    ElleNix<TEnumType> list = new ElleNix<TEnumType>();
+                    TIList<TEnumType> list = new TIList<TEnumType>();
 
                     list.AddRange(TIUtils.Enum_Values<TEnumType>());
 
@@ -86,7 +86,7 @@ namespace CALTERIX
             public object Opts { get { return _Opts; } }
             public PropertyFieldParserHelper Parser_Helper { get { return Parser.Property_Field_Helper; } }
 
-            ElleNix<DynamicParsedOpt> Dynamic_Opts = new ElleNix<DynamicParsedOpt>();
+            TIList<DynamicParsedOpt> Dynamic_Opts = new TIList<DynamicParsedOpt>();
 
             private Parser _Parser;
             private object _Opts;

@@ -6,7 +6,7 @@ using Com.Elbetec;
 
 namespace CALTERIX
 {
-    public class EepromData : ElleNix<EepromData.Block>
+    public class EepromData : TIList<EepromData.Block>
     {
         #region Additional Public Interface
         public static string Cat_EXE = "srec_cat.exe";
@@ -602,7 +602,7 @@ namespace CALTERIX
             // device_addr shifted one left + r/w cmd bit
             byte low_addr_byte = Convert.ToByte(device_addr * 2);
 
-            ElleNix<byte> bytes_to_crc = new ElleNix<byte>();
+            TIList<byte> bytes_to_crc = new TIList<byte>();
             bytes_to_crc.Add(low_addr_byte, command);
 
             // For block transfers the length byte is part of the CRC input; data is cast to byte,
@@ -787,7 +787,7 @@ namespace CALTERIX
             public uint Low_Address;
             public uint High_Address;
 
-            public ElleNix<Difference> Differences = new ElleNix<Difference>();
+            public TIList<Difference> Differences = new TIList<Difference>();
 
             public class Difference
             {

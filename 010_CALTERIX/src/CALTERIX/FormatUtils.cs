@@ -372,7 +372,7 @@ namespace CALTERIX {
                 Sorted.Add(Return);
                 return Return;
             }
-            public ElleNix<Prefix> Sorted = new ElleNix<Prefix>();
+            public TIList<Prefix> Sorted = new TIList<Prefix>();
             /// <summary>
             /// Find walks Sorted in order and stops at the first fit, so insertion order is the
             /// search order. Adding a prefix out of order would make larger prefixes get skipped or

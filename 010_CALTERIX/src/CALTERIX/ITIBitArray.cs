@@ -54,7 +54,7 @@ namespace CALTERIX {
 		TIBitArray Clone();
 		Boolean Equals(object obj);
 		Int32[] Indexes();
-		ElleNix<Int32> Indexes_That_Are_Set();
+		TIList<Int32> Indexes_That_Are_Set();
 		String Label(Int32 i,  Int32 label_id);
 		String Label(Int32 i);
 		Int32 Match(Boolean value);

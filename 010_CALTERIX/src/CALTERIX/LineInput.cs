@@ -44,7 +44,7 @@ namespace CALTERIX
             public int Length { get { return this.Fields.Length; } }
         }
 
-        public class Lines : ElleNix<Line>
+        public class Lines : TIList<Line>
         {
             public Line Add(string orig_line, string[] fields)
             {

@@ -90,7 +90,7 @@ namespace CALTERIX
             }
         } // end public class IntNumericLookupTable<TTag>.TableItem
 
-        public class TableItemList : ElleNix<TableItem>
+        public class TableItemList : TIList<TableItem>
         {
             /// <summary>
             /// sort the table by tag, which will allow for binary search
@@ -614,7 +614,7 @@ namespace CALTERIX
             {
                 // The tags are sorted as a copy; an empty table or tags with no ordering will fail
                 // here.
-                ElleNix<TTag> list = new ElleNix<TTag>(Table.Count);
+                TIList<TTag> list = new TIList<TTag>(Table.Count);
                 foreach (TableItem item in Table)
                     list.Add(item.Tag);
                 list.Sort();

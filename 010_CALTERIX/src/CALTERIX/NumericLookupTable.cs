@@ -96,7 +96,7 @@ namespace CALTERIX
             }
         } // end public class NumericLookupTable<TTag>.TableItem
 
-        public class TableItemList : ElleNix<TableItem>
+        public class TableItemList : TIList<TableItem>
         {
             /// <summary>
             /// sort the table by tag, which will allow for binary search
@@ -674,7 +674,7 @@ namespace CALTERIX
             {
                 // Sorting a copy of the tags leaves the table order untouched; an empty table or
                 // tags with no ordering make this fail.
-                ElleNix<TTag> list = new ElleNix<TTag>(Table.Count);
+                TIList<TTag> list = new TIList<TTag>(Table.Count);
                 foreach (TableItem item in Table)
                     list.Add(item.Tag);
                 list.Sort();

@@ -150,9 +150,9 @@ public class ReflectionUtils
 		}
 
 	/// <summary>Returns the list of members in an enum type</summary>
-	public static ElleNix<System.Reflection.MemberInfo> Enum_Members(Type enum_type)
+	public static TIList<System.Reflection.MemberInfo> Enum_Members(Type enum_type)
 		{
-		ElleNix<System.Reflection.MemberInfo> members = new ElleNix<System.Reflection.MemberInfo>();
+		TIList<System.Reflection.MemberInfo> members = new TIList<System.Reflection.MemberInfo>();
 		foreach (MemberInfo mi in enum_type.GetMembers())
 			{
 			// Skips the inherited members and the compiler-generated backing field "value__",
@@ -228,7 +228,7 @@ public class SortItem : IComparable<SortItem>
 /// <remarks>Elements are Objects.
 /// It is assumed that the items in the list have a ToString that descirbes them in a
 /// uniq way (if you don't supply the sort text manually)</remarks>
-public class SortItemList : ElleNix<SortItem>
+public class SortItemList : TIList<SortItem>
 	{
 	/// <summary><para>Adds an item to a list.</para>
 	///
@@ -266,7 +266,7 @@ public class SortItemList : ElleNix<SortItem>
 /// <remarks>Uses generics, so elements may be either of a specific type, or Objects.
 /// It is assumed that the items in the list have a ToString that descirbes them in a
 /// uniq way (if you don't supply the sort text manually)</remarks>
-public class SortItemList<T> : ElleNix<SortItem>
+public class SortItemList<T> : TIList<SortItem>
 	{
 	/// <summary><para>Adds an item to a list.</para>
 	///

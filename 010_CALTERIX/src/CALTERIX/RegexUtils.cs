@@ -146,7 +146,7 @@ private class NamedCapturesCache : TIDictionary<string, NamedCaptures>
 		}
 	}
 
-private class NamedCaptures : ElleNix<NamedCapture>
+private class NamedCaptures : TIList<NamedCapture>
 	{
 	}
 

@@ -19,7 +19,7 @@ public class StringMacro2
 	public string Start_Token = "{";
 	public string End_Token = "}";
 
-	private ElleNix<Macro> Macros = new ElleNix<Macro>();
+	private TIList<Macro> Macros = new TIList<Macro>();
 
 	public abstract class Macro
 		{

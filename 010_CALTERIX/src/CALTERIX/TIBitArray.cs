@@ -317,7 +317,7 @@ namespace CALTERIX
         
         public int    Match( bool value ) { int matches = 0; for ( int i = 0; i < Length; i++ ) if ( this[i] == value ) matches++; return matches; }
         public int[]  Indexes(          ) { int[] a = new int[ Length ]; for ( int i = 0; i < Length; i++ ) a[i] = i;  return a; }
-        public ElleNix< int > Indexes_That_Are_Set() { ElleNix< int > list = new ElleNix< int >();  foreach ( int i in Indexes() ) { if ( this[i] ) list.Add( i ); }  return list; }  
+        public TIList< int > Indexes_That_Are_Set() { TIList< int > list = new TIList< int >();  foreach ( int i in Indexes() ) { if ( this[i] ) list.Add( i ); }  return list; }  
 
         object ICloneable.Clone() { return Clone(); }
         /// <summary>

@@ -137,7 +137,7 @@ namespace CALTERIX.Memory {
 
         #region ArrayLengths
         [Serializable]
-        public class ArrayLengths : ElleNix<int> {
+        public class ArrayLengths : TIList<int> {
             public ArrayLengths() { }
             public ArrayLengths(CTypesAndVariables cpp, string c_code_brackets) {
                 // Each bracket's text is evaluated as an expression, so sizes may use enum values,
@@ -284,7 +284,7 @@ namespace CALTERIX.Memory {
 
         #region FieldList
         [Serializable]
-        public class FieldList : ElleNix<Field> {
+        public class FieldList : TIList<Field> {
             public Field Find(String field_id) {
                 foreach(var f in this) {
                     if (f.ID == field_id) {
@@ -427,7 +427,7 @@ namespace CALTERIX.Memory {
             }
         }
 
-        public class EnumTypeList : ElleNix<EnumType> {
+        public class EnumTypeList : TIList<EnumType> {
             public EnumType Find_Enum(String id) {
                 foreach(var et in this) {
                     if (et.Alias == id) return et;
@@ -463,7 +463,7 @@ namespace CALTERIX.Memory {
         }
 
         [Serializable]
-        public class EnumValueList : ElleNix<EnumValue> {
+        public class EnumValueList : TIList<EnumValue> {
             public EnumValue Find(string id) {
                 foreach(var ev in this) {
                     if (ev.ID == id) return ev;
@@ -670,7 +670,7 @@ namespace CALTERIX.Memory {
          }
 
         [Serializable]
-        public class DataTypeList : ElleNix<DataType> {
+        public class DataTypeList : TIList<DataType> {
 
             public void Add_Primitive(DataTypeID type_id, params string[] aliases) {
                 var d = new PrimitiveType(type_id, aliases);

@@ -440,13 +440,13 @@ namespace CALTERIX.Memory
 		{
 			#region public members
 
-			private ElleNix<MemoryByte> _Bytes = new ElleNix<MemoryByte>();
+			private TIList<MemoryByte> _Bytes = new TIList<MemoryByte>();
 
 			#endregion
 
 			#region public properties + visibilities
 
-			public ElleNix<MemoryByte> Bytes { get { return _Bytes; } }
+			public TIList<MemoryByte> Bytes { get { return _Bytes; } }
 			public uint              Num_Bytes        { get { return (uint) Bytes.Length; } }
 			public bool              Is_Read_Update   { get { foreach (MemoryByte memory_byte in this) if (memory_byte.Is_Read_Update) return true; return false; } }
 			public bool              Is_Unread        { get { foreach (MemoryByte memory_byte in this) if (memory_byte.Byte_Read == null) return true; return false; } }

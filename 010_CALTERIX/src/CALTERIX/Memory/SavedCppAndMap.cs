@@ -41,7 +41,7 @@ namespace CALTERIX.Memory
         }
 
         [Serializable]
-        public class UnknownVariableList : ElleNix<UnknownVariable>
+        public class UnknownVariableList : TIList<UnknownVariable>
         {
             public UnknownVariableList()
             {
@@ -60,7 +60,7 @@ namespace CALTERIX.Memory
         }
 
         [Serializable]
-        public class KnownVariableList : ElleNix<KnownVariable>
+        public class KnownVariableList : TIList<KnownVariable>
         {
             public KnownVariableList()
             {

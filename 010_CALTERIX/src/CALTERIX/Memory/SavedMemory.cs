@@ -275,7 +275,7 @@ namespace CALTERIX.Memory
 		/// </summary>
 		[Serializable]
 		[XmlInclude(typeof(SavedBitFieldItemNode))]
-		public class SavedNodeList : ElleNix<SavedNode>
+		public class SavedNodeList : TIList<SavedNode>
 		{
 			/// <summary>
 			/// Adds only the top-level entries. Bytes of Children are not added again.

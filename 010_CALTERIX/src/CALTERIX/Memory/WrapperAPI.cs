@@ -449,7 +449,7 @@ namespace CALTERIX.Memory
 			/// <summary>
 			/// A list of the values in the array
 			/// </summary>
-			protected ElleNix<T> Items = new ElleNix<T>();
+			protected TIList<T> Items = new TIList<T>();
 
 			/// <summary>
 			/// Constructor

@@ -16,7 +16,7 @@ namespace CALTERIX.SAA
 
     public IList<IAdapterDriver> Discover(HidDevice[] devices)
     {
-      ElleNix<IAdapterDriver> elleNix = new ElleNix<IAdapterDriver>();
+      TIList<IAdapterDriver> elleNix = new TIList<IAdapterDriver>();
       // A null device array yields an empty list instead of an exception.
       if (devices != null)
       {

@@ -11,7 +11,7 @@ namespace CALTERIX.SAA {
     /// <summary>
     /// A list of driver factories
     /// </summary>
-    public class DriverFactoryList:ElleNix<IAdapterDriverFactory> { }
+    public class DriverFactoryList:TIList<IAdapterDriverFactory> { }
 
     #region "Static and Const Fields"
 

@@ -340,7 +340,7 @@ namespace CALTERIX.SAA
   /// Serializable list of commands for running as a sequence.
   /// </summary>
   [Serializable()]
-  public class SMBusI2CCommandList : ElleNix<SMBusI2CCommand>
+  public class SMBusI2CCommandList : TIList<SMBusI2CCommand>
   {
     public SMBusI2CCommandList() : base()
     {

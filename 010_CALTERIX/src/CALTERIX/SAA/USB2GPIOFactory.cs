@@ -43,7 +43,7 @@ namespace CALTERIX.SAA
 
         public IList<IAdapterDriver> Discover()
         {
-            IList<IAdapterDriver> lHidDrivers = new ElleNix<IAdapterDriver>();
+            IList<IAdapterDriver> lHidDrivers = new TIList<IAdapterDriver>();
 
             // Discover all HID devices in the system
             Hid.HidDevice[] devices = Hid.HidDeviceFactory.Enumerate();
@@ -58,7 +58,7 @@ namespace CALTERIX.SAA
         /// </summary>
         public IList<IAdapterDriver> Discover(HidDevice[] devices)
         {
-            IList<IAdapterDriver> lHidDrivers = new ElleNix<IAdapterDriver>();
+            IList<IAdapterDriver> lHidDrivers = new TIList<IAdapterDriver>();
 
             if (devices != null)
             {

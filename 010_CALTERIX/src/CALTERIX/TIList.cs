@@ -9,7 +9,7 @@ namespace CALTERIX {
     /// <summary>
     /// Both Last and First throw when the list is empty, as List&lt;T&gt; indexing does.
     /// </summary>
-    public class ElleNix<T> : List<T>, ICloneable {
+    public class TIList<T> : List<T>, ICloneable {
         public T Last {
             get { return this[Count - 1]; }
             set { this[Count - 1] = value; }
@@ -31,18 +31,18 @@ namespace CALTERIX {
         /// The explicit base constructors keep a one-item array from being stored as one element.
         /// Each member of the array is added instead.
         /// </summary>
-        public ElleNix() : base() { } //Using these base classes prevents the use of "items.Add(<item_array_containing_one_item>)"
+        public TIList() : base() { } //Using these base classes prevents the use of "items.Add(<item_array_containing_one_item>)"
 
-        public ElleNix(int capacity) : base(capacity) { }
+        public TIList(int capacity) : base(capacity) { }
 
         /// <summary>
         /// With create_null_elements, Count equals capacity and every slot holds default(T).
         /// </summary>
-        public ElleNix(int capacity, bool create_null_elements) : base(capacity) {
+        public TIList(int capacity, bool create_null_elements) : base(capacity) {
             if (create_null_elements) Grow(capacity);
         }
 
-        public ElleNix(params T[] initial_elements) : base() {
+        public TIList(params T[] initial_elements) : base() {
             AddRange(initial_elements);
         }
 
@@ -50,11 +50,11 @@ namespace CALTERIX {
             return Copy();
         }
         /// <summary>
-        /// Copy makes a new list of the same elements, always of type ElleNix&lt;T&gt;, even when
+        /// Copy makes a new list of the same elements, always of type TIList&lt;T&gt;, even when
         /// called on a derived list.
         /// </summary>
-        public ElleNix<T> Copy() {
-            ElleNix<T> Return = new ElleNix<T>();
+        public TIList<T> Copy() {
+            TIList<T> Return = new TIList<T>();
             foreach (T item in this) Return.Add(item);
             return Return;
         }
@@ -113,14 +113,14 @@ namespace CALTERIX {
         public override string ToString() {
             return ToString(", ", EmptyString());
         }
-        public virtual string ToString(string join_string, string empty_string, ElleNix<T>.FormatItemDelegate format_item_delegate) {
+        public virtual string ToString(string join_string, string empty_string, TIList<T>.FormatItemDelegate format_item_delegate) {
             return ToString(join_string, empty_string, format_item_delegate, IncludeInToString);
         }
         /// <summary>
         /// Only included items count. If none pass the filter the result is empty_string, and the
         /// separator goes only between included items.
         /// </summary>
-        public virtual string ToString(string join_string, string empty_string, ElleNix<T>.FormatItemDelegate format_item_delegate, ElleNix<T>.IncludeItemDelegate include_item_delegate) {
+        public virtual string ToString(string join_string, string empty_string, TIList<T>.FormatItemDelegate format_item_delegate, TIList<T>.IncludeItemDelegate include_item_delegate) {
             bool first = true;
             TIStringBuilder Return = new TIStringBuilder();
             for (int count = 0; count < Count; count++) {
@@ -226,7 +226,7 @@ namespace CALTERIX {
             Add((T)(item));
         }
 
-        //Should be used by all derived lists (inheriting from ElleNix), and not altered:
+        //Should be used by all derived lists (inheriting from TIList), and not altered:
         protected virtual bool IncludeInToString(int index) { return true; }
         protected virtual string EmptyString() {
             return "<empty>";
@@ -237,7 +237,7 @@ namespace CALTERIX {
         protected virtual void After_Clone(CloneMode mode, IList<T> clone) { }
     }
 
-    public class StringList : ElleNix<string> {
+    public class StringList : TIList<string> {
         public StringList() : base() { }
         public StringList(params object[] objects) : base() {
             AddRange(objects);
