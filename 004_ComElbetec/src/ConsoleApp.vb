@@ -90,7 +90,7 @@ Public Class ConsoleApp
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Shared ReadOnly Property [Is_True] As Boolean
+    Public Shared ReadOnly Property Is_Console_App As Boolean
         Get
             ' Fixed when the type is first used, and not recomputed.
             Return _Is_Console_App

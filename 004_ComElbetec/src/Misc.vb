@@ -179,7 +179,7 @@ Public Class MiscUtils
 
     Public Shared Function Concat_Stack_Traces(ByVal ex As Exception) As String
         ' Used when StackTrace is empty, as for an exception that was created but never thrown.
-        Const INDENTED_STACK_TRACE As String = "<No Stack Trace>"
+        Const NO_STACK_TRACE As String = "<No Stack Trace>"
 
         Dim SB As New System.Text.StringBuilder
         Dim Msg_Prefix As String = ""
@@ -189,7 +189,7 @@ Public Class MiscUtils
         ' the next "--- ", the one after "------ ".
         Do
             SB.Append(Msg_Prefix & " " & ex.Message & Environment.NewLine)
-            Dim ST As String = If(String.IsNullOrEmpty(ex.StackTrace), INDENTED_STACK_TRACE, ex.StackTrace)
+            Dim ST As String = If(String.IsNullOrEmpty(ex.StackTrace), NO_STACK_TRACE, ex.StackTrace)
             SB.Append(StringUtils.Indent(ST, Trace_Prefix & " ") & Environment.NewLine)
             Msg_Prefix &= "---"
             Trace_Prefix &= "   "
@@ -243,8 +243,7 @@ Public Class MiscUtils
             Dim Stack_Trace As New Diagnostics.StackTrace
             Dim Stack As Diagnostics.StackFrame = Stack_Trace.GetFrame(Stack_Frame_Index)
             Dim Method As Reflection.MethodBase = Stack.GetMethod
-            Dim Type As Type = Method.ReflectedType
-            Return Type
+            Return Method.ReflectedType
         Catch ex As Exception
             ' A frame index past the end of the stack ends here as an ApplicationException
             ' wrapping the original error; constructor frames are fine.

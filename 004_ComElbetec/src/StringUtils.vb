@@ -180,15 +180,15 @@ Friend Class StringUtils
 
     Shared Function To_Hex_String_Builder(ByVal Byte_Array() As Byte) As Text.StringBuilder
         Dim SB As New Text.StringBuilder()
-        Dim I_Am_Doomed As String
+        Dim Hex_Digits As String
 
         For Each Byte_Val As Byte In Byte_Array
-            I_Am_Doomed = Byte_Val.ToString("x")
+            Hex_Digits = Byte_Val.ToString("x")
 
             ' The "x" format drops leading zeros, so pad to two digits. Example: 10 becomes "a"
             ' and is written "0a". Output is lowercase.
-            If I_Am_Doomed.Length = 1 Then SB.Append("0")
-            SB.Append(I_Am_Doomed)
+            If Hex_Digits.Length = 1 Then SB.Append("0")
+            SB.Append(Hex_Digits)
         Next
 
         Return SB
@@ -199,12 +199,10 @@ Friend Class StringUtils
         Dim MD5CSP As New System.Security.Cryptography.MD5CryptoServiceProvider
         Dim Input_Bytes() As Byte = To_Byte_Array(Input_String)
         Dim Output_Bytes() As Byte
-        Dim Digest As String
 
         Output_Bytes = MD5CSP.ComputeHash(Input_Bytes)
-        Digest = To_Hex_String(Output_Bytes)
 
-        Return Digest
+        Return To_Hex_String(Output_Bytes)
     End Function
 
     Shared Function MD5Sum(ByVal sb As Text.StringBuilder) As String

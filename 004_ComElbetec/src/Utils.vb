@@ -465,8 +465,7 @@ Public Class UrlBuilder
 	End Function
 
 	Public Shared Function Decode(ByVal obj As Object) As String
-		Dim Out As String = HttpUtility.UrlDecode(obj.ToString)
-		Return Out
+		Return HttpUtility.UrlDecode(obj.ToString)
 	End Function
 
 	Public Sub Add_Query(ByVal Key As String, ByVal Value As Object)
