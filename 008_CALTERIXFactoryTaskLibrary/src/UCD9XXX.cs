@@ -103,10 +103,10 @@ namespace CALTERIX.Factory.TaskLibrary
         {
             Me.Log("Validating against configuration file: " + config_file_name);
 
-            ProjectData configuratoin_file = null;
-            configuratoin_file = ProjectData.Restore(config_file_name);
+            ProjectData configuration_file = null;
+            configuration_file = ProjectData.Restore(config_file_name);
 
-            ProjectData.DeviceData data = Load_Device_Data(current_device, is_same_partID, is_same_address, specified_address, configuratoin_file);
+            ProjectData.DeviceData data = Load_Device_Data(current_device, is_same_partID, is_same_address, specified_address, configuration_file);
             if (data == null)
             {
                 throw new FactoryScriptErrorException("The project file did not have an entry for a device with part ID " + current_device.Part_ID);
@@ -484,12 +484,12 @@ namespace CALTERIX.Factory.TaskLibrary
         {
             // Each rail uses its own VOUT_MARGIN_HIGH, VOUT_MARGIN_LOW and VOUT_COMMAND as set
             // point 1, set point 2 and nominal. A failing rail throws and ends the loop.
-            for (int phase = 0; phase < Me.Device.Num_Outputs; phase++)
+            for (int rail_i = 0; rail_i < Me.Device.Num_Outputs; rail_i++)
             {
-                UCD92XX_Calibrate_Vout_Rail(phase + 1,
-                                             Me.Device.Commands.VOUT_MARGIN_HIGH(phase).Latest.Value, 
-                                             Me.Device.Commands.VOUT_MARGIN_LOW(phase).Latest.Value,
-                                             Me.Device.Commands.VOUT_COMMAND(phase).Latest.Value,
+                UCD92XX_Calibrate_Vout_Rail(rail_i + 1,
+                                             Me.Device.Commands.VOUT_MARGIN_HIGH(rail_i).Latest.Value, 
+                                             Me.Device.Commands.VOUT_MARGIN_LOW(rail_i).Latest.Value,
+                                             Me.Device.Commands.VOUT_COMMAND(rail_i).Latest.Value,
                                              percent_pass, 
                                              percent_quit, 
                                              max_calibration_tries, 
@@ -1026,12 +1026,12 @@ namespace CALTERIX.Factory.TaskLibrary
 
         private static double UCD92XX_Read_Average_Device_Iout(int page_i, int phase_i, int num_of_pmbus_reads, PMBusDevice device)
         {
-            var markish_iout_values = new double[num_of_pmbus_reads];
-            for (int i = 0; i < markish_iout_values.Length; i++)
+            var pmbus_iout_values = new double[num_of_pmbus_reads];
+            for (int i = 0; i < pmbus_iout_values.Length; i++)
             {
-                markish_iout_values[i] = device.Commands.READ_IOUT(page_i, phase_i).Immediate.Value;
+                pmbus_iout_values[i] = device.Commands.READ_IOUT(page_i, phase_i).Immediate.Value;
             }
-            return Me.Math.Average(num_of_pmbus_reads >= 3, markish_iout_values);
+            return Me.Math.Average(num_of_pmbus_reads >= 3, pmbus_iout_values);
         }
 
         /// <summary>
@@ -1102,14 +1102,14 @@ namespace CALTERIX.Factory.TaskLibrary
             var instrumentation = Me.Instruments;
 
             /* Configurate Iout Load Current (90%) & UCD9240 */
-            double half_of_max_phase_current = 0.1 * max_phase_current;
-            // half_of_max_phase_current is 10 % and max_current is 90 % of max_phase_current. With
+            double low_current = 0.1 * max_phase_current;
+            // low_current is 10 % and max_current is 90 % of max_phase_current. With
             // 16 A these are 1.6 A and 14.4 A. The confirmation checks below use 50 % and 100 % (8
             // A and 16 A).
             double max_current = 0.9 * max_phase_current;
             if (instrumented)
             {
-                instrumentation.Configure_Load(half_of_max_phase_current, max_current, page_index + 1, rise_time, fall_time);
+                instrumentation.Configure_Load(low_current, max_current, page_index + 1, rise_time, fall_time);
                 double load_voltage = 0.32;
                 instrumentation.Configure_Load_Voltage(page_index + 1, load_voltage, false, true);
             }
@@ -1165,9 +1165,9 @@ namespace CALTERIX.Factory.TaskLibrary
                 Me.Log("original iout cal gain: " + iout_cal_gain);
 
                 instrumentation.Set_Load_Current_Mode(true);
-                instrumentation.Set_Load_Current(true, half_of_max_phase_current, instrumented, Set_Load_Current_Message(half_of_max_phase_current));
+                instrumentation.Set_Load_Current(true, low_current, instrumented, Set_Load_Current_Message(low_current));
                 double rail1_phase1_dV_measure_0, rail1_phase1_dV_pmbus_0;
-                UCD9240_Read_Average_Measured_And_Device_Current(page_index, phase_i, num_of_pmbus_reads, num_of_meter_reads, instrumented, instrumentation, half_of_max_phase_current, device, out rail1_phase1_dV_pmbus_0, out rail1_phase1_dV_measure_0);
+                UCD9240_Read_Average_Measured_And_Device_Current(page_index, phase_i, num_of_pmbus_reads, num_of_meter_reads, instrumented, instrumentation, low_current, device, out rail1_phase1_dV_pmbus_0, out rail1_phase1_dV_measure_0);
 
                 /* new iout cal offset New_CAL_OFFSET = Avg_CAL_OFFSET - dV  
                  * dV = (UCD dV) - (meter dV)
@@ -1189,9 +1189,9 @@ namespace CALTERIX.Factory.TaskLibrary
 
                     /* Min/Low Vout setpoint*/
                     instrumentation.Set_Load_Current_Mode(true);
-                    instrumentation.Set_Load_Current(true, half_of_max_phase_current, instrumented, Set_Load_Current_Message(half_of_max_phase_current));
+                    instrumentation.Set_Load_Current(true, low_current, instrumented, Set_Load_Current_Message(low_current));
                     double rail1_phase1_V1meter, rail1_phase1_V1pmbus;
-                    UCD9240_Read_Average_Measured_And_Device_Current(page_index, phase_i, num_of_pmbus_reads, num_of_meter_reads, instrumented, instrumentation, half_of_max_phase_current, device, out rail1_phase1_V1pmbus, out rail1_phase1_V1meter);
+                    UCD9240_Read_Average_Measured_And_Device_Current(page_index, phase_i, num_of_pmbus_reads, num_of_meter_reads, instrumented, instrumentation, low_current, device, out rail1_phase1_V1pmbus, out rail1_phase1_V1meter);
 
                     UCD92XX_Check_Status(page_index);
 
@@ -1220,9 +1220,9 @@ namespace CALTERIX.Factory.TaskLibrary
                     
                     // set to medium current
                     instrumentation.Set_Load_Current_Mode(true);
-                    instrumentation.Set_Load_Current(true, half_of_max_phase_current, instrumented, Set_Load_Current_Message(half_of_max_phase_current));
+                    instrumentation.Set_Load_Current(true, low_current, instrumented, Set_Load_Current_Message(low_current));
                     double rail1_phase1_dV_measure_1, rail1_phase1_dV_pmbus_1;
-                    UCD9240_Read_Average_Measured_And_Device_Current(page_index, phase_i, num_of_pmbus_reads, num_of_meter_reads, instrumented, instrumentation, half_of_max_phase_current, device, out rail1_phase1_dV_pmbus_1, out rail1_phase1_dV_measure_1);
+                    UCD9240_Read_Average_Measured_And_Device_Current(page_index, phase_i, num_of_pmbus_reads, num_of_meter_reads, instrumented, instrumentation, low_current, device, out rail1_phase1_dV_pmbus_1, out rail1_phase1_dV_measure_1);
                     UCD92XX_Check_Status(page_index);
 
                     double old_iout_offset_cal = device.Commands.IOUT_CAL_OFFSET(page_index, phase_i).Latest.Value;
@@ -1357,7 +1357,7 @@ namespace CALTERIX.Factory.TaskLibrary
 
 
                 /* Min/Low Vout setpoint*/
-                double low_output_current_lo = Get_Load_Low_Setpoint_Message(measurement_method, current_sense_resistor);
+                double low_output_current_lo = Get_Load_Low_Setpoint_Current(measurement_method, current_sense_resistor);
 
                 // The load current comes from the operator's entry. This method reads no
                 // instrument for current; only the sensed value comes from PMBus.
@@ -1393,7 +1393,7 @@ namespace CALTERIX.Factory.TaskLibrary
                     Me.Log("Setpoint: " + low_output_current_lo + " A, Sensed output: " + low_current_pmbus_result + " A, Measured output: " + low_current_measurement + " A, Difference: " + (low_current_pmbus_result - low_current_measurement) + " A");
                     
                     UCD92XX_Check_Status(page_index);
-                    high_output_current_lo = Get_Load_High_Setpoint_Message(measurement_method, current_sense_resistor);
+                    high_output_current_lo = Get_Load_High_Setpoint_Current(measurement_method, current_sense_resistor);
                     double high_current_measurement, high_current_pmbus_result;
 
                     high_current_measurement = high_output_current_lo;
@@ -1417,7 +1417,7 @@ namespace CALTERIX.Factory.TaskLibrary
                      * Second calibration iteration
                      */
                     // set to low current again
-                    low_output_current_lo = Get_Load_Low_Setpoint_Message(measurement_method, current_sense_resistor);
+                    low_output_current_lo = Get_Load_Low_Setpoint_Current(measurement_method, current_sense_resistor);
                     double low_current_pmbus_offset, low_current_measurement_gain;
                     low_current_measurement_gain = low_output_current_lo;
                     low_current_pmbus_offset = UCD92XX_Read_Average_Device_Iout(page_index, phase_i, num_of_pmbus_reads, device);
@@ -1492,7 +1492,7 @@ namespace CALTERIX.Factory.TaskLibrary
         /// current_sense_resistor: 0.01 V across 0.005 Ω gives 2 A. A resistance of 0 gives
         /// infinity, or NaN for a 0 V entry. Cancel throws FactoryScriptCancelledException.
         /// </summary>
-        private static double Get_Load_Low_Setpoint_Message(MeasurementMethod measurement_method, double current_sense_resistor)
+        private static double Get_Load_Low_Setpoint_Current(MeasurementMethod measurement_method, double current_sense_resistor)
         {
             string message = String.Empty;
             if (measurement_method == MeasurementMethod.Ammeter)
@@ -1520,7 +1520,7 @@ namespace CALTERIX.Factory.TaskLibrary
         /// Same conversion as the low setpoint: volts over ohms with the resistor method, amps as
         /// entered with the ammeter.
         /// </summary>
-        private static double Get_Load_High_Setpoint_Message(MeasurementMethod measurement_method, double current_sense_resistor)
+        private static double Get_Load_High_Setpoint_Current(MeasurementMethod measurement_method, double current_sense_resistor)
         {
             string message = String.Empty;
             if (measurement_method == MeasurementMethod.Ammeter)
@@ -1567,7 +1567,7 @@ namespace CALTERIX.Factory.TaskLibrary
                     // The cast keeps only the low 8 bits of pmbus_address. Any exception, a NACK
                     // or otherwise, counts as a failed attempt, and the next attempt runs at once
                     // with no delay.
-                    CALTERIX.SAA.SMBusAdapter.Adapter.Send_Byte((byte)pmbus_address, (byte)0xFD);
+                    CALTERIX.SAA.SMBusAdapter.Adapter.Send_Byte((byte)pmbus_address, 0xFD);
 
                     Me.Log("ENABLE_ROM @ address " +
                            pmbus_address +
@@ -2477,7 +2477,7 @@ namespace CALTERIX.Factory.TaskLibrary
             // done.
             for (int phase_i = 0; phase_i < number_of_phases; phase_i++)
             {
-                UCD92XX_Calibrate_Iout_Page_Phase(rail_i, (byte)phase_i, max_phase_current_A,
+                UCD92XX_Calibrate_Iout_Page_Phase(rail_i, phase_i, max_phase_current_A,
                                                   num_of_pmbus_reads, num_of_meter_reads, max_calibration_tries,
                                                   rise_time_A_per_uS, fall_time_A_per_uS,
                                                   percent_pass, percent_quit,
@@ -2556,7 +2556,7 @@ namespace CALTERIX.Factory.TaskLibrary
             {
                 // The Low_High method takes currents from operator entries, so this meter read
                 // count is not used there.
-                UCD92XX_Calibrate_Iout_Page_Phase_Low_High(rail_i, (byte)phase_i,
+                UCD92XX_Calibrate_Iout_Page_Phase_Low_High(rail_i, phase_i,
                                                   num_of_pmbus_reads, 1/*meter_times*/, max_calibration_tries,
                                                   percent_pass, percent_quit,
                                                   highest_accuracy_in_max_tries,
@@ -2750,18 +2750,18 @@ namespace CALTERIX.Factory.TaskLibrary
         /// </summary>
         private static void alter_vout_limit_high(int page, double voltage, double fault_percent, double warn_percent)
         {
-            double faultd_percent_p_1 = 1 + fault_percent / 100;
-            double faultd_percent_p_2 = 1 + warn_percent / 100;
+            double fault_factor = 1 + fault_percent / 100;
+            double warn_factor = 1 + warn_percent / 100;
 
             PMBusDevice dev = Me.Device;
 
-            double localVar1 = voltage * faultd_percent_p_1;
-            dev.Commands.VOUT_OV_FAULT_LIMIT(page).Write_Force(localVar1);
-            Me.Log("Altered OVFault = " + localVar1 + " V");
+            double ov_fault_limit_V = voltage * fault_factor;
+            dev.Commands.VOUT_OV_FAULT_LIMIT(page).Write_Force(ov_fault_limit_V);
+            Me.Log("Altered OVFault = " + ov_fault_limit_V + " V");
 
-            double localVar2 = voltage * faultd_percent_p_2;
-            dev.Commands.VOUT_OV_WARN_LIMIT(page).Write_Force(localVar2);
-            Me.Log("Altered OVWarn  = " + localVar2 + " V");
+            double ov_warn_limit_V = voltage * warn_factor;
+            dev.Commands.VOUT_OV_WARN_LIMIT(page).Write_Force(ov_warn_limit_V);
+            Me.Log("Altered OVWarn  = " + ov_warn_limit_V + " V");
         }
 
         /// <summary>
@@ -2769,18 +2769,18 @@ namespace CALTERIX.Factory.TaskLibrary
         /// </summary>
         private static void alter_vout_limit_low(int page, double voltage, double fault_percent, double warn_percent)
         {
-            double faultd_percent_m_1 = 1 - fault_percent / 100;
-            double faultd_percent_m_2 = 1 - warn_percent / 100;
+            double fault_factor = 1 - fault_percent / 100;
+            double warn_factor = 1 - warn_percent / 100;
 
             PMBusDevice dev = Me.Device;
 
-            double localVar1 = voltage * faultd_percent_m_1;
-            dev.Commands.VOUT_UV_FAULT_LIMIT(page).Write_Force(localVar1);
-            Me.Log("Altered UVFault = " + localVar1 + " V");
+            double uv_fault_limit_V = voltage * fault_factor;
+            dev.Commands.VOUT_UV_FAULT_LIMIT(page).Write_Force(uv_fault_limit_V);
+            Me.Log("Altered UVFault = " + uv_fault_limit_V + " V");
 
-            double localVar2 = voltage * faultd_percent_m_2;
-            dev.Commands.VOUT_UV_WARN_LIMIT(page).Write_Force(localVar2);
-            Me.Log("Altered UVWarn  = " + localVar2 + " V");
+            double uv_warn_limit_V = voltage * warn_factor;
+            dev.Commands.VOUT_UV_WARN_LIMIT(page).Write_Force(uv_warn_limit_V);
+            Me.Log("Altered UVWarn  = " + uv_warn_limit_V + " V");
         }
 
         private static void Check_Page_Enabled(int page_index, PMBusDevice device)
