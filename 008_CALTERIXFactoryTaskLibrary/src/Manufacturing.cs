@@ -450,14 +450,14 @@ namespace CALTERIX.Factory.TaskLibrary {
                 options.Write_Mode = ProjectDataParameterImport.WriteMode.Current_Configuration_Not_in_ROM;
                 // The device is told about the import before writing so it does not need a reset
                 // afterwards.
-                options.Device.OnConfigImported(null, store_to_flash, null);//TIDPSW-2148: Avoid having to reset later.
+                options.Device.OnConfigImported(null, store_to_flash, null);
 
                 // For these part families OPERATION is left out of the write, and for UCD92XX
                 // firmware 5.7.0 or older the device reset after writing is also skipped.
                 if (Current_Factory_Device.Part.Is_UCD92XX || Current_Factory_Device.Part.Is_UCD90XX) {
                     // Operation set to immediate in project file, results in RAM break
                     options.Skip_OPERATION = true;
-                    // TIDPSW-2178: results in RAM checksum fail
+                    // results in RAM checksum fail
                     options.Dont_Perform_Device_Reset = (Current_Factory_Device.Part.Is_UCD92XX && (Current_Factory_Device.Firmware.Version <= new Version(5, 7, 0)));
                     options.Restore_Configuration_Snapshot = false;
                 }
@@ -1925,7 +1925,7 @@ namespace CALTERIX.Factory.TaskLibrary {
                     device_data = proj_data.Find(current_device.Part_ID, current_device.Address);
                 }
             }
-            else if (is_same_address) { // TIDPSW-2031
+            else if (is_same_address) {
                 device_data = proj_data.Find(current_device.Address);
             }
             else {
