@@ -7,8 +7,8 @@ namespace Com.Elbetec {
         public IEmailPrefs Prefs;
         private Logger Log = new Logger();
 
-        [DefaultValue("Your default mail program")]
-        public string Default_Client_Label = "Your default mail program";
+        [DefaultValue(DEFAULT_DEFAULT_CLIENT_LABEL)]
+        public string Default_Client_Label = DEFAULT_DEFAULT_CLIENT_LABEL;
         [DefaultValue(true)]
         public bool Append_Current_To_Default_Label = true;
 

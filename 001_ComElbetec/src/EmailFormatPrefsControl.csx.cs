@@ -60,7 +60,7 @@ namespace Com.Elbetec
 			}
 		}
 		
-		private void EmailClientPrefsControl_Load(System.Object sender, System.EventArgs e)
+		private void EmailFormatPrefsControl_Load(System.Object sender, System.EventArgs e)
 		{
 			Loading_Control = true;
 			// The designer never sets Prefs, so this is skipped there. At run time Prefs must be
@@ -157,7 +157,7 @@ namespace Com.Elbetec
 			this.Size = new Size(238, 76);
 			this.ResumeLayout(false);
 			
-			this.Load += new System.EventHandler(this.EmailClientPrefsControl_Load);
+			this.Load += new System.EventHandler(this.EmailFormatPrefsControl_Load);
 			this.FormatDefault.CheckedChanged += new System.EventHandler(this.CheckedChanged);
 			this.FormatHTML.CheckedChanged += new System.EventHandler(this.CheckedChanged);
 			this.FormatText.CheckedChanged += new System.EventHandler(this.CheckedChanged);
