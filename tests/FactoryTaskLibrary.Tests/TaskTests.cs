@@ -272,7 +272,7 @@ namespace FactoryTaskLibrary.Tests
         }
 
         [Fact]
-        public void Priovex_dual_adapter_flash_and_typed_serial()
+        public void Prirovex_dual_adapter_flash_and_typed_serial()
         {
             var second = SimulatedBus.Attach(PartID.UCD9240, 89);
             Adapter(1);
