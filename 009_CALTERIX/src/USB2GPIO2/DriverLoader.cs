@@ -31,11 +31,11 @@ namespace CALTERIX.USB2GPIO2 {
 
 			// The DLL must match the process bitness: an 8-byte pointer means a 64-bit process
 			// needs the 64-bit build.
-			bool isunsafe = IntPtr.Size == 8;
+			bool is64BitProcess = IntPtr.Size == 8;
 			string dllpath = Path.Combine(moduletempdir, "USB2GPIOv2.dll");
 			byte[] dllbytes;
 
-			if (isunsafe) {
+			if (is64BitProcess) {
 				dllbytes = SAA.Properties.Resources.USB2GPIOv264;
 			} else {
 				dllbytes = SAA.Properties.Resources.USB2GPIOv232;

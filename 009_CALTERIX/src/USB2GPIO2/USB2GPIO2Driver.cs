@@ -800,9 +800,9 @@ namespace CALTERIX.SAA
             }
         }
 
-        private Int32 Data_Resistor_Translate(SMBusAdapter.ResistorValue alert)
+        private Int32 Data_Resistor_Translate(SMBusAdapter.ResistorValue value)
         {
-            switch (alert)
+            switch (value)
             {
                 case SMBusAdapter.ResistorValue.OpenDrain:
                     return (Int32)SDAResistorValue.OpenDrain;
@@ -812,13 +812,13 @@ namespace CALTERIX.SAA
                     return (Int32)SDAResistorValue.Ohm688R;
                 case SMBusAdapter.ResistorValue.Ohm1k:
                     return (Int32)SDAResistorValue.Ohm1k;
-                default: throw new Exception("Not supported for Alert resistor (" + alert);
+                default: throw new Exception("Not supported for Alert resistor (" + value);
             }
         }
 
-        private Int32 Clock_Resistor_Translate(SMBusAdapter.ResistorValue alert)
+        private Int32 Clock_Resistor_Translate(SMBusAdapter.ResistorValue value)
         {
-            switch (alert)
+            switch (value)
             {
                 case SMBusAdapter.ResistorValue.OpenDrain:
                     return (Int32)SCLResistorValue.OpenDrain;
@@ -828,7 +828,7 @@ namespace CALTERIX.SAA
                     return (Int32)SCLResistorValue.Ohm688R;
                 case SMBusAdapter.ResistorValue.Ohm1k:
                     return (Int32)SCLResistorValue.Ohm1k;
-                default: throw new Exception("Not supported for Alert resistor (" + alert);
+                default: throw new Exception("Not supported for Alert resistor (" + value);
             }
         }
 
