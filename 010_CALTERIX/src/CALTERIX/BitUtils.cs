@@ -543,8 +543,7 @@ namespace CALTERIX
             // a full byte is a plain signed byte
             if (hi_bit_index == 7 && lo_bit_index == 0)
             {
-                sbyte result = (sbyte)full_byte;
-                return result;
+                return (sbyte)full_byte;
             }
             else
             {
@@ -580,9 +579,9 @@ namespace CALTERIX
             {
                 if (BitUtils.Extract_From_Block(bytes, i) == 1)
                 {
-                    int bit_challenger = i - lo_bit_index;
+                    int bit_offset = i - lo_bit_index;
                     // Each bit weight is cast to long, so every weight of a 64-bit field fits.
-                    sum += ((bit_challenger == 0) ? 1 : (long)Math.Pow(2, bit_challenger));
+                    sum += ((bit_offset == 0) ? 1 : (long)Math.Pow(2, bit_offset));
                 }
             }
             if (BitUtils.Extract_From_Block(bytes, hi_bit_index) == 1)
@@ -698,8 +697,8 @@ namespace CALTERIX
             {
                 if (BitUtils.Extract_From_Block(bytes, i) == 1)
                 {
-                    int bit_challenger = i - lo_bit_index;
-                    sum += (UInt64)((bit_challenger == 0) ? 1 : (UInt64)Math.Pow(2, bit_challenger));
+                    int bit_offset = i - lo_bit_index;
+                    sum += ((bit_offset == 0) ? 1 : (UInt64)Math.Pow(2, bit_offset));
                 }
             }
 
@@ -755,8 +754,8 @@ namespace CALTERIX
             {
                 if (BitUtils.Extract_From_Block(value_bytes, i) == 1)
                 {
-                    UInt64 bit_challenger = (UInt64)(i - lo_bit_index);
-                    sum += (UInt64)((bit_challenger == 0) ? 1 : (UInt64)Math.Pow(2, bit_challenger));
+                    UInt64 bit_offset = (UInt64)(i - lo_bit_index);
+                    sum += ((bit_offset == 0) ? 1 : (UInt64)Math.Pow(2, bit_offset));
                 }
             }
 
@@ -777,8 +776,7 @@ namespace CALTERIX
             // Bit indexes count from the low bit of the last byte, so byte 0 holds the highest
             // bits of the block.
             BlockBit bb = new BlockBit(bytes.Length, bit_index);
-            byte bit = Convert.ToByte((bytes[bb.Block] & Gen_Mask(bb.Bit)) >> bb.Bit);
-            return bit;
+            return Convert.ToByte((bytes[bb.Block] & Gen_Mask(bb.Bit)) >> bb.Bit);
         }
 
         public static void Insert_Into_Block(byte[] bytes, int bit_index, byte bit)
@@ -1715,7 +1713,7 @@ namespace CALTERIX
         {
             // This is the highest valid bit index, not a bit count. A 2 byte block allows 15.
             // Negative indexes are not checked.
-            int block_length_bits = (int)((block_length * 8) - 1);
+            int block_length_bits = (block_length * 8) - 1;
 
             if (hi_bit_index > block_length_bits)
             {

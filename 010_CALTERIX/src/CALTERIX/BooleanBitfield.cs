@@ -36,7 +36,7 @@ namespace CALTERIX {
       foreach(FieldInfo fi in t.GetFields())
         if (fi.FieldType == typeof(Boolean)) {
           // see if field has the required attribute
-          object [] objs = (object [])fi.GetCustomAttributes(typeof(BitAttribute), false);
+          object [] objs = fi.GetCustomAttributes(typeof(BitAttribute), false);
           if (objs.Length > 0) {
             BitAttribute a = (BitAttribute) objs[0];
             // If field is true, set the approriate bit.

@@ -1551,7 +1551,7 @@ namespace CALTERIX
         {
             private bool Next_Line_Has_Address = true;
 
-            private const string Hexe = @"[A-Fa-f0-9]+";
+            private const string Hex_Digits = @"[A-Fa-f0-9]+";
 
             public override void Parse(string line, int line_num, ReadCache read_cache)
             {
@@ -1592,7 +1592,7 @@ namespace CALTERIX
                 else
                 {
                     // normal data row, just 32 bytes (a data physical row)
-                    Match m = Regex.Match(line, Hexe);
+                    Match m = Regex.Match(line, Hex_Digits);
 
                     if (!m.Success)
                         throw new Exception("did not find expected hex data");
@@ -1610,7 +1610,7 @@ namespace CALTERIX
         // note that this one is "%41600800..." and NOT "%4166080A...". The other one is non-broken and should work with SREC. This is probably a legacy thing.
         public class TektronixExtendedBrokenParser : Parser
         {
-            private const string Hexe = @"[A-Fa-f0-9]";
+            private const string Hex_Digits = @"[A-Fa-f0-9]";
 
             public override void Parse(string line, int line_num, ReadCache read_cache)
             {

@@ -18,16 +18,16 @@ public class ReflectionUtils
 		TIStringBuilder output = new TIStringBuilder();
 		object[] assemblyVersionInfos = null;
 
-		TIDictionary<string,Assembly> law = new TIDictionary<string,Assembly>();
+		TIDictionary<string,Assembly> assemblies_by_name = new TIDictionary<string,Assembly>();
 		// Keyed by full name, so the same assembly loaded twice appears once.
-		foreach (Assembly asm in AppDomain.CurrentDomain.GetAssemblies()) law[asm.FullName] = asm;
-		string[] keys = new string[law.Keys.Count];
-		law.Keys.CopyTo(keys, 0);
+		foreach (Assembly asm in AppDomain.CurrentDomain.GetAssemblies()) assemblies_by_name[asm.FullName] = asm;
+		string[] keys = new string[assemblies_by_name.Keys.Count];
+		assemblies_by_name.Keys.CopyTo(keys, 0);
 		// Ordinal sort on full name gives a stable listing order between runs.
 		Array.Sort(keys);
 		foreach (string key in keys)
 			{
-			Assembly asm = law[key];
+			Assembly asm = assemblies_by_name[key];
 			output.AppendLine(asm.GetName().Name);
 
 			output.AppendLine("   Version: " + asm.GetName().Version);
@@ -303,7 +303,7 @@ public class SortItemList<T> : TIList<SortItem>
 
 		this.Sort();
 		// The cast throws if a SortItem holding another type was added through the base list.
-		for (i=0; i<this.Count; i++) ret[i] = (T) ((SortItem) this[i]).Item;
+		for (i=0; i<this.Count; i++) ret[i] = (T) this[i].Item;
 
 		return ret;
 		}

@@ -66,7 +66,7 @@ namespace CALTERIX {
         public IList<T> Clone(CloneMode mode) {
             IList<T> Return = (IList<T>)Activator.CreateInstance(this.GetType(), true);
             foreach (T item in this) {
-                if (mode == CloneMode.Shallow) Return.Add((T)item);
+                if (mode == CloneMode.Shallow) Return.Add(item);
                 else Return.Add(TIUtils.Clone<T>(CloneMode.Deep, item));
             }
             After_Clone(mode, Return);
@@ -142,7 +142,7 @@ namespace CALTERIX {
             return ToString(join_string, empty_string, ToItemHTML);
         }
         public virtual string ToItemString(int index) {
-            return Convert.ToString((object)this[index]);
+            return Convert.ToString(this[index]);
         }
         public virtual string ToItemHTML(int index) {
             // This reuses the plain text unescaped, so a derived list must override it when items

@@ -74,7 +74,7 @@ public class UInt32AddressRange {
         Start_Address = start_address;
         // Unchecked UInt32 arithmetic. Start 0x100 with size 0x10 gives an end of 0x10F. A size of
         // 0 wraps the end to start - 1.
-        End_Address = (UInt32) (start_address + size - 1);
+        End_Address = start_address + size - 1;
     }
 
     public void Set_From_Range (UInt32 start_address, UInt32 end_address) {

@@ -62,7 +62,7 @@ public class XmlEasySerializerContainer <T> : IEasySerializerContainer
     }
 
     public void New_Or_Restore (string filename) {
-        DB = (T) Serializer.New_Or_Restore (filename);
+        DB = Serializer.New_Or_Restore (filename);
     }
 
     /// <summary>
@@ -125,7 +125,7 @@ public class XmlEasySerializerContainer <T> : IEasySerializerContainer
     /// </summary>
     public void Restore (string filename) {
         // A missing file throws here, unlike New_Or_Restore.
-        DB = (T) Serializer.Restore (filename);
+        DB = Serializer.Restore (filename);
     }
 
     /// <summary>

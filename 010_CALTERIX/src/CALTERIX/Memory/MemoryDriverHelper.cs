@@ -223,11 +223,11 @@ namespace CALTERIX.Memory {
 				else {
 					if (mode == Mode.Write) {
 						Write_Byte(address, data[start_i]);
-						Write_Byte((UInt32) (address + 1), data[start_i + 1]);
+						Write_Byte(address + 1, data[start_i + 1]);
 					}
 					else {
 						Do_Read_Byte(address);
-						Do_Read_Byte((UInt32) (address + 1));
+						Do_Read_Byte(address + 1);
 					}
 				}
 			}
@@ -235,13 +235,13 @@ namespace CALTERIX.Memory {
 			else if (length == 3) {
 				if (mode == Mode.Write) {
 					Write_Byte(address, data[start_i]);
-					Write_Byte((UInt32) (address + 1), data[start_i + 1]);
-					Write_Byte((UInt32) (address + 2), data[start_i + 2]);
+					Write_Byte(address + 1, data[start_i + 1]);
+					Write_Byte(address + 2, data[start_i + 2]);
 				}
 				else {
 					Do_Read_Byte(address);
-					Do_Read_Byte((UInt32) (address + 1));
-					Do_Read_Byte((UInt32) (address + 2));
+					Do_Read_Byte(address + 1);
+					Do_Read_Byte(address + 2);
 				}
 			}
 			else if (length == 8) {
@@ -282,24 +282,24 @@ namespace CALTERIX.Memory {
 						else
 							Do_Read_16_Bytes(address);
 						if (length > 16)
-							Read_Or_Write(mode, (UInt32) (address + 16), data, start_i + 16, length - 16);
+							Read_Or_Write(mode, address + 16, data, start_i + 16, length - 16);
 					}
 					else if (length >= 12) {
 						// Lengths 12 to 15 use three 4-byte transfers. A remainder of 1 to 3 bytes
 						// follows the short-length rules above.
-						Read_Or_Write(mode, (UInt32) (address), data, start_i, 4);
-						Read_Or_Write(mode, (UInt32) (address + 4), data, start_i + 4, 4);
-						Read_Or_Write(mode, (UInt32) (address + 8), data, start_i + 8, 4);
+						Read_Or_Write(mode, address, data, start_i, 4);
+						Read_Or_Write(mode, address + 4, data, start_i + 4, 4);
+						Read_Or_Write(mode, address + 8, data, start_i + 8, 4);
 						if (length > 12)
-							Read_Or_Write(mode, (UInt32) (address + 12), data, start_i + 12, length - 12);
+							Read_Or_Write(mode, address + 12, data, start_i + 12, length - 12);
 					}
 					else if (length >= 8) {
 						// Only lengths 9 to 11 reach this branch, because an exact length of 8 is
 						// handled earlier.
 						Read_Or_Write(mode, address, data, start_i, 4);
-						Read_Or_Write(mode, (UInt32) (address + 4), data, start_i + 4, 4);
+						Read_Or_Write(mode, address + 4, data, start_i + 4, 4);
 						if (length > 8)
-							Read_Or_Write(mode, (UInt32) (address + 8), data, start_i + 8, length - 8);
+							Read_Or_Write(mode, address + 8, data, start_i + 8, length - 8);
 					}
 					else if (length >= 4) {
 						if (mode == Mode.Write)
@@ -307,7 +307,7 @@ namespace CALTERIX.Memory {
 						else
 							Do_Read_4_Bytes(address);
 						if (length > 4)
-							Read_Or_Write(mode, (UInt32) (address + 4), data, start_i + 4, length - 4);
+							Read_Or_Write(mode, address + 4, data, start_i + 4, length - 4);
 					}
 					else {
 						// Aligned lengths of 1 to 3 are handled above, so they cannot arrive here.
