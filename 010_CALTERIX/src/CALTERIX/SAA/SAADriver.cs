@@ -227,10 +227,9 @@ namespace CALTERIX.SAA
             get
             {
                 // Firmware of major version 2 or later also counts as needing an upgrade.
-                bool answer = (Adapter.Version == null
+                return (Adapter.Version == null
                     || Adapter.Version < Version_Acceptable
                     || Adapter.Version.Major > 1);
-                return answer;
             }
         }
 
@@ -684,9 +683,9 @@ namespace CALTERIX.SAA
         public SAAStatus Set_Pull_Ups(SMBusAdapter.PullupValues pullups)
         {
             byte[] inBuf = new byte[65]; // all 0
-            inBuf[1] = Convert.ToByte((object)pullups.Data);
-            inBuf[2] = Convert.ToByte((object)pullups.Clock);
-            inBuf[3] = Convert.ToByte((object)pullups.Alert);
+            inBuf[1] = Convert.ToByte(pullups.Data);
+            inBuf[2] = Convert.ToByte(pullups.Clock);
+            inBuf[3] = Convert.ToByte(pullups.Alert);
             return sendAndReceive(inBuf);
         }
 
@@ -1113,9 +1112,8 @@ namespace CALTERIX.SAA
                 Device.DeviceChange -= Device_DeviceChange;
                 Device.Dispose();
             }
-            // The cast through object throws InvalidCastException unless device is a
-            // Win32DeviceSet.
-            this.Device = (Win32DeviceSet)(object)device;
+            // The cast throws InvalidCastException unless device is a Win32DeviceSet.
+            this.Device = (Win32DeviceSet)device;
             this.Device.AddDevice(0, Device.UnallocatedDevices[0]);
             Device.DeviceChange += Device_DeviceChange;
             if (device != null && !string.IsNullOrEmpty(device.Pathname))

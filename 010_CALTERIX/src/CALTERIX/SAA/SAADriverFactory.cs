@@ -16,22 +16,20 @@ namespace CALTERIX.SAA
 
     public IList<IAdapterDriver> Discover(HidDevice[] devices)
     {
-      TIList<IAdapterDriver> elleNix = new TIList<IAdapterDriver>();
+      TIList<IAdapterDriver> adapters = new TIList<IAdapterDriver>();
       // A null device array yields an empty list instead of an exception.
       if (devices != null)
       {
         foreach (HidDevice device in devices)
         {
-          // The literal numbers here repeat HID_VENDOR_ID and HID_PRODUCT_ID, so editing the
-          // constants alone does not change which devices match.
-          if ((int) device.VendorID == 1105 && (int) device.ProductID == 24320)
+          if (device.VendorID == HID_VENDOR_ID && device.ProductID == HID_PRODUCT_ID)
           {
             SAADriver newAdapter = new SAADriver(device);
-            elleNix.Add((IAdapterDriver) newAdapter);
+            adapters.Add(newAdapter);
           }
         }
       }
-      return (IList<IAdapterDriver>) elleNix;
+      return adapters;
     }
   }
 }

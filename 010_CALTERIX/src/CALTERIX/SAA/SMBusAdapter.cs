@@ -1723,7 +1723,7 @@ namespace CALTERIX.SAA {
         try {
           Current_Request = new SAARequest (SAARequestID.SetPullUps, SAADriver.SAAResponseID.setPullUpsResponse, true);
           Current_Request.Set_Written ("Set " + resistor_mask.ToString () + " pullup to " + Format (resistor_value));
-          result = Driver_USB2GPIO.Set_Pull_Ups ((int)mask, value);
+          result = Driver_USB2GPIO.Set_Pull_Ups (mask, value);
           if (result == SAAStatus.Success) OnSettingUpdated (this, Current_Request);
         } finally {
           Release (result);
@@ -1928,7 +1928,7 @@ namespace CALTERIX.SAA {
       /// <summary>
       /// Always false.
       /// </summary>
-      public bool Is_Offline_Psuedo_Adapter { get { var adapter = Adapter; return false; } }
+      public bool Is_Offline_Psuedo_Adapter { get { return false; } }
     }
 
     /// <summary>

@@ -146,8 +146,7 @@ namespace CALTERIX.SAA
     {
       // Carries a one-byte zero payload with the error, so callers copying Data.Bytes get one byte
       // rather than a null.
-      BlockEncodedResult res = new BlockEncodedResult(SAAStatus.SimulatedError, new byte[1]);
-      return res;
+      return new BlockEncodedResult(SAAStatus.SimulatedError, new byte[1]);
     }
     public SAAStatus Block_Write_Block_Read_Process_Call( byte    addr,
                                                           byte    cmd_code, 

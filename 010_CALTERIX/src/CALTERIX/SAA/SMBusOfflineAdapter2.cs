@@ -36,29 +36,26 @@ namespace CALTERIX.SAA
 
         public ByteEncodedResult Read_Byte(byte addr, byte cmd_code)
         {
-            var ret = new ByteEncodedResult()
+            return new ByteEncodedResult()
             {
                 SAA_Status = SAAStatus.SimulatedError
             };
-            return ret;
         }
 
         public WordEncodedResult Read_Word(byte addr, byte cmd_code)
         {
-            var ret = new WordEncodedResult(0x00, 0x00)
+            return new WordEncodedResult(0x00, 0x00)
             {
                 SAA_Status = SAAStatus.SimulatedError
             };
-            return ret;
         }
 
         public BlockEncodedResult Read_Block(byte addr, byte cmd_code)
         {
-            var ret = new BlockEncodedResult()
+            return new BlockEncodedResult()
             {
                 SAA_Status = SAAStatus.SimulatedError
             };
-            return ret;
         }
 
         public LogicLevelResult Get_SMBus_Alert()
@@ -291,7 +288,6 @@ namespace CALTERIX.SAA
                     // The status reported to listeners is always Success, even when the calling
                     // method returns SimulatedError, as the process calls do.
                     args.Status = SAAStatus.Success;
-                    args.Request = (SMBusAdapter.SAARequestID)request.SAA_Request;
                     args.Received = request.Debug_Received;
                     args.Message = request.Debug_Prefix + ": " + args.Status_String;
                     args.SMBus_Data = request.Data;
@@ -299,13 +295,13 @@ namespace CALTERIX.SAA
                     // prefix, status string and received text, each separated by a space.
                     if (request.Debug_Received != "")
                         args.Message += " " + request.Debug_Received;
-                    SMBusAdapter.SAAWithAddressRequest valueWithAddress = request as SMBusAdapter.SAAWithAddressRequest;
+                    SMBusAdapter.SAAWithAddressRequest valueWithAddress = request;
                     if ((valueWithAddress != null))
                     {
                         args.SMBus_Address = valueWithAddress.Address;
                     }
 
-                    SMBusAdapter.SAASMBusRequest smbusValue = request as SMBusAdapter.SAASMBusRequest;
+                    SMBusAdapter.SAASMBusRequest smbusValue = request;
                     if ((smbusValue != null))
                     {
                         args.SMBus_Command = smbusValue.Code;
@@ -320,7 +316,7 @@ namespace CALTERIX.SAA
                     handler(this, args);
                 }
             }
-            catch (Exception ex)
+            catch (Exception)
             {
             }
         }

@@ -43,8 +43,6 @@ namespace CALTERIX.SAA
 
         public IList<IAdapterDriver> Discover()
         {
-            IList<IAdapterDriver> lHidDrivers = new TIList<IAdapterDriver>();
-
             // Discover all HID devices in the system
             Hid.HidDevice[] devices = Hid.HidDeviceFactory.Enumerate();
 
