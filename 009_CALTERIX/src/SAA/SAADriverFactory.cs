@@ -8,8 +8,8 @@ namespace CALTERIX.SAA
     /// </summary>
     public class SAADriverFactory : IAdapterDriverFactory
     {
-        protected const ushort HID_VENDOR_ID = (ushort)1105; //0x0451
-        protected const ushort HID_PRODUCT_ID = (ushort)24320; //0x5F00
+        protected const ushort HID_VENDOR_ID = 1105; //0x0451
+        protected const ushort HID_PRODUCT_ID = 24320; //0x5F00
 
         /// <summary>
         /// When no device matches, an empty list is returned, never null.

@@ -2595,7 +2595,7 @@ namespace CALTERIX.SAA {
 
       public void Set_Written(params byte[] data) {
         Data           = data;
-        Set_Written((object)BitUtils.Format_Hex(data));
+        Set_Written(BitUtils.Format_Hex(data));
       } // Set_Written
 
       public void Set_Written(int length, byte[] data) {

@@ -186,8 +186,7 @@ namespace CALTERIX.SAA
             Nullable<SMBusAdapter.BusMode> mode, bool force)
         {
             // Had_Set_Error is always true, whatever speed, PEC, mode or force is requested.
-            SMBusAdapter.SetMajorResult result = new SMBusAdapter.SetMajorResult() { Had_Set_Error = true };
-            return result;
+            return new SMBusAdapter.SetMajorResult() { Had_Set_Error = true };
         }
 
         public SAAStatus Set_Major_Settings(SMBusAdapter.MajorSettings settings, bool force)
@@ -197,8 +196,7 @@ namespace CALTERIX.SAA
 
         public SMBusAdapter.SetMajorResult Set_UCD_ROM_Settings()
         {
-                SMBusAdapter.SetMajorResult result = new SMBusAdapter.SetMajorResult() { Had_Set_Error = true };
-            return result;
+            return new SMBusAdapter.SetMajorResult() { Had_Set_Error = true };
         }
 
         public SMBusAdapter.SetMajorResult Set_UCD_ROM_Settings(bool never_throw_exceptions)

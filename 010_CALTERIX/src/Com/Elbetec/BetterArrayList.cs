@@ -41,7 +41,7 @@ namespace Com.Elbetec
         public static string[] ToStringArray(System.Collections.ArrayList Array_List)
         {
             // The length is simply Count, so an empty list gives an empty array.
-            var final_list = new string[Array_List.Count - 1 + 1];
+            var final_list = new string[Array_List.Count];
 
             for (int i = 0, loopTo = Array_List.Count - 1; i <= loopTo; ++i)
                 final_list[i] = Array_List[i].ToString();

@@ -18,7 +18,7 @@ public class ReflectionUtilsOld {
          Assemblies_Table[Assembly.FullName] = Assembly; }
       // Assemblies are keyed by FullName, so duplicate loads of the same identity are listed once,
       // sorted by full name.
-      string[] Loaded_Assemblies_Keys = new string[(Assemblies_Table.Keys.Count - 1) + 1];
+      string[] Loaded_Assemblies_Keys = new string[Assemblies_Table.Keys.Count];
       Assemblies_Table.Keys.CopyTo(Loaded_Assemblies_Keys, 0);
       Array.Sort(Loaded_Assemblies_Keys);
       string[] loopTo = Loaded_Assemblies_Keys;
@@ -309,7 +309,7 @@ public class SimpleDataTable : System.Data.DataTable
    public virtual void Add_Row(System.Collections.Hashtable Row_Hash)
    {
       // Builds the row in column order. Columns missing from the hashtable become null.
-      var Row = new object[(Columns.Count - 1) + 1];
+      var Row = new object[Columns.Count];
       int I = 0;
       foreach (System.Data.DataColumn Column in Columns)
       {

@@ -109,21 +109,21 @@ namespace Com.Elbetec
         /// </summary>
         public static string Select_Constant(object value)
         {
-            if ((object)value.GetType() == typeof(short))
+            if (value.GetType() == typeof(short))
                 return value.ToString();
-            else if ((object)value.GetType() == typeof(int))
+            else if (value.GetType() == typeof(int))
                 return value.ToString();
-            else if ((object)value.GetType() == typeof(long))
+            else if (value.GetType() == typeof(long))
                 return value.ToString();
-            else if ((object)value.GetType() == typeof(ushort))
+            else if (value.GetType() == typeof(ushort))
                 return value.ToString();
-            else if ((object)value.GetType() == typeof(uint))
+            else if (value.GetType() == typeof(uint))
                 return value.ToString();
-            else if ((object)value.GetType() == typeof(ulong))
+            else if (value.GetType() == typeof(ulong))
                 return value.ToString();
-            else if ((object)value.GetType() == typeof(decimal))
+            else if (value.GetType() == typeof(decimal))
                 return ((decimal)value).ToString(System.Globalization.CultureInfo.InvariantCulture);
-            else if ((object)value.GetType() == typeof(double))
+            else if (value.GetType() == typeof(double))
                 return ((double)value).ToString(System.Globalization.CultureInfo.InvariantCulture);
             else
                 return "'" + Select_Escape(value.ToString()) + "'";

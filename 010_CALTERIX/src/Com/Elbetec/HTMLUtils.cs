@@ -156,8 +156,7 @@ namespace Com.Elbetec
             // Quotes are encoded numerically so the result can go inside attributes quoted either
             // way.
             var encoded2 = Regex.Replace(encoded1, "'", "&#39;");
-            var encoded3 = Regex.Replace(encoded2, "\"", "&#34;");
-            return encoded3;
+            return Regex.Replace(encoded2, "\"", "&#34;");
         }
 
         public static string Decode(string HTML)

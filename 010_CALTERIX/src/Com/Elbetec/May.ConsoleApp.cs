@@ -46,7 +46,7 @@ namespace Com.Elbetec {
             catch (Exception) { }
 
             //--- NOTE --- copy the command line arguments, skipping the program name
-            Arguments = new string[(Environment.GetCommandLineArgs().Length - 1) - 1 + 1];
+            Arguments = new string[Environment.GetCommandLineArgs().Length - 1];
             Array.Copy(Environment.GetCommandLineArgs(), 1, Arguments, 0, Environment.GetCommandLineArgs().Length - 1);
 
             //--- NOTE --- whether we're really a console application or not
@@ -67,7 +67,7 @@ namespace Com.Elbetec {
 
         }
 
-        public static bool Is_True {
+        public static bool Is_Console_App {
             get {
                 return _Is_Console_App;
             }

@@ -30,7 +30,7 @@ namespace Com.Elbetec
         public static String[] String(ICollection List)
         {
             // Items are written in enumeration order; a null item throws.
-            String[] StringsTmp = new String[List.Count - 1 + 1];
+            String[] StringsTmp = new String[List.Count];
             int I = 0;
             foreach ( object X in List) {
                 StringsTmp[I] = X.ToString();

@@ -174,7 +174,7 @@ namespace Com.Elbetec
         public static StringBuilder To_Hex_String_Builder( byte[] Byte_Array)
         {
             StringBuilder Return = new StringBuilder();
-            int tempvar = (int)Byte_Array.Length - 1;
+            int tempvar = Byte_Array.Length - 1;
             for (int I = 0; I <= tempvar; I++) {
                 String hex = Byte_Array[I].ToString("x");
                 // Pads single-digit bytes to two characters so every byte is always two lowercase
