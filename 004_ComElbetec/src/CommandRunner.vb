@@ -364,10 +364,6 @@ Friend Class CommandOutputThreadManager
 					Exit While
 				End If
 			End While
-			If proc IsNot Nothing Then
-				proc.WaitForExit()
-				Exit_Code = proc.ExitCode
-			End If
 		Catch ex As ThreadAbortException
 			Throw ex
 		Catch ex As Exception
