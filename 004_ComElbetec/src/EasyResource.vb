@@ -70,8 +70,8 @@ Public Class EasyResource
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub New()
-        ' Source_Namespace is left Nothing on this path. Embed_Name then turns a relative name
-        ' into "." followed by the name.
+        ' Source_Namespace is left Nothing on this path. Embed_Name then prefixes a relative name
+        ' with the assembly's name as its default namespace.
         MyClass.New(MiscUtils.Caller())
     End Sub
 
@@ -221,8 +221,8 @@ Public Class EasyResource
     ''' given embed name string location.</returns>
     ''' <remarks></remarks>
     Public Function Embed_String(ByVal Name As String, ByVal Name_Is_Relative As Boolean) As String
-        ' Slurp_Stream closes the stream. With ASCII, every byte above 127 decodes as '?'.
-        Return FileUtils.Slurp_Stream(Embed_Stream(Name, Name_Is_Relative), Encoding.ASCII)
+        ' Slurp_Stream closes the stream. The text is decoded as UTF-8.
+        Return FileUtils.Slurp_Stream(Embed_Stream(Name, Name_Is_Relative), Encoding.UTF8)
     End Function
 
     ''' <summary>
@@ -237,7 +237,7 @@ Public Class EasyResource
         Base_Name = Regex.Replace(Base_Name, "/", ".")
         ' Only forward slashes are converted. Namespace "App" with "Images/logo.png" gives
         ' "App.Images.logo.png".
-        Return Source_Namespace & "." & Base_Name
+        Return If(Source_Namespace, Source_Assembly.GetName().Name) & "." & Base_Name
     End Function
 
     ''' <summary>
