@@ -66,6 +66,7 @@ Public Class Stopwatch : Implements IDisposable
     Public Sub Start()
         Ran_Once = True
         _Start_Time = Now
+        _Paused_Time = New System.TimeSpan(0)
         _End_Time = Nothing
         _Is_Running = True
     End Sub
@@ -76,7 +77,7 @@ Public Class Stopwatch : Implements IDisposable
         Else
             ' Expects a prior Stop, so that _End_Time holds the moment the watch stopped. The gap
             ' since then counts as paused.
-            _Paused_Time += Now - _End_Time
+            If Not Is_Running Then _Paused_Time += Now - _End_Time
             _End_Time = Nothing
             _Is_Running = True
         End If
