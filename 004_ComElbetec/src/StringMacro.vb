@@ -42,11 +42,11 @@ Public Class StringMacro
             ByVal Value As Object _
         )
 
-        ' Macro_Name goes into the pattern unescaped, so regex metacharacters in it act as pattern
-        ' syntax. A "$" in the value is read as a substitution token.
+        ' Macro_Name is escaped before it goes into the pattern, so it matches literally.
+        ' A "$" in the value is kept as literal text.
         _Replaced = Regex.Replace(_Replaced, _
-            "@" & Macro_Name & "@", _
-            Value.ToString() _
+            "@" & Regex.Escape(Macro_Name) & "@", _
+            Value.ToString().Replace("$", "$$") _
         )
     End Sub
 
