@@ -815,9 +815,8 @@ public class Stopwatch : IDisposable
    public void Start()
    {
       Ran_Once = true;
-      // Start does not clear _Paused_Time, so a pause from a previous run is subtracted again
-      // after a restart.
       _Start_Time = DateAndTime.Now;
+      _Paused_Time = new TimeSpan(0L);
       _End_Time = DateTime.MinValue;
       _Is_Running = true;
    }
@@ -830,9 +829,9 @@ public class Stopwatch : IDisposable
          return;
       }
 
-      // Pause length is the time since the last Stop. If Continue is called while still running,
-      // _End_Time is MinValue and the pause becomes huge.
-      _Paused_Time += DateAndTime.Now - _End_Time;
+      // Pause length is the time since the last Stop. A running stopwatch has no pause to add.
+      if (!Is_Running)
+         _Paused_Time += DateAndTime.Now - _End_Time;
       _End_Time = DateTime.MinValue;
       _Is_Running = true;
    }
@@ -921,9 +920,8 @@ public class StringMacro
 
    public void Replace(string Macro_Name, object Value)
    {
-      // Macro_Name is used as a regex pattern and Value as a replacement, so metacharacters in the
-      // name, or "$" in the value, are interpreted. Replacements build up on _Replaced until
+      // Macro_Name and Value are both taken literally. Replacements build up on _Replaced until
       // Template is set again.
-      _Replaced = Regex.Replace(_Replaced, "@" + Macro_Name + "@", Value.ToString());
+      _Replaced = Regex.Replace(_Replaced, "@" + Regex.Escape(Macro_Name) + "@", Value.ToString().Replace("$", "$$"));
    }
 }

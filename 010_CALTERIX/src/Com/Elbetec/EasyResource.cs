@@ -95,7 +95,7 @@ namespace Com.Elbetec
         }
 
         /// <summary>
-        /// The namespace stays null here, so relative names resolve as "." followed by the name.
+        /// The namespace stays null here, so relative names take the assembly's name as their prefix.
         /// </summary>
         public EasyResource(string Source_Short_Assembly_Name)
         {
@@ -151,7 +151,7 @@ namespace Com.Elbetec
 
         public string Embed_String(string Name, bool Name_Is_Relative)
         {
-            return FileUtils.Slurp_Stream(Embed_Stream(Name, Name_Is_Relative));
+            return FileUtils.Slurp_Stream(Embed_Stream(Name, Name_Is_Relative), System.Text.Encoding.UTF8);
         }
 
         /// <summary>
@@ -160,7 +160,7 @@ namespace Com.Elbetec
         private string Embed_Name(string Base_Name)
         {
             Base_Name = Regex.Replace(Base_Name, "/", ".");
-            return Source_Namespace + "." + Base_Name;
+            return (Source_Namespace ?? Source_Assembly.GetName().Name) + "." + Base_Name;
         }
 
         /// <summary>
