@@ -101,6 +101,8 @@ Public Class TextAndDataTests
         Assert.Equal("line one" & vbLf & "line two" & vbLf, ER.Embed_String("Data/sample.txt", True))
         Dim Ex = Assert.Throws(Of ApplicationException)(Function() ER.Embed_Stream("Data/none.txt", True))
         Assert.Contains("'ComElbetec.Tests.Data.none.txt'", Ex.Message)
+        ' Without a namespace, relative names take the assembly's name; the text is UTF-8.
+        Assert.Equal("10 kΩ ±1 %" & vbLf, New EasyResource(GetType(TextAndDataTests).Assembly).Embed_String("Data/utf8.txt", True))
     End Sub
 
     <Fact>
@@ -157,6 +159,10 @@ Public Class TextAndDataTests
         SM.Replace("a", 1)
         SM.Replace("b", "two")
         Assert.Equal("1 and two, 1", SM.Replaced)
+        SM.Template = "@part+@ costs @price@"
+        SM.Replace("part+", "R1")
+        SM.Replace("price", "$0.50")
+        Assert.Equal("R1 costs $0.50", SM.Replaced)
     End Sub
 
 End Class

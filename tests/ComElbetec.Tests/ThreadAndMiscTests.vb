@@ -82,6 +82,10 @@ Public Class ThreadAndMiscTests
         Assert.InRange(SW.Elapsed.TotalMilliseconds, 190, 350)
         Assert.InRange(SW.Paused_Time.TotalMilliseconds, 290, 450)
         Assert.Throws(Of ApplicationException)(Sub() SW.Stop())
+        SW.Start()
+        SW.Continue()
+        Assert.Equal(TimeSpan.Zero, SW.Paused_Time)
+        Assert.InRange(SW.Elapsed.TotalMilliseconds, 0, 100)
     End Sub
 
     <Fact>
