@@ -52,8 +52,9 @@ Public Class BetterUri
     ''' </summary>
     Private Shared Function UnEscapeString(ByVal Escaped_String As String) As String
         Dim S As String = Regex.Replace(Escaped_String, "\+", " ")
-        Return Regex.Replace(S, "%([0-9A-Fa-f]{2})", _
-            Function(M As Match) CStr(StringUtils.Hex_Ascii_To_Char(M.Result("$1"))))
+        ' A run of escapes is decoded together as UTF-8, so "%C3%A9" gives one character.
+        Return Regex.Replace(S, "(?:%[0-9A-Fa-f]{2})+", _
+            Function(M As Match) Uri.UnescapeDataString(M.Value))
     End Function
 
 End Class

@@ -257,7 +257,10 @@ Public Class CommandRunner
 	Private Sub Output_Thread_Mgr_OnStderr(ByVal e As CommandOutputThreadManager.OnOutputEventArgs) Handles Output_Thread_Mgr.OnStderr
 		If Buffer_Output Then
 			If Redirect_Stderr_To_Stdout Then
-				Stdout_Buffer.Append(e.Line & Environment.NewLine)
+				' Both reader threads append to Stdout_Buffer here, so each append takes its lock.
+				SyncLock Stdout_Buffer
+					Stdout_Buffer.Append(e.Line & Environment.NewLine)
+				End SyncLock
 			Else
 				Stderr_Buffer.Append(e.Line & Environment.NewLine)
 			End If
@@ -267,7 +270,9 @@ Public Class CommandRunner
 
 	Private Sub Output_Thread_Mgr_OnStdout(ByVal e As CommandOutputThreadManager.OnOutputEventArgs) Handles Output_Thread_Mgr.OnStdout
 		If Buffer_Output Then
-			Stdout_Buffer.Append(e.Line & Environment.NewLine)
+			SyncLock Stdout_Buffer
+				Stdout_Buffer.Append(e.Line & Environment.NewLine)
+			End SyncLock
 		End If
 		RaiseEvent OnStdout(Me, e.Line)
 	End Sub

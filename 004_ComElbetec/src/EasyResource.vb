@@ -26,8 +26,8 @@ Public Class EasyResource
     Public ReadOnly Property Resource_Manager() As ResourceManager
         Get
             ' Created on first use, so an instance used only for embedded streams never builds
-            ' a ResourceManager.
-            If _Resource_Manager Is Nothing Then _Resource_Manager = New ResourceManager("", Source_Assembly)
+            ' a ResourceManager. It reads <namespace>.Resources, as My.Resources does.
+            If _Resource_Manager Is Nothing Then _Resource_Manager = New ResourceManager(Embed_Name("Resources"), Source_Assembly)
             Return _Resource_Manager
         End Get
     End Property

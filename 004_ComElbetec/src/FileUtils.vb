@@ -178,6 +178,7 @@ Friend Class FileUtils
             ' normalized. A line break is added after the last line even if the input had
             ' none.
             Out_Text_Writer.WriteLine(temp_string)
+            total_length += temp_string.Length + Out_Text_Writer.NewLine.Length
         Loop
 
         If Not Leave_In_Open Then In_Text_Reader.Close()

@@ -148,7 +148,7 @@ Public Class HTMLUtils
   ''' </summary>
   Public Shared Sub Remove_Hidden_Tag(ByVal Name As String, ByRef HTML As String)
     Dim ESC As String = "['""]?"
-    Dim re As String = StringUtils.Format("<input type={}hidden{}.+?name={}{}{}.+?/?\s*>", ESC, ESC, ESC, Name, ESC)
+    Dim re As String = StringUtils.Format("<input type={}hidden{}[^>]+?name={}{}{}[^>]*?/?\s*>", ESC, ESC, ESC, Name, ESC)
     HTML = Regex.Replace(HTML, re, "", RegexOptions.IgnoreCase)
   End Sub
 

@@ -107,6 +107,9 @@ Public Class MiscUtils
     ''' <remarks></remarks>
     Public Shared Function Run_Command(ByVal What_To_Launch As String, Optional ByVal Command_Line_Arguments As String = "") As Integer
         Dim P As Process = System.Diagnostics.Process.Start(What_To_Launch, Command_Line_Arguments)
+        ' A URL or document handed to a handler that is already running starts no process, so
+        ' there is nothing to wait for.
+        If P Is Nothing Then Return 0
         ' ExitCode is only readable after the process has exited, hence the wait. This blocks the
         ' calling thread, including a UI thread, for as long as the command runs.
         P.WaitForExit()

@@ -445,8 +445,9 @@ Public Class UrlBuilder
 		Me.Base_URL = Base_URL
 	End Sub
 	Public Sub New(ByVal Base_URL As String, ByVal Allow_Duplicate_Keys As Boolean)
+		' Set before Base_URL, so the setter stores the URL's own pairs in the chosen mode.
+		Me.Allow_Duplicate_Keys = Allow_Duplicate_Keys
 		Me.Base_URL = Base_URL
-		Me.Allow_Duplicate_Keys = False
 	End Sub
 
 	Public Shared Function Absolute_URL(Base_URL As String, URL As String) As String

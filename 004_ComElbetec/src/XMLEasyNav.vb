@@ -60,12 +60,30 @@ Public Class XmlEasyTextWriter
         MyBase.WriteElementString(localName, StringUtils.Format(format, args))
     End Sub 'WriteElementString
 
+    ' One or two String arguments would otherwise bind to the inherited namespace and prefix
+    ' overloads, which take them as a namespace, prefix or value and leave format unformatted.
+    Public Overloads Sub WriteElementString(ByVal localName As String, ByVal format As String, ByVal arg As String)
+        WriteElementString(localName, format, New Object() {arg})
+    End Sub 'WriteElementString
+
+    Public Overloads Sub WriteElementString(ByVal localName As String, ByVal format As String, ByVal arg1 As String, ByVal arg2 As String)
+        WriteElementString(localName, format, New Object() {arg1, arg2})
+    End Sub 'WriteElementString
+
     Public Overloads Sub WriteAttributeString(ByVal localName As String, ByVal obj As Object)
         MyBase.WriteAttributeString(localName, obj.ToString())
     End Sub 'WriteAttributeString
 
     Public Overloads Sub WriteAttributeString(ByVal localName As String, ByVal format As String, ByVal ParamArray args() As Object)
         MyBase.WriteAttributeString(localName, StringUtils.Format(format, args))
+    End Sub 'WriteAttributeString
+
+    Public Overloads Sub WriteAttributeString(ByVal localName As String, ByVal format As String, ByVal arg As String)
+        WriteAttributeString(localName, format, New Object() {arg})
+    End Sub 'WriteAttributeString
+
+    Public Overloads Sub WriteAttributeString(ByVal localName As String, ByVal format As String, ByVal arg1 As String, ByVal arg2 As String)
+        WriteAttributeString(localName, format, New Object() {arg1, arg2})
     End Sub 'WriteAttributeString
 
     ''' <summary>

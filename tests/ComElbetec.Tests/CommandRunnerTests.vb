@@ -58,6 +58,8 @@ Public Class CommandRunnerTests
         Dim CR = Run(New CommandRunner With {.Redirect_Stderr_To_Stdout = True}, "/bin/sh", {"-c", "echo out; echo err >&2"})
         Assert.Equal({"err", "out"}, CR.Stdout.Split({NL}, StringSplitOptions.RemoveEmptyEntries).OrderBy(Function(L) L))
         Assert.Equal("", CR.Stderr)
+        Dim Many = Run(New CommandRunner With {.Redirect_Stderr_To_Stdout = True}, "/bin/sh", {"-c", "for i in $(seq 1 20000); do echo o$i; echo e$i >&2; done"})
+        Assert.Equal(40000, Many.Stdout.Split({NL}, StringSplitOptions.RemoveEmptyEntries).Distinct().Count())
         Assert.Throws(Of ApplicationException)(Sub() Call New CommandRunner().Run("/no/such/program", "", CommandRunner.RunMode.Background))
     End Sub
 

@@ -25,6 +25,10 @@ Public Class TextAndDataTests
         Assert.Equal("<b id=7 class='c'/>", HTMLUtils.Insert_Attributes("<b id=7/>", "b", "class='c'"))
         Assert.Equal("<a href='a/b' class='c'>", HTMLUtils.Insert_Attributes("<a href='a/b'>", "a", "class='c'"))
         Assert.Equal("FFA500", HTMLUtils.Color_Triple(Drawing.Color.Orange))
+        Dim Form As String = "<input type=hidden name=a /><input type=hidden name=b /><input type='hidden' name='c'><p>x</p>"
+        HTMLUtils.Remove_Hidden_Tag("b", Form)
+        HTMLUtils.Remove_Hidden_Tag("c", Form)
+        Assert.Equal("<input type=hidden name=a /><p>x</p>", Form)
     End Sub
 
     <Fact>
@@ -70,6 +74,7 @@ Public Class TextAndDataTests
         Assert.Equal(Split_Text, FileUtils.Slurp_Stream(New MemoryStream(System.Text.Encoding.UTF8.GetBytes(Split_Text)), System.Text.Encoding.UTF8))
         Assert.Equal("900150983cd24fb0d6963f7d28e17f72", FileUtils.MD5Sum(Name))
         Assert.Equal(StringUtils.MD5Sum("abc"), FileUtils.MD5Sum(FileUtils.Stream_To_Tmpfile(File.OpenRead(Name))))
+        Assert.Equal(("abc" & NL).Length, FileUtils.File_To_Text_Writer(Name, New StringWriter))
         FileUtils.Delete_If_Exists(Name)
         Assert.False(File.Exists(Name))
         FileUtils.Delete_If_Exists(Name) ' absent: no error
@@ -88,11 +93,15 @@ Public Class TextAndDataTests
         Using W As New XmlEasyTextWriter(SW)
             W.WriteStartElement("r")
             W.WriteAttributeStrings("a", 1, "b", True)
+            W.WriteAttributeString("s", "[{}]", "x")
+            W.WriteAttributeString("t", "{}-{}", "x", "y")
             W.WriteElementString("e", "{}+{}", 1, 2)
+            W.WriteElementString("f", "[{}]", "x")
+            W.WriteElementString("g", "{}-{}", "x", "y")
             Assert.Throws(Of ArgumentException)(Sub() W.WriteAttributeStrings("odd"))
             W.WriteEndElement()
         End Using
-        Assert.Equal("<r a=""1"" b=""True""><e>1+2</e></r>", SW.ToString())
+        Assert.Equal("<r a=""1"" b=""True"" s=""[x]"" t=""x-y""><e>1+2</e><f>[x]</f><g>x-y</g></r>", SW.ToString())
     End Sub
 
     <Fact>
@@ -103,6 +112,8 @@ Public Class TextAndDataTests
         Assert.Contains("'ComElbetec.Tests.Data.none.txt'", Ex.Message)
         ' Without a namespace, relative names take the assembly's name; the text is UTF-8.
         Assert.Equal("10 kΩ ±1 %" & vbLf, New EasyResource(GetType(TextAndDataTests).Assembly).Embed_String("Data/utf8.txt", True))
+        ' Resource manager lookups read <namespace>.Resources.
+        Assert.Equal("hello", ER.RM_String("Greeting"))
     End Sub
 
     <Fact>
@@ -142,6 +153,10 @@ Public Class TextAndDataTests
         Assert.Equal("http://h.invalid/p?ba=2", D.Url)
         D.Remove_Query()
         Assert.Equal("http://h.invalid/p", D.Url)
+        Dim D2 As New UrlBuilder("http://h.invalid/p?a=1", True)
+        D2.Add_Query("a", 2)
+        Assert.Equal("http://h.invalid/p?a=1&a=2", D2.Url)
+        Assert.Equal("été", BetterUri.Decode_Query_String("q=%C3%A9t%C3%A9")("q"))
         Dim H = BetterUri.Decode_Query_String("?A=1&b=x=y&flag&&A=2", True)
         Assert.Equal({"", "a", "b", "flag"}, H.Keys.Cast(Of String).OrderBy(Function(K) K))
         Assert.Equal({"", "2", "x=y", ""}, {H(""), H("a"), H("b"), H("flag")})
