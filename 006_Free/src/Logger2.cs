@@ -226,7 +226,7 @@ namespace Free {
                 long actual_size = fi.Length;
                 // Example: MaxSize 1024 with KBYTES gives 1,024,000 bytes; with DAYS, MaxSize is
                 // the file's age limit in days.
-                int size_to_test = max_size * (int)sizeBy;
+                long size_to_test = (long)max_size * (int)sizeBy;
                 // INFINITE (-1) disables rotation; the setter itself never stores less than
                 // MINIMUM.
                 return (max_size > 0) && (sizeBy == LogSizeBy.DAYS ? (DateTime.Now - fi.CreationTime).TotalDays > max_size : size_to_test < actual_size);

@@ -875,11 +875,11 @@ namespace CALTERIX.Factory.TaskLibrary
                             Me.Log("iout offset range: " + offset_range + " A");
                             Me.Log("iout offset toleranec: " + offset_tolerance + " A");
 
-                            if (calculated_offset > offset_range)
+                            if (Math.Abs(calculated_offset) > offset_range)
                             {
                                 throw new FactoryScriptErrorException("Calculated offset is out of range.");
                             }
-                            if (calculated_offset <= offset_tolerance)
+                            if (Math.Abs(calculated_offset) <= offset_tolerance)
                             {
                                 offset_calibrated = true;
                                 Me.Log("offset is already calibrated.");

@@ -60,6 +60,7 @@ namespace CALTERIX.Tests
             Assert.Equal(0xB3, BitUtils.SMBus_CRC8(bytes));
             Assert.True(BitUtils.Are_Equal(bytes, (byte[])bytes.Clone()));
             Assert.False(BitUtils.Are_Equal(bytes, new byte[] { 0x16 }));
+            Assert.Equal(new byte[] { 1, 3 }, BitUtils.Different_Bytes(new byte[] { 0, 2 }));
             Assert.Equal("0 AB", BitUtils.Format_Hex(HexFormat.MultiLine, new byte[] { 0xAB }));
             Assert.Equal(0x80000000L, BitUtils.To_Int64(new byte[] { 0x00, 0x80, 0x00, 0x00, 0x00 }, 39, 0));
             Assert.Equal(0x1234, BitUtils.To_UInt16(new byte[] { 0x12, 0x34, 0x00, 0x00 }, 31, 16));
@@ -204,7 +205,10 @@ namespace CALTERIX.Tests
                     w.Flush();
                 }
             using (var dec = EasySymetricCryptoStream.Decrypter("secret", file, true))
+            {
+                Assert.Equal(EasySymetricCryptoStream.ModeID.Decrypt, dec.Mode);
                 Assert.Equal("payload", new StreamReader(dec.Stream).ReadToEnd());
+            }
         }
 
         [Fact]

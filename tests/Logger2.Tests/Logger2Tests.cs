@@ -59,6 +59,13 @@ public class Logger2Tests
         Assert.False(File.Exists(path));
         Assert.EndsWith(new string('b', 600) + NL, Read(SplitOff(path)));
         Assert.Contains(Directory.GetFiles(Home, "*-.log"), f => Read(f).EndsWith("INFORMATION --> c" + NL));
+        path = Fresh();
+        Configure(path, LogType.INFORMATION, LogFilter.ALL, LogMode.SPLIT, LogSizeBy.MBYTES);
+        MaxSize = 3000; // 3 GB, past int's range in bytes
+        Log("d");
+        Log("e");
+        Assert.Contains("INFORMATION --> d" + NL, Read(path));
+        Assert.EndsWith("INFORMATION --> e" + NL, Read(path));
     }
 
     [Fact]

@@ -70,6 +70,7 @@ namespace CALTERIX.Factory.TaskLibrary.Task_Forms
             this.tiSimpleButton1.Size = new System.Drawing.Size(75, 26);
             this.tiSimpleButton1.TabIndex = 0;
             this.tiSimpleButton1.Text = "OK";
+            this.tiSimpleButton1.DialogResult = System.Windows.Forms.DialogResult.OK;
             // 
             // tiSimpleButton2
             // 
@@ -78,6 +79,7 @@ namespace CALTERIX.Factory.TaskLibrary.Task_Forms
             this.tiSimpleButton2.Size = new System.Drawing.Size(75, 26);
             this.tiSimpleButton2.TabIndex = 1;
             this.tiSimpleButton2.Text = "Cancel";
+            this.tiSimpleButton2.DialogResult = System.Windows.Forms.DialogResult.Cancel;
             // 
             // ConfirmDeviceTaskForm
             // 

@@ -1555,11 +1555,11 @@ namespace CALTERIX
         }
 
         /// <summary>
-        /// With a count of zero this always returns an empty array.
+        /// Returns as many bytes as were passed, none of them among the passed ones.
         /// </summary>
         public static byte[] Different_Bytes(params byte[] bytes)
         {
-            return Different_Bytes(0, 0, bytes);
+            return Different_Bytes(0, bytes.Length, bytes);
         }
 
         public static UInt64 Sum_Bytes(System.Collections.Generic.IList<byte> data, int len)

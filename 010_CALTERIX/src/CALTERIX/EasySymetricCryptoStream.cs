@@ -175,6 +175,7 @@ namespace CALTERIX
 
         private void Construct(ModeID mode, string key, Stream stream, bool use_compression)
         {
+            _Mode = mode;
             if (mode == ModeID.Encrypt)
             {
                 ICryptoTransform encrypt = Create_Encryptor(key);

@@ -118,8 +118,9 @@ namespace Com.Elbetec
             // '+' becomes a space before %XX decoding, so "a+b%2B" gives "a b+" and an escaped
             // plus survives.
             string string_1 = Regex.Replace(Escaped_String, @"\+", " ");
-            // Each two-digit escape is replaced on its own; text like "%G1" is left unchanged.
-            string_1 = Regex.Replace(string_1, "%([0-9A-Fa-f]{2})", Unescape_Replace1);
+            // A run of two-digit escapes is decoded together as UTF-8; text like "%G1" is left
+            // unchanged.
+            string_1 = Regex.Replace(string_1, "(?:%[0-9A-Fa-f]{2})+", Unescape_Replace1);
             return string_1;
         }
         // Description: Escape a string to be HTML Ascii safe
@@ -243,11 +244,11 @@ namespace Com.Elbetec
             }
         }
 
-        // Disentangle %XX string into it's U8 character
+        // Disentangle a run of %XX escapes into its UTF-8 characters
         // Used by UnEscapeString
         private static string Unescape_Replace1(Match m)
         {
-            return Conversions.ToString(StringUtils.Hex_Ascii_To_Char(m.Result("$1")));
+            return Uri.UnescapeDataString(m.Value);
         }
     }
 }

@@ -692,8 +692,9 @@ namespace Com.Elbetec {
                 //--- NOTE --- Stdout
                 if (Redirect_Stderr_To_Stdout) 
                 {
-                    // Lines arrive without their terminator, so one is appended here.
-                    Stdout_Buffer.Append(e.Line + Environment.NewLine);
+                    // Lines arrive without their terminator, so one is appended here. Both reader
+                    // threads append to Stdout_Buffer, so each append takes its lock.
+                    lock (Stdout_Buffer) Stdout_Buffer.Append(e.Line + Environment.NewLine);
                 }
                 else 
                 {
@@ -719,7 +720,7 @@ namespace Com.Elbetec {
             {
 
                 //--- NOTE --- fish out the line that we got as an event and put it into the stdout stringbuilder buffer
-                Stdout_Buffer.Append(e.Line + Environment.NewLine);
+                lock (Stdout_Buffer) Stdout_Buffer.Append(e.Line + Environment.NewLine);
 
             }
 

@@ -20,14 +20,14 @@ namespace Com.Elbetec
         private ResourceManager _Resource_Manager;
 
         /// <summary>
-        /// Created on first use with an empty base name.
+        /// Created on first use. It reads &lt;namespace&gt;.Resources, as My.Resources does.
         /// </summary>
         public ResourceManager Resource_Manager
         {
             get
             {
                 if (_Resource_Manager == null)
-                    _Resource_Manager = new ResourceManager("", Source_Assembly);
+                    _Resource_Manager = new ResourceManager(Embed_Name("Resources"), Source_Assembly);
                 return _Resource_Manager;
             }
         }

@@ -137,23 +137,25 @@ namespace Com.Elbetec
         }
 
         /// <summary>
-        /// Copies line by line, so line endings become the writer's NewLine. The return value is
-        /// always 0.
+        /// Copies line by line, so line endings become the writer's NewLine. Returns the number of
+        /// characters written.
         /// </summary>
         public static int Text_Reader_To_Text_Writer(TextReader In_Text_Reader, TextWriter Out_Text_Writer, bool Leave_In_Open = false, bool Leave_Out_Open = false)
         {
+            int Total_Length = 0;
             while (true)
             {
                 var Str = In_Text_Reader.ReadLine();
                 if (Str == null)
                     break;
                 Out_Text_Writer.WriteLine(Str);
+                Total_Length += Str.Length + Out_Text_Writer.NewLine.Length;
             }
             if (!Leave_In_Open)
                 In_Text_Reader.Close();
             if (!Leave_Out_Open)
                 Out_Text_Writer.Close();
-            return default(int);
+            return Total_Length;
         }
 
         public static string Write_To_Tmpfile(string Text)

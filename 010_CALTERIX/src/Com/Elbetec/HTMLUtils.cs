@@ -146,7 +146,7 @@ namespace Com.Elbetec
         public static void Remove_Hidden_Tag(string Name, ref string HTML)
         {
             var Q = "['\"]?";
-            string Re = StringUtils.Format("<input type={}hidden{}.+?name={}{}{}.+?/?\\s*>", Q, Q, Q, Name, Q);
+            string Re = StringUtils.Format("<input type={}hidden{}[^>]+?name={}{}{}[^>]*?/?\\s*>", Q, Q, Q, Name, Q);
             HTML = Regex.Replace(HTML, Re, "", RegexOptions.IgnoreCase);
         }
 
