@@ -562,9 +562,9 @@ Public Class TypeDebugger
                         Dim Value As String
                         Try
                             If Object_Type = ObjectTypes.Instance Then
-                                Value = mi.DeclaringType.InvokeMember(mi.Name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.GetField Or BindingFlags.GetProperty, Nothing, Me.Obj, New Object() {}).ToString
+                                Value = mi.DeclaringType.InvokeMember(mi.Name, BindingFlags.Instance Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.GetField Or BindingFlags.GetProperty, Nothing, Me.Obj, New Object() {}).ToString
                             Else
-                                Value = mi.DeclaringType.InvokeMember(mi.Name, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.GetField Or BindingFlags.GetProperty, Nothing, Nothing, New Object() {}).ToString
+                                Value = mi.DeclaringType.InvokeMember(mi.Name, BindingFlags.Static Or BindingFlags.Public Or BindingFlags.NonPublic Or BindingFlags.GetField Or BindingFlags.GetProperty, Nothing, Nothing, New Object() {}).ToString
                             End If
                         Catch ex As Exception
                             ' Any read failure becomes the value text, including a Nothing value

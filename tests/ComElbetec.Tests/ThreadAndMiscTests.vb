@@ -152,6 +152,9 @@ Public Class ThreadAndMiscTests
         Assert.Equal("Com.Elbetec.IntegerWithBounds", X.Root.Element("meta_data").Element("fullname").Value)
         Assert.Equal("volts", X.Descendants("member").Single(Function(M) M.Element("name").Value = "Label").Element("value").Value)
         Assert.Empty(X.Root.Element("methods").Elements())
+        Dim TP As New TypeDebugger(New IntegerWithBounds With {.Value = 7}) With {.MemberTypes = MemberTypes.Field, .ObjectTypes = ObjectTypes.Instance, .VisibilityTypes = VisibilityTypes.Both}
+        TP.Generate()                                                 ' a private field is read too
+        Assert.Equal("7", XDocument.Parse(TP.ToXMLString).Descendants("member").Single(Function(M) M.Element("name").Value = "_Integer").Element("value").Value)
         Dim TI As New TypeDebugger(GetType(IDisposable))              ' an interface has no base type
         TI.Generate()
         Assert.Equal("", XDocument.Parse(TI.ToXMLString).Root.Element("meta_data").Element("base_type").Value)

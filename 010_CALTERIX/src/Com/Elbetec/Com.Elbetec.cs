@@ -190,14 +190,13 @@ public class TypeDebugger
             {
                if (Object_Type == ObjectTypes.Instance)
                {
-                  // Always reads through public binding, so non-public fields and properties
-                  // listed here end up as an error value. ToString() on a null value also lands in
+                  // Reads public and non-public members alike. ToString() on a null value lands in
                   // the catch.
-                  Value = Member.DeclaringType.InvokeMember(Member.Name, BindingFlags.Instance | BindingFlags.Public | BindingFlags.GetField | BindingFlags.GetProperty, null, Obj, new object[0]).ToString();
+                  Value = Member.DeclaringType.InvokeMember(Member.Name, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.GetField | BindingFlags.GetProperty, null, Obj, new object[0]).ToString();
                }
                else
                {
-                  Value = Member.DeclaringType.InvokeMember(Member.Name, BindingFlags.Static | BindingFlags.Public | BindingFlags.GetField | BindingFlags.GetProperty, null, null, new object[0]).ToString();
+                  Value = Member.DeclaringType.InvokeMember(Member.Name, BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.GetField | BindingFlags.GetProperty, null, null, new object[0]).ToString();
                }
             }
             catch (Exception ex)
